@@ -106,7 +106,7 @@ Friend Module Program
             AddUniqueDirectory(dirs, Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles), "CALRILIO PDF Studio"))
             AddUniqueDirectory(dirs, Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ProgramFilesX86), "CALRILIO PDF Studio"))
 
-            For Each dir In dirs
+            For Each dir As String In dirs
                 DeleteLegacyUpdaterFromDirectory(dir)
             Next
         Catch

@@ -10,7 +10,7 @@ Namespace Forms
 Partial Public NotInheritable Class FrmMain
     Inherits Form
 
-    Private Function CreateRibbonMenuIcon(caption As String, glyph As String, iconColor As Color, size As Integer) As Bitmap
+    Friend Shared Function CreateRibbonMenuIcon(caption As String, glyph As String, iconColor As Color, size As Integer) As Bitmap
         Dim bitmap As New Bitmap(size, size)
         bitmap.SetResolution(96, 96)
         Using canvas = Graphics.FromImage(bitmap)

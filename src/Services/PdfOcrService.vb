@@ -135,7 +135,7 @@ Namespace Services
                             Math.Max(72.0F, sourceDpi),
                             Math.Max(72.0F, sourceDpi)
                         )
-                        workingBitmap.Save(tempImagePath, ImageFormat.Png)
+                        workingBitmap.Save(tempImagePath, Imaging.ImageFormat.Png)
 
                         Using engine As New TesseractEngine(
                             tessDataPath,
@@ -144,7 +144,7 @@ Namespace Services
                         )
                             engine.DefaultPageSegMode = PageSegMode.Auto
 
-                            Using pix = Pix.LoadFromFile(tempImagePath)
+                            Using pix = Tesseract.Pix.LoadFromFile(tempImagePath)
                                 Using page = engine.Process(pix)
                                     Using iterator = page.GetIterator()
                                         iterator.Begin()

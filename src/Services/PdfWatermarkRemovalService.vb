@@ -119,11 +119,11 @@ Namespace Services
             End If
 
             Dim result As New WatermarkRemovalResult()
-            Dim directory As String = IO.Path.GetDirectoryName(path)
+            Dim directory As String = System.IO.Path.GetDirectoryName(path)
             If String.IsNullOrWhiteSpace(directory) Then
                 directory = Environment.CurrentDirectory
             End If
-            Dim tempPath As String = IO.Path.Combine(directory, IO.Path.GetFileNameWithoutExtension(path) & ".watermark.tmp.pdf")
+            Dim tempPath As String = System.IO.Path.Combine(directory, System.IO.Path.GetFileNameWithoutExtension(path) & ".watermark.tmp.pdf")
             ' A leftover temp file with this name is deleted so the save starts clean.
             If File.Exists(tempPath) Then
                 File.Delete(tempPath)
