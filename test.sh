@@ -1,0 +1,10 @@
+#!/usr/bin/env bash
+# Builds the program, the stand-ins and the tests, then runs every test under Mono inside a
+# virtual display (the tests create WinForms controls).
+set -euo pipefail
+cd "$(dirname "$0")"
+export MONO_IOMAP=all
+dotnet build src/DraviTec.vbproj -nologo -v q
+dotnet build tests/DraviTec.Tests/DraviTec.Tests.vbproj -nologo -v q
+runner=$(ls "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
+xvfb-run -a -s "-screen 0 1600x1000x24" mono "$runner" tests/DraviTec.Tests/bin/Debug/DraviTec.Tests.dll -noshadow -parallel none "$@"
