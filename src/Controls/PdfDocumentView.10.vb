@@ -78,12 +78,12 @@ Namespace Controls
             }
 
             ' Each lambda captures this item, so every panel's menu acts on its own object.
-            AddHandler rotateLeftItem.Click, Sub() ApplyImageObjectTransform(item, "rotate", "Xoay trái")
-            AddHandler rotateRightItem.Click, Sub() ApplyImageObjectTransform(item, "rotate", "Xoay phải", True)
-            AddHandler deleteBackgroundItem.Click, Sub() ProcessImageFromContext(item, False)
-            AddHandler bringToTextItem.Click, Sub() ApplyImageLayer(item, "AboveText")
-            AddHandler sendUnderTextItem.Click, Sub() ApplyImageLayer(item, "BelowText")
-            AddHandler opacityItem.Click, Sub() AdjustImageOpacity(item)
+            AddHandler rotateLeftItem.Click, Sub() RunOnImageObject(item, Sub() RotateSelectedImage(False))
+            AddHandler rotateRightItem.Click, Sub() RunOnImageObject(item, Sub() RotateSelectedImage(True))
+            AddHandler deleteBackgroundItem.Click, Sub() RunOnImageObject(item, AddressOf RemoveSelectedImageBackground)
+            AddHandler bringToTextItem.Click, Sub() RunOnImageObject(item, AddressOf SetSelectedImageAboveText)
+            AddHandler sendUnderTextItem.Click, Sub() RunOnImageObject(item, AddressOf SetSelectedImageBelowText)
+            AddHandler opacityItem.Click, Sub() RunOnImageObject(item, AddressOf CycleSelectedImageOpacity)
             AddHandler deleteItem.Click, Sub() DeleteEditableImageObject(item)
 
             menu.Items.Add(deleteBackgroundItem)
@@ -198,6 +198,14 @@ Namespace Controls
 
         Private Sub SelectEditableImageObject(item As PdfImageObject, Optional additive As Boolean = False)
             SelectImageObject(item, additive)
+        End Sub
+
+        ''' <summary>
+        ''' An image's context menu selects its own image, then runs the selected-image command.
+        ''' </summary>
+        Private Sub RunOnImageObject(item As PdfImageObject, command As Action)
+            SelectEditableImageObject(item)
+            command()
         End Sub
 
         Private Sub EditableImage_MouseDown(sender As Object, e As MouseEventArgs)

@@ -384,12 +384,12 @@ Namespace Controls
                                                        ' service writes to the working file. Finally
                                                        ' reloads it whether the removal succeeded or threw.
                                                        ReleasePdfDocumentForWrite()
-                                                       Dim removalResult = PdfWatermarkRemovalService.RemoveCandidates(DocumentSession.WorkingPath, selected, standardCheck.Checked)
+                                                       Dim removalResult = PdfWatermarkRemovalService.Remove(DocumentSession.WorkingPath, selected.Select(Function(candidate) candidate.ResourceName), standardCheck.Checked)
                                                        DocumentSession.IsDirty = True
                                                        RefreshEditableTextOverlays()
                                                        dlg.DialogResult = DialogResult.OK
                                                        dlg.Close()
-                                                       ShowCenteredInfo("Watermark", BilingualUi.L("Đã xóa ", "已删除 ") & removalResult.RemovedObjects.ToString() & BilingualUi.L(" object khỏi ", " 个对象，影响 ") & removalResult.AffectedPages.ToString() & BilingualUi.L(" trang.", " 页。"))
+                                                       ShowCenteredInfo("Watermark", BilingualUi.L("Đã xóa ", "已删除 ") & (removalResult.RemovedAnnotations + removalResult.RemovedDrawOperations).ToString() & BilingualUi.L(" object khỏi ", " 个对象，影响 ") & removalResult.ChangedPages.ToString() & BilingualUi.L(" trang.", " 页。"))
                                                    Catch ex As Exception
                                                        ShowCenteredInfo("Không thể xóa Watermark", ex.Message)
                                                    Finally
@@ -440,7 +440,7 @@ Namespace Controls
                 If dlg.ShowDialog(Me) <> DialogResult.OK Then Return
                 ApplyPageLayoutWrite("Không thể thêm Bates Number",
                     Sub()
-                        PdfPageLayoutService.AddBatesNumber(DocumentSession.WorkingPath, GetTargetPageIndices(), prefix.Text, CInt(start.Value), CInt(digits.Value), CDbl(fontSize.Value))
+                        PdfPageLayoutService.AddBatesNumbers(DocumentSession.WorkingPath, GetTargetPageIndices(), prefix.Text, CInt(start.Value), CInt(digits.Value), CDbl(fontSize.Value))
                     End Sub)
             End Using
         End Sub

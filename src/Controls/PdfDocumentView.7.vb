@@ -127,10 +127,10 @@ Partial Public NotInheritable Class PdfDocumentView
         Dim mnuDelete = New ToolStripMenuItem(BilingualUi.T("Xóa")) With {.Tag = "Xóa", .ForeColor = Color.Firebrick}
         ' Only Edit is bound to this item. The other entries act on the current selection.
         AddHandler mnuEdit.Click, Sub() BeginInlineTextEdit(item)
-        AddHandler mnuCopy.Click, Sub() CopySelectedTextObject()
-        AddHandler mnuDuplicate.Click, Sub() DuplicateSelectedTextObject()
-        AddHandler mnuProperties.Click, Sub() TextObjectPropertiesDialog()
-        AddHandler mnuDelete.Click, Sub() DeleteSelectedTextObject()
+        AddHandler mnuCopy.Click, Sub() CopyEditableTextObject(_selectedTextObject)
+        AddHandler mnuDuplicate.Click, Sub() DuplicateEditableTextObject(_selectedTextObject)
+        AddHandler mnuProperties.Click, Sub() EditEditableTextObject(_selectedTextObject)
+        AddHandler mnuDelete.Click, Sub() DeleteEditableTextObject(_selectedTextObject)
         ctxMenu.Items.Add(mnuEdit)
         ctxMenu.Items.Add(New ToolStripSeparator())
         ctxMenu.Items.Add(mnuCopy)
@@ -359,6 +359,21 @@ Partial Public NotInheritable Class PdfDocumentView
 
     Private Sub SelectEditableTextObject(item As PdfTextObject, Optional additive As Boolean = False)
         SelectTextObject(item, additive)
+    End Sub
+
+    ''' <summary>
+    ''' Setting selects the given object alone.
+    ''' </summary>
+    Private WriteOnly Property SelectedTextObject As PdfTextObject
+        Set(value As PdfTextObject)
+            SelectEditableTextObject(value)
+        End Set
+    End Property
+
+    Private Sub MoveTextObject(item As PdfTextObject, xRatio As Double, yRatio As Double)
+        item.XRatio = xRatio
+        item.YRatio = yRatio
+        DocumentSession.IsDirty = True
     End Sub
 
     Private Sub EditableText_MouseDown(sender As Object, e As MouseEventArgs)

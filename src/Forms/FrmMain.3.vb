@@ -51,7 +51,7 @@ Partial Public NotInheritable Class FrmMain
             Dim licenseButton As New Button With {.Text = If(licenseStatus.IsLicensed, "Bản quyền", "Kích hoạt"), .Size = New Size(110, 34), .Location = New Point(278, 416), .FlatStyle = FlatStyle.Flat, .BackColor = Color.FromArgb(238, 239, 242), .ForeColor = TextMain, .Cursor = Cursors.Hand}
             licenseButton.FlatAppearance.BorderColor = BorderColor
             ' The licence dialog opens on top of this one, which stays open underneath it.
-            AddHandler licenseButton.Click, AddressOf ShowLicenseDialog
+            AddHandler licenseButton.Click, AddressOf ShowLicenseActivationDialog
             Dim closeButton As New Button With {.Text = "Đóng", .Size = New Size(92, 34), .Location = New Point(396, 416), .FlatStyle = FlatStyle.Flat, .BackColor = Accent, .ForeColor = Color.White, .Cursor = Cursors.Hand, .DialogResult = DialogResult.OK}
             closeButton.FlatAppearance.BorderSize = 0
             ' The close button is both Accept and Cancel, so Enter and Esc each close the dialog

@@ -58,7 +58,7 @@ Partial Public NotInheritable Class FrmMain
         ' SelectionChangeCommitted is raised only by user choice, not by setting SelectedItem in
         ' code. Preselecting the current font above therefore does not re-apply it to the
         ' selection.
-        AddHandler fontCombo.SelectionChangeCommitted, Sub(sender, e) ApplySelectedTextFont(CStr(fontCombo.SelectedItem))
+        AddHandler fontCombo.SelectionChangeCommitted, Sub(sender, e) RunView(Sub(v) v.ApplySelectedTextFont(CStr(fontCombo.SelectedItem)))
 
         ' The "0.#" format keeps at most one decimal: 12 shows as "12", 10.5 as "10.5", and 10.25
         ' rounds to "10.3". With no text selected the box shows "12".
@@ -76,7 +76,7 @@ Partial Public NotInheritable Class FrmMain
         sizeCombo.Items.AddRange(New Object() {"6", "8", "9", "10", "11", "12", "14", "16", "18", "20", "24", "28", "32", "36", "48", "72", "96"})
         ' The typed text goes to ReadDouble with the limits 1 and 1000 and the selection's current
         ' size as the fallback value.
-        Dim applySize As Action = Sub() RunView(Sub(v) v.SetSelectedTextFontSize(ReadDouble(sizeCombo.Text, 1, 1000, v.SelectedTextFontSize)))
+        Dim applySize As Action = Sub() RunView(Sub(v) v.ApplySelectedTextSize(ReadDouble(sizeCombo.Text, 1, 1000, v.SelectedTextFontSize)))
         AddHandler sizeCombo.SelectionChangeCommitted, Sub(sender, e) applySize()
         AddHandler sizeCombo.KeyDown, Sub(sender, e)
                                           If e.KeyCode = Keys.Enter Then
@@ -103,7 +103,7 @@ Partial Public NotInheritable Class FrmMain
                 ' The dialog always opens on black, not on the selection's current color.
                 Using dialog As New ColorDialog With {.FullOpen = True, .Color = Color.Black}
                     If dialog.ShowDialog(Me) = DialogResult.OK Then
-                        RunView(Sub(v) v.SetSelectedTextColor(dialog.Color))
+                        RunView(Sub(v) v.ApplySelectedTextColor(dialog.Color))
                     End If
                 End Using
             End Sub, New Font("Segoe UI Semibold", 9.0F))
@@ -281,5 +281,18 @@ Partial Public NotInheritable Class FrmMain
         BilingualUi.Apply(_ribbonCommands)
         _ribbonCommands.ResumeLayout(True)
     End Sub
+
+    ''' <summary>
+    ''' The typed number, in the current or the invariant culture, clamped to min..max; the
+    ''' fallback when it does not parse.
+    ''' </summary>
+    Private Shared Function ReadDouble(text As String, min As Double, max As Double, fallback As Double) As Double
+        Dim value As Double
+        If Not Double.TryParse(text, Globalization.NumberStyles.Float, Globalization.CultureInfo.CurrentCulture, value) AndAlso
+           Not Double.TryParse(text, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, value) Then
+            Return fallback
+        End If
+        Return Math.Max(min, Math.Min(max, value))
+    End Function
 End Class
 End Namespace

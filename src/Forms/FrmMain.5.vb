@@ -97,6 +97,22 @@ Partial Public NotInheritable Class FrmMain
         _ribbonCommands.ResumeLayout(True)
     End Sub
 
+    ''' <summary>
+    ''' Opens on the selection's border colour; for a stamp the text takes the colour too.
+    ''' </summary>
+    Private Sub ShowSelectedShapeBorderColorDialog()
+        Dim view As PdfDocumentView = Me.ActiveDocumentView
+        If view Is Nothing OrElse Not (view.HasSelectedShape OrElse view.SelectedTextIsStamp) Then Return
+        Using picker As New ColorDialog()
+            picker.FullOpen = True
+            picker.Color = view.SelectedFormatColor
+            If picker.ShowDialog(Me) <> DialogResult.OK Then Return
+            Dim selectedColor As Color = picker.Color
+            Me.RunView(Sub(v) v.ApplySelectedFormatColor(selectedColor))
+        End Using
+        PopulateShapeStampFormatRibbon()
+    End Sub
+
     Private Sub ShowSelectedShapeFillColorDialog()
         Dim view As PdfDocumentView = Me.ActiveDocumentView
         If view Is Nothing OrElse Not view.HasSelectedShape OrElse Not view.SelectedShapeCanFill Then Return
@@ -109,7 +125,7 @@ Partial Public NotInheritable Class FrmMain
             ' The color is copied out before the lambda so the view never reads from the dialog
             ' after End Using disposes it.
             Dim selectedColor As Color = picker.Color
-            Me.RunView(Sub(v) v.SetSelectedFillColor(selectedColor))
+            Me.RunView(Sub(v) v.ApplySelectedFillColor(selectedColor))
         End Using
         ' Cancelling returns inside the Using block, which skips this refresh.
         PopulateShapeStampFormatRibbon()
@@ -137,7 +153,7 @@ Partial Public NotInheritable Class FrmMain
                                            Dim selected As ToolStripMenuItem = TryCast(sender, ToolStripMenuItem)
                                            If selected Is Nothing Then Return
                                            Dim selectedType As String = Convert.ToString(selected.Tag)
-                                           Me.RunView(Sub(v) v.ChangeSelectedShapeType(selectedType))
+                                           Me.RunView(Sub(v) v.ApplySelectedShapeType(selectedType))
                                            PopulateShapeStampFormatRibbon()
                                        End Sub
         Next
@@ -186,7 +202,7 @@ Partial Public NotInheritable Class FrmMain
             Dim targetWidth As Double = CDbl(widthInput.Value)
             Dim targetHeight As Double = CDbl(heightInput.Value)
             Dim preserveRatio As Boolean = keepRatio.Checked
-            Me.RunView(Sub(v) v.SetSelectedShapeSizeMm(targetWidth, targetHeight, preserveRatio))
+            Me.RunView(Sub(v) v.ApplySelectedShapeSizeMm(targetWidth, targetHeight, preserveRatio))
         End Using
         PopulateShapeStampFormatRibbon()
     End Sub
@@ -199,7 +215,7 @@ Partial Public NotInheritable Class FrmMain
             ' Each item gets its own copy, so every handler applies its own angle.
             Dim capturedAngle As Double = angle
             popup.Items.Add(capturedAngle.ToString("0") & "°", Nothing, Sub()
-                                                                            Me.RunView(Sub(view) view.SetSelectedShapeRotation(capturedAngle))
+                                                                            Me.RunView(Sub(view) view.ApplySelectedShapeRotation(capturedAngle))
                                                                             PopulateShapeStampFormatRibbon()
                                                                         End Sub)
         Next
@@ -213,7 +229,7 @@ Partial Public NotInheritable Class FrmMain
         For Each lineWidth As Double In {0.5, 1, 1.5, 2, 3, 4, 6, 8, 10, 12, 16, 20}
             Dim capturedWidth As Double = lineWidth
             popup.Items.Add(capturedWidth.ToString("0.#") & " pt", Nothing, Sub()
-                                                                                Me.RunView(Sub(view) view.SetSelectedLineWidth(capturedWidth))
+                                                                                Me.RunView(Sub(view) view.ApplySelectedFormatWidth(capturedWidth))
                                                                                 PopulateShapeStampFormatRibbon()
                                                                             End Sub)
         Next
@@ -228,7 +244,7 @@ Partial Public NotInheritable Class FrmMain
             ' A radius of 0 or less is captioned as no rounding instead of "0 px".
             Dim caption As String = If(capturedRadius <= 0, "Không bo góc", capturedRadius.ToString("0") & " px")
             popup.Items.Add(caption, Nothing, Sub()
-                                                  Me.RunView(Sub(view) view.SetSelectedCornerRadius(capturedRadius))
+                                                  Me.RunView(Sub(view) view.ApplySelectedCornerRadius(capturedRadius))
                                                   PopulateShapeStampFormatRibbon()
                                               End Sub)
         Next
@@ -239,10 +255,10 @@ Partial Public NotInheritable Class FrmMain
     Private Sub ShowSelectedLineStyleMenu()
         Dim popup As New ContextMenuStrip()
         ' These items do not refresh the ribbon themselves. The Closed handler below does it once.
-        popup.Items.Add("────  Liền", Nothing, Sub() Me.RunView(Sub(view) view.SetSelectedLineStyleSolid()))
-        popup.Items.Add("- - -  Đứt", Nothing, Sub() Me.RunView(Sub(view) view.SetSelectedLineStyleDashed()))
-        popup.Items.Add("·····  Chấm", Nothing, Sub() Me.RunView(Sub(view) view.SetSelectedLineStyleDotted()))
-        popup.Items.Add("-·-·-  Gạch chấm", Nothing, Sub() Me.RunView(Sub(view) view.SetSelectedLineStyleDashDot()))
+        popup.Items.Add("────  Liền", Nothing, Sub() Me.RunView(Sub(view) view.ApplySelectedFormatStyle("Solid")))
+        popup.Items.Add("- - -  Đứt", Nothing, Sub() Me.RunView(Sub(view) view.ApplySelectedFormatStyle("Dash")))
+        popup.Items.Add("·····  Chấm", Nothing, Sub() Me.RunView(Sub(view) view.ApplySelectedFormatStyle("Dot")))
+        popup.Items.Add("-·-·-  Gạch chấm", Nothing, Sub() Me.RunView(Sub(view) view.ApplySelectedFormatStyle("DashDot")))
         ' Closed fires whether or not a style was picked, so the ribbon is rebuilt and focus is
         ' returned to the view even when the menu is dismissed.
         AddHandler popup.Closed, Sub()

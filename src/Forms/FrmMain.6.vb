@@ -160,7 +160,7 @@ Partial Public NotInheritable Class FrmMain
                 Sub()
                     ' The stored list, the main-window panel and this dialog's rows are all
                     ' emptied, in that order.
-                    RecentFileService.ClearRecentFiles()
+                    RecentFileService.Clear()
                     RefreshRecentFilesUI()
                     fileListView.Items.Clear()
                 End Sub

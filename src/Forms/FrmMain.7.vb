@@ -324,7 +324,7 @@ Partial Public NotInheritable Class FrmMain
             ' Tabs are matched by the document handle stored in Tag. If the workspace returns a
             ' handle equal to one already shown, that tab is selected instead of a second tab
             ' being added. This depends on Tag being set when the tab is created below.
-            Dim existingTab = _tabs.TabPages.Cast(Of TabPage)().FirstOrDefault(Function(tab) Equals(TryCast(tab.Tag, PdfDocumentHandle), document))
+            Dim existingTab = _tabs.TabPages.Cast(Of TabPage)().FirstOrDefault(Function(tab) Equals(TryCast(tab.Tag, Models.PdfDocumentSession), document))
 
             ' Add to recently opened files
             RecentFileService.AddFile(filePath)
