@@ -9,6 +9,8 @@ Friend Module Program
     Public Sub Main()
         Application.EnableVisualStyles()
         Application.SetCompatibleTextRenderingDefault(False)
+        ' PDFsharp finds no fonts outside Windows on its own; fontconfig supplies them there.
+        FontconfigFonts.FontconfigFontResolver.Register()
 
         ' The old updater is stopped and removed before anything else runs. Both steps swallow
         ' every error, so startup always goes on.

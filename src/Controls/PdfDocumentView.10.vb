@@ -475,6 +475,7 @@ Namespace Controls
             CaptureUndoPoint("Xóa trang", True)
             ' The smallest deleted index is the one the view returns to after deletion.
             Dim currentIndex As Integer = targets.Min()
+            Dim pageCountBefore As Integer = PageCount
             Try
                 ReleasePdfDocumentForWrite()
                 ' Pages are deleted from the highest index down, so each deletion leaves the lower
@@ -510,10 +511,10 @@ Namespace Controls
                 Next
 
                 DocumentSession.IsDirty = True
-                ' PageCount is taken as the count before deletion. With 10 pages and 3 deleted,
+                ' The page count is the one before deletion. With 10 pages and 3 deleted,
                 ' the new current index is at most 6. The first deleted index is kept when it
                 ' still exists, so the page that followed it is shown.
-                DocumentSession.CurrentPageIndex = Math.Max(0, Math.Min(currentIndex, PageCount - targets.Count - 1))
+                DocumentSession.CurrentPageIndex = Math.Max(0, Math.Min(currentIndex, pageCountBefore - targets.Count - 1))
             Catch ex As Exception
                 ShowCenteredInfo("Không thể xóa trang", ex.Message)
             Finally

@@ -453,7 +453,9 @@ Namespace Controls
             If String.IsNullOrWhiteSpace(title) Then Return
             ' Bookmarks and web links go on the current page only. Bates numbers and rotation
             ' normalisation use GetTargetPageIndices instead.
-            ApplyPageLayoutWrite("Không thể thêm Bookmark", Sub() PdfPageLayoutService.AddBookmark(DocumentSession.WorkingPath, CurrentPageIndex, title))
+            ' The page is read before the write releases the document, after which it reads as 0.
+            Dim pageIndex As Integer = CurrentPageIndex
+            ApplyPageLayoutWrite("Không thể thêm Bookmark", Sub() PdfPageLayoutService.AddBookmark(DocumentSession.WorkingPath, pageIndex, title))
         End Sub
 
         Public Sub WebLinkDialog()
@@ -476,9 +478,10 @@ Namespace Controls
                 dlg.CancelButton = cancelButton
                 BilingualUi.Apply(dlg)
                 If dlg.ShowDialog(Me) <> DialogResult.OK Then Return
+                Dim pageIndex As Integer = CurrentPageIndex
                 ApplyPageLayoutWrite("Không thể thêm Link",
                     Sub()
-                        PdfPageLayoutService.AddWebLink(DocumentSession.WorkingPath, CurrentPageIndex, url.Text.Trim(), linkText.Text.Trim())
+                        PdfPageLayoutService.AddWebLink(DocumentSession.WorkingPath, pageIndex, url.Text.Trim(), linkText.Text.Trim())
                     End Sub)
             End Using
         End Sub

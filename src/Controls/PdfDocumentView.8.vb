@@ -291,13 +291,15 @@ Namespace Controls
                             Dim rawLines = normalized.Split(ChrW(10))
                             For Each rawLine In rawLines
                                 Dim lineText = rawLine.Trim()
-                                ' Each line is searched for from the end of the previous line,
-                                ' which keeps repeated lines mapped to their own offsets. The +1
-                                ' skips the LF. Example: for "ab\n  cd", the second line is found
-                                ' at 3 and its two leading spaces give trimmedIndex 5.
-                                Dim sourceIndex = normalized.IndexOf(rawLine, sourceCursor, StringComparison.Ordinal)
+                                ' Each line is searched for in the text as PDFium gave it, so the
+                                ' offsets are PDFium's character indices, from the end of the
+                                ' previous line, which keeps repeated lines mapped to their own
+                                ' offsets. The +1 skips the line break. Example: for "ab\r\n  cd",
+                                ' the second line is found at 4 and its two leading spaces give
+                                ' trimmedIndex 6.
+                                Dim sourceIndex = textObj.IndexOf(rawLine, sourceCursor, StringComparison.Ordinal)
                                 If sourceIndex < 0 Then sourceIndex = sourceCursor
-                                sourceCursor = Math.Min(normalized.Length, sourceIndex + rawLine.Length + 1)
+                                sourceCursor = Math.Min(textObj.Length, sourceIndex + rawLine.Length + 1)
 
                                 If String.IsNullOrWhiteSpace(lineText) Then Continue For
 
