@@ -409,10 +409,9 @@ Partial Public NotInheritable Class FrmMain
             SetRibbonExpanded(True)
         ElseIf ReferenceEquals(_activeNavButton, _formatNavButton) Then
             _formatNavButton.Visible = False
-            ' Home is found by its visible Text, compared without regard to case, so this lookup
-            ' depends on that label. Unlike HideEditTextContextTab, there is no first-button
-            ' fallback here.
-            Dim homeButton = _navButtons.FirstOrDefault(Function(button) String.Equals(button.Text, "TRANG CHỦ", StringComparison.OrdinalIgnoreCase))
+            ' Home is found by its untranslated caption in Tag, compared without regard to case.
+            ' Unlike HideEditTextContextTab, there is no first-button fallback here.
+            Dim homeButton = _navButtons.FirstOrDefault(Function(button) String.Equals(CStr(button.Tag), "TRANG CHỦ", StringComparison.OrdinalIgnoreCase))
             If homeButton IsNot Nothing Then
                 _activeNavButton = homeButton
                 For Each button In _navButtons
@@ -527,7 +526,7 @@ Partial Public NotInheritable Class FrmMain
         If wasActive Then
             ' If Edit Text tab was active, switch to Home tab
             Dim homeButton = _navButtons.FirstOrDefault(
-                Function(button) String.Equals(button.Text, "TRANG CHỦ", StringComparison.OrdinalIgnoreCase))
+                Function(button) String.Equals(CStr(button.Tag), "TRANG CHỦ", StringComparison.OrdinalIgnoreCase))
             If homeButton Is Nothing Then homeButton = _navButtons.FirstOrDefault()
             If homeButton IsNot Nothing Then
                 _activeNavButton = homeButton
