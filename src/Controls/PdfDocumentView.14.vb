@@ -384,12 +384,12 @@ Namespace Controls
                                                        ' service writes to the working file. Finally
                                                        ' reloads it whether the removal succeeded or threw.
                                                        ReleasePdfDocumentForWrite()
-                                                       Dim removalResult = PdfWatermarkRemovalService.RemoveCandidates(DocumentSession.WorkingPath, selected, standardCheck.Checked)
+                                                       Dim removalResult = PdfWatermarkRemovalService.Remove(DocumentSession.WorkingPath, selected.Select(Function(candidate) candidate.ResourceName), standardCheck.Checked)
                                                        DocumentSession.IsDirty = True
                                                        RefreshEditableTextOverlays()
                                                        dlg.DialogResult = DialogResult.OK
                                                        dlg.Close()
-                                                       ShowCenteredInfo("Watermark", BilingualUi.L("Đã xóa ", "已删除 ") & removalResult.RemovedObjects.ToString() & BilingualUi.L(" object khỏi ", " 个对象，影响 ") & removalResult.AffectedPages.ToString() & BilingualUi.L(" trang.", " 页。"))
+                                                       ShowCenteredInfo("Watermark", BilingualUi.L("Đã xóa ", "已删除 ") & (removalResult.RemovedAnnotations + removalResult.RemovedDrawOperations).ToString() & BilingualUi.L(" object khỏi ", " 个对象，影响 ") & removalResult.ChangedPages.ToString() & BilingualUi.L(" trang.", " 页。"))
                                                    Catch ex As Exception
                                                        ShowCenteredInfo("Không thể xóa Watermark", ex.Message)
                                                    Finally
@@ -440,7 +440,7 @@ Namespace Controls
                 If dlg.ShowDialog(Me) <> DialogResult.OK Then Return
                 ApplyPageLayoutWrite("Không thể thêm Bates Number",
                     Sub()
-                        PdfPageLayoutService.AddBatesNumber(DocumentSession.WorkingPath, GetTargetPageIndices(), prefix.Text, CInt(start.Value), CInt(digits.Value), CDbl(fontSize.Value))
+                        PdfPageLayoutService.AddBatesNumbers(DocumentSession.WorkingPath, GetTargetPageIndices(), prefix.Text, CInt(start.Value), CInt(digits.Value), CDbl(fontSize.Value))
                     End Sub)
             End Using
         End Sub
@@ -453,7 +453,9 @@ Namespace Controls
             If String.IsNullOrWhiteSpace(title) Then Return
             ' Bookmarks and web links go on the current page only. Bates numbers and rotation
             ' normalisation use GetTargetPageIndices instead.
-            ApplyPageLayoutWrite("Không thể thêm Bookmark", Sub() PdfPageLayoutService.AddBookmark(DocumentSession.WorkingPath, CurrentPageIndex, title))
+            ' The page is read before the write releases the document, after which it reads as 0.
+            Dim pageIndex As Integer = CurrentPageIndex
+            ApplyPageLayoutWrite("Không thể thêm Bookmark", Sub() PdfPageLayoutService.AddBookmark(DocumentSession.WorkingPath, pageIndex, title))
         End Sub
 
         Public Sub WebLinkDialog()
@@ -476,9 +478,10 @@ Namespace Controls
                 dlg.CancelButton = cancelButton
                 BilingualUi.Apply(dlg)
                 If dlg.ShowDialog(Me) <> DialogResult.OK Then Return
+                Dim pageIndex As Integer = CurrentPageIndex
                 ApplyPageLayoutWrite("Không thể thêm Link",
                     Sub()
-                        PdfPageLayoutService.AddWebLink(DocumentSession.WorkingPath, CurrentPageIndex, url.Text.Trim(), linkText.Text.Trim())
+                        PdfPageLayoutService.AddWebLink(DocumentSession.WorkingPath, pageIndex, url.Text.Trim(), linkText.Text.Trim())
                     End Sub)
             End Using
         End Sub
