@@ -44,7 +44,8 @@ Namespace FontconfigFonts
         End Function
 
         ''' <summary>
-        ''' The first .ttf/.otf file fontconfig sorts for the pattern (PDFsharp cannot read .ttc).
+        ''' The first .ttf file fontconfig sorts for the pattern, else the first .otf (PDFsharp
+        ''' cannot read .ttc and embeds CFF-based .otf badly).
         ''' </summary>
         Private Shared Function MatchFile(pattern As String) As String
             Try
@@ -56,10 +57,10 @@ Namespace FontconfigFonts
                 Using process = System.Diagnostics.Process.Start(info)
                     Dim output = process.StandardOutput.ReadToEnd()
                     process.WaitForExit()
-                    For Each line In output.Split(ControlChars.Lf)
-                        Dim candidate = line.Trim()
-                        Dim ext = Path.GetExtension(candidate).ToLowerInvariant()
-                        If (ext = ".ttf" OrElse ext = ".otf") AndAlso System.IO.File.Exists(candidate) Then Return candidate
+                    Dim files = output.Split(ControlChars.Lf).Select(Function(line) line.Trim()).Where(Function(file) System.IO.File.Exists(file)).ToList()
+                    For Each ext In {".ttf", ".otf"}
+                        Dim match = files.FirstOrDefault(Function(file) Path.GetExtension(file).Equals(ext, StringComparison.OrdinalIgnoreCase))
+                        If match IsNot Nothing Then Return match
                     Next
                 End Using
             Catch
