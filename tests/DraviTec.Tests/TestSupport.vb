@@ -52,4 +52,29 @@ Public Module TestSupport
         End Using
         Return path
     End Function
+
+    ''' <summary>
+    ''' The text of each page as poppler's pdftotext reads it, trimmed.
+    ''' </summary>
+    Public Function PageTexts(path As String) As String()
+        Dim info As New Diagnostics.ProcessStartInfo("pdftotext", "-q -enc UTF-8 """ & path & """ -") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True, .StandardOutputEncoding = Text.Encoding.UTF8}
+        Using process = Diagnostics.Process.Start(info)
+            Dim output = process.StandardOutput.ReadToEnd()
+            process.WaitForExit()
+            Dim pages = output.Split(ControlChars.FormFeed)
+            Return pages.Take(pages.Length - 1).Select(Function(page) page.Trim()).ToArray()
+        End Using
+    End Function
+
+    ''' <summary>
+    ''' A PDF in the scratch folder with one page per text.
+    ''' </summary>
+    Public Function NewPdf(ParamArray pageTexts As String()) As String
+        Return MakePdf(Path.Combine(NewTempFolder(), "doc.pdf"), pageTexts)
+    End Function
+
+    Public Function OpenRead(path As String) As PdfDocument
+        Return PdfSharp.Pdf.IO.PdfReader.Open(path, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Import)
+    End Function
 End Module
