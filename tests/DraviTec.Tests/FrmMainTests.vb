@@ -1,0 +1,93 @@
+Imports System.Reflection
+Imports DraviTec.Controls
+Imports DraviTec.Forms
+Imports DraviTec.Models
+Imports DraviTec.Services
+
+''' <summary>
+''' The main window as Program.Main starts it: PDFs from the command line, tabs, language,
+''' recent files and the typed-number rule of the ribbon boxes.
+''' </summary>
+Public Class FrmMainTests
+    Implements IDisposable
+
+    Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic
+    Private ReadOnly _alpha As String
+    Private ReadOnly _beta As String
+    Private ReadOnly _form As FrmMain
+
+    Public Sub New()
+        TestSupport.Init()
+        Dim folder = TestSupport.NewTempFolder()
+        _alpha = TestSupport.MakePdf(Path.Combine(folder, "alpha.pdf"), "alpha one", "alpha two")
+        _beta = TestSupport.MakePdf(Path.Combine(folder, "beta.pdf"), "beta one")
+        _form = New FrmMain(New String() {_alpha, _beta})
+        _form.Show()
+        Application.DoEvents()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        BilingualUi.SetLanguage(UiLanguage.Vietnamese)
+        _form.Dispose()
+    End Sub
+
+    Private Function Field(Of T)(name As String) As T
+        Return CType(GetType(FrmMain).GetField(name, Flags).GetValue(_form), T)
+    End Function
+
+    Private Function Invoke(name As String, ParamArray args As Object()) As Object
+        Return GetType(FrmMain).GetMethod(name, Flags).Invoke(_form, args)
+    End Function
+
+    Private ReadOnly Property Tabs As TabControl
+        Get
+            Return Field(Of TabControl)("_tabs")
+        End Get
+    End Property
+
+    <Fact>
+    Public Sub CommandLinePdfsOpenInTabsAndReopeningSelectsTheOpenTab()
+        Assert.Equal(2, Tabs.TabPages.Count)
+        Assert.Equal({_alpha, _beta}, Tabs.TabPages.Cast(Of TabPage)().Select(Function(tab) CType(tab.Tag, PdfDocumentSession).OriginalPath).ToArray())
+        Assert.Equal(1, Tabs.SelectedIndex)
+
+        Invoke("OpenDocument", _alpha)
+        Assert.Equal(2, Tabs.TabPages.Count)
+        Assert.Equal(0, Tabs.SelectedIndex)
+        Assert.Equal({_alpha, _beta}, RecentFileService.LoadRecentFiles().Take(2).OrderBy(Function(p) p).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub ClosingAnUnchangedTabReleasesItsWorkingCopy()
+        Dim session = CType(Tabs.SelectedTab.Tag, PdfDocumentSession)
+        Invoke("CloseSelectedTab")
+        Assert.Equal(1, Tabs.TabPages.Count)
+        Assert.False(Directory.Exists(session.WorkingDirectory))
+    End Sub
+
+    <Fact>
+    Public Sub LanguageChoiceIsKeptAndHomeIsFoundInChinese()
+        Field(Of ComboBox)("_languageCombo").SelectedIndex = 1
+        Assert.Equal(UiLanguage.ChineseSimplified, BilingualUi.CurrentLanguage)
+        Dim settings = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "DraviTec", "ui_language.txt")
+        Assert.Equal("zh-CN", File.ReadAllText(settings).Trim())
+
+        ' With the format tab active and nothing selected any more, the window goes back to Home,
+        ' found by its untranslated caption although its text is Chinese now.
+        Dim formatButton = Field(Of Button)("_formatNavButton")
+        GetType(FrmMain).GetField("_activeNavButton", Flags).SetValue(_form, formatButton)
+        Invoke("DocumentView_ImageSelectionChanged", Tabs.SelectedTab.Controls.OfType(Of PdfDocumentView)().Single(), False)
+        Dim active = Field(Of Button)("_activeNavButton")
+        Assert.Equal("TRANG CHỦ", CStr(active.Tag))
+        Assert.NotEqual("TRANG CHỦ", active.Text)
+    End Sub
+
+    <Fact>
+    Public Sub TypedNumbersAreClampedAndBadTextFallsBack()
+        Dim readDouble = Function(text As String) CDbl(Invoke("ReadDouble", text, 1.0, 1000.0, 12.0))
+        Assert.Equal(10.5, readDouble("10.5"))
+        Assert.Equal(1000.0, readDouble("5000"))
+        Assert.Equal(1.0, readDouble("-3"))
+        Assert.Equal(12.0, readDouble("abc"))
+    End Sub
+End Class
