@@ -52,4 +52,78 @@ Public Module TestSupport
         End Using
         Return path
     End Function
+
+    ''' <summary>The control's children and everything inside them, depth first.</summary>
+    Public Function Descendants(root As Control) As IEnumerable(Of Control)
+        Return root.Controls.Cast(Of Control)().SelectMany(Function(child) {child}.Concat(Descendants(child))).ToList()
+    End Function
+
+    ''' <summary>Clicks the button inside root that shows the given text.</summary>
+    Public Sub ClickButton(root As Control, text As String)
+        Descendants(root).OfType(Of Button)().First(Function(button) button.Text = text).PerformClick()
+    End Sub
 End Module
+
+''' <summary>
+''' Answers modal forms (dialogs, Mono's MessageBox and InputBox) from the test thread. A WinForms
+''' timer, which keeps ticking inside a modal loop, hands the newest modal form not yet answered to
+''' the next queued answer, so a dialog opened from inside an answer gets the next one in the
+''' queue. A modal form with no answer left is closed with Cancel after about five seconds and
+''' listed in Unanswered, so an unexpected message fails the test instead of hanging it. Create
+''' it on the thread that shows the dialogs.
+''' </summary>
+Public NotInheritable Class ModalAnswers
+    Implements IDisposable
+
+    Private ReadOnly _pending As New Queue(Of Action(Of Form))()
+    Private ReadOnly _answered As New HashSet(Of Form)()
+    Private ReadOnly _timer As New Timer With {.Interval = 50}
+    Private _idleTicks As Integer
+
+    Public ReadOnly Property Unanswered As New List(Of String)()
+
+    Public Sub New()
+        AddHandler _timer.Tick, AddressOf Tick
+        _timer.Start()
+    End Sub
+
+    Public Sub Expect(ParamArray answers As Action(Of Form)())
+        For Each answer In answers
+            _pending.Enqueue(answer)
+        Next
+    End Sub
+
+    ''' <summary>An answer that closes the form with the given result.</summary>
+    Public Shared Function Reply(result As DialogResult) As Action(Of Form)
+        Return Sub(form) form.DialogResult = result
+    End Function
+
+    Private Sub Tick(sender As Object, e As EventArgs)
+        Dim modal = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(form) form.Modal AndAlso form.Visible AndAlso Not _answered.Contains(form))
+        If modal Is Nothing Then
+            _idleTicks = 0
+            Return
+        End If
+        If _pending.Count = 0 Then
+            _idleTicks += 1
+            If _idleTicks < 100 Then Return
+            Unanswered.Add(modal.Text & ": " & String.Join(" ", TestSupport.Descendants(modal).OfType(Of Label)().Select(Function(label) label.Text)))
+            _answered.Add(modal)
+            modal.DialogResult = DialogResult.Cancel
+            Return
+        End If
+        _idleTicks = 0
+        _answered.Add(modal)
+        Try
+            _pending.Dequeue()(modal)
+        Catch ex As Exception
+            Unanswered.Add(modal.Text & ": " & ex.ToString())
+            modal.DialogResult = DialogResult.Cancel
+        End Try
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _timer.Stop()
+        _timer.Dispose()
+    End Sub
+End Class
