@@ -61,10 +61,44 @@ Public Class PdfDocumentViewTests
     End Property
 
     ''' <summary>Raises MouseDown, MouseMove or MouseUp on the page picture at fractions of its size.</summary>
-    Private Sub Mouse(eventName As String, xRatio As Double, yRatio As Double, Optional clicks As Integer = 1)
-        Dim args As New MouseEventArgs(MouseButtons.Left, clicks, CInt(Picture.Width * xRatio), CInt(Picture.Height * yRatio), 0)
+    Private Sub Mouse(eventName As String, xRatio As Double, yRatio As Double)
+        MouseAt(eventName, CInt(Picture.Width * xRatio), CInt(Picture.Height * yRatio))
+    End Sub
+
+    Private Sub MouseAt(eventName As String, x As Integer, y As Integer)
+        Dim args As New MouseEventArgs(MouseButtons.Left, 1, x, y, 0)
         GetType(Control).GetMethod("On" & eventName, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Picture, {args})
     End Sub
+
+    ''' <summary>
+    ''' Answers Mono's file or folder dialog: the common dialog behind the form (DialogForm.owner)
+    ''' gets the path, then the form's accept button is clicked.
+    ''' </summary>
+    Private Shared Function ChoosePath(chosen As String) As Action(Of Form)
+        Return Sub(form)
+                   Dim dialog = form.GetType().GetField("owner", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form)
+                   If TypeOf dialog Is FolderBrowserDialog Then
+                       DirectCast(dialog, FolderBrowserDialog).SelectedPath = chosen
+                   Else
+                       DirectCast(GetType(FileDialog).GetField("fileNameComboBox", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(dialog), ComboBox).Text = chosen
+                   End If
+                   form.AcceptButton.PerformClick()
+               End Sub
+    End Function
+
+    ''' <summary>An answer that sets the dialog's first text box, then clicks a button.</summary>
+    Private Shared Function FillAndClick(text As String, button As String) As Action(Of Form)
+        Return Sub(form)
+                   TestSupport.Descendants(form).OfType(Of TextBox)().First().Text = text
+                   TestSupport.ClickButton(form, button)
+               End Sub
+    End Function
+
+    Private Shared Function WidthsAndHeights(pdfPath As String) As SizeF()
+        Using document = PdfiumDocumentLoader.Load(pdfPath)
+            Return document.PageSizes.ToArray()
+        End Using
+    End Function
 
     Private Shared Function PageTexts(pdfPath As String) As String()
         Using document = PdfiumDocumentLoader.Load(pdfPath)
@@ -74,6 +108,31 @@ Public Class PdfDocumentViewTests
 
     Private Shared Function OpenPdf(pdfPath As String) As PdfSharp.Pdf.PdfDocument
         Return PdfReader.Open(pdfPath, PdfDocumentOpenMode.Import)
+    End Function
+
+    ''' <summary>Renders a page of a PDF file at 72 dpi, one pixel per point.</summary>
+    Private Shared Function Render(pdfPath As String, pageIndex As Integer) As Bitmap
+        Using document = PdfiumDocumentLoader.Load(pdfPath)
+            Dim size = document.PageSizes(pageIndex)
+            Using image = document.Render(pageIndex, CInt(size.Width), CInt(size.Height), 72, 72, PdfiumViewer.PdfRenderFlags.Annotations)
+                Return New Bitmap(image)
+            End Using
+        End Using
+    End Function
+
+    ''' <summary>Counts dark pixels in an area given as fractions of the image.</summary>
+    Private Shared Function Ink(image As Bitmap, left As Double, top As Double, width As Double, height As Double) As Integer
+        Dim count = 0
+        For x = CInt(image.Width * left) To CInt(image.Width * (left + width))
+            For y = CInt(image.Height * top) To CInt(image.Height * (top + height))
+                If image.GetPixel(x, y).GetBrightness() < 0.5F Then count += 1
+            Next
+        Next
+        Return count
+    End Function
+
+    Private Function TextObjects(role As String) As List(Of PdfTextObject)
+        Return Field(Of List(Of PdfTextObject))("_editableTextObjects").Where(Function(item) item.Role = role).ToList()
     End Function
 
 #End Region
@@ -99,6 +158,24 @@ Public Class PdfDocumentViewTests
         Assert.Equal(0, _view.CurrentPageIndex)
     End Sub
 
+    <Fact>
+    Public Sub ZoomStepsAndFitModesSizeThePage()
+        Open("one")
+        Dim viewport = Field(Of Panel)("_viewerViewport")
+        Dim fitted = Picture.Width
+        Assert.InRange(Picture.Height, viewport.ClientSize.Height - 41, viewport.ClientSize.Height - 39)
+
+        _view.ZoomInDocument()
+        Assert.InRange(Picture.Width, fitted * 1.15 - 2, fitted * 1.15 + 2)
+        _view.ZoomOutDocument()
+        Assert.InRange(Picture.Width, fitted - 2, fitted + 2)
+
+        _view.FitWidth()
+        Assert.InRange(Picture.Width, viewport.ClientSize.Width - 41, viewport.ClientSize.Width - 39)
+        _view.FitPage()
+        Assert.Equal(fitted, Picture.Width)
+    End Sub
+
 #End Region
 
 #Region "Objects"
@@ -115,6 +192,113 @@ Public Class PdfDocumentViewTests
 
         Assert.Contains("Added words", PageTexts(_path)(0))
         Assert.False(_view.DocumentSession.IsDirty)
+    End Sub
+
+    <Fact>
+    Public Sub InlineEditOfATextObjectIsSaved()
+        Open("one")
+        _view.BeginAddTextMode()
+        Mouse("MouseDown", 0.2, 0.3)
+        Field(Of TextBox)("_textEditor").Text = "Before edit"
+        TestSupport.ClickButton(Field(Of Panel)("_textOverlay"), "Áp dụng")
+
+        _view.BeginEditSelectedText()
+        Field(Of TextBox)("_inlineTextEditor").Text = "After edit"
+        Mouse("MouseDown", 0.8, 0.8)
+        _view.SaveDocumentWithEditableText()
+
+        Dim text = PageTexts(_path)(0)
+        Assert.Contains("After edit", text)
+        Assert.DoesNotContain("Before edit", text)
+    End Sub
+
+    <Fact>
+    Public Sub EditTextModeTurnsThePageTextIntoObjects()
+        Open("first line" & vbLf & "second line")
+        _view.BeginEditTextMode()
+
+        Dim lines = TextObjects("PdfOriginalText")
+        Assert.Equal({"first line", "second line"}, lines.Select(Function(item) item.Text).ToArray())
+        Assert.InRange(lines(0).XRatio, 70 / 595.0, 74 / 595.0)
+        Assert.InRange(lines(0).YRatio, 55 / 842.0, 72 / 842.0)
+        Assert.True(lines(1).YRatio > lines(0).YRatio)
+    End Sub
+
+    <Fact>
+    Public Sub EditTextModeReadsAPicturePageByOcr()
+        Dim png = Path.Combine(_folder, "scan.png")
+        Using bitmap As New Bitmap(1400, 300)
+            Using g = Graphics.FromImage(bitmap)
+                g.Clear(Color.White)
+                g.DrawString("SCANNED PAGE", New Font("DejaVu Sans", 60), Brushes.Black, 20, 80)
+            End Using
+            bitmap.Save(png, Imaging.ImageFormat.Png)
+        End Using
+        _path = Path.Combine(_folder, "scan.pdf")
+        Using document As New PdfSharp.Pdf.PdfDocument()
+            Dim page = document.AddPage()
+            Using gfx = PdfSharp.Drawing.XGraphics.FromPdfPage(page), image = PdfSharp.Drawing.XImage.FromFile(png)
+                gfx.DrawImage(image, 40, 60, 500, 107)
+            End Using
+            document.Save(_path)
+        End Using
+        ShowView()
+
+        _view.BeginEditTextMode()
+
+        Assert.Contains("SCANNED", String.Join(" ", TextObjects("OcrText").Select(Function(item) item.Text)))
+    End Sub
+
+    <Fact>
+    Public Sub InsertedImageIsInTheSavedOriginal()
+        Open("one")
+        Dim png = Path.Combine(_folder, "red.png")
+        Using bitmap As New Bitmap(200, 100)
+            Using g = Graphics.FromImage(bitmap)
+                g.Clear(Color.Red)
+            End Using
+            bitmap.Save(png, Imaging.ImageFormat.Png)
+        End Using
+
+        _view.InsertImageOnCurrentPage(png)
+        _view.SaveDocumentWithEditableText()
+
+        Using page = Render(_path, 0)
+            Dim pixel = page.GetPixel(CInt(page.Width * 0.25), CInt(page.Height * 0.15))
+            Assert.True(pixel.R > 200 AndAlso pixel.G < 80 AndAlso pixel.B < 80, pixel.ToString())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ShapeDrawnWithTheMouseIsInTheSavedOriginal()
+        Open("one")
+        _view.BeginShapeMode("Rectangle")
+        Mouse("MouseDown", 0.2, 0.5)
+        Mouse("MouseMove", 0.4, 0.6)
+        Mouse("MouseUp", 0.6, 0.7)
+        Assert.True(_view.HasSelectedShape)
+
+        _view.SaveDocumentWithEditableText()
+
+        Using page = Render(_path, 0)
+            Assert.True(Ink(page, 0.19, 0.55, 0.02, 0.1) > 0)
+            Assert.True(Ink(page, 0.59, 0.55, 0.02, 0.1) > 0)
+            Assert.Equal(0, Ink(page, 0.3, 0.55, 0.2, 0.1))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StampIsPlacedWhereThePageIsClicked()
+        Open("one")
+        _view.BeginStampMode("CHECKED")
+        Mouse("MouseDown", 0.5, 0.5)
+
+        Dim stamp = TextObjects("Stamp").Single()
+        Assert.Equal("CHECKED", stamp.Text)
+        Assert.InRange(stamp.XRatio + stamp.WidthRatio / 2, 0.48, 0.52)
+        Assert.InRange(stamp.YRatio + stamp.HeightRatio / 2, 0.48, 0.52)
+        _view.SaveDocumentWithEditableText()
+        Assert.Contains("CHECKED", PageTexts(_path)(0))
     End Sub
 
 #End Region
@@ -171,6 +355,15 @@ Public Class PdfDocumentViewTests
     End Sub
 
     <Fact>
+    Public Sub DraggingAPageReordersThem()
+        Open("one", "two", "three")
+        GetType(PdfDocumentView).GetMethod("ReorderPagesByDrag", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(_view, {New List(Of Integer) From {0}, 3})
+        Assert.Equal({"two", "three", "one"}, PageTexts(Working))
+        Assert.Equal(2, _view.CurrentPageIndex)
+        Assert.Equal({2}, _view.SelectedPageIndices.ToArray())
+    End Sub
+
+    <Fact>
     Public Sub UndoRestoresTheStateBeforeTheLastAction()
         Open("one", "two")
         _view.DuplicateCurrentPage()
@@ -182,6 +375,171 @@ Public Class PdfDocumentViewTests
             Assert.Equal({0, 0, 0}, document.Pages.Cast(Of PdfSharp.Pdf.PdfPage)().Select(Function(page) page.Rotate).ToArray())
         End Using
         Assert.Equal(1, _view.CurrentPageIndex)
+    End Sub
+
+#End Region
+
+#Region "Page layout"
+
+    <Fact>
+    Public Sub PageSizeDialogSetsAPreset()
+        Open("one", "two")
+        _modals.Expect(Sub(dialog)
+                           TestSupport.Descendants(dialog).OfType(Of ComboBox)().First().SelectedIndex = 2
+                           TestSupport.ClickButton(dialog, "OK")
+                       End Sub)
+        _view.ShowPageSizeDialog()
+        Dim sizes = WidthsAndHeights(Working)
+        Assert.InRange(sizes(0).Width, 419, 420)
+        Assert.InRange(sizes(0).Height, 595, 596)
+        Assert.Equal(595, sizes(1).Width)
+    End Sub
+
+    <Fact>
+    Public Sub CropDialogCutsTheMargins()
+        Open("one")
+        _modals.Expect(Sub(dialog)
+                           Dim margins = TestSupport.Descendants(dialog).OfType(Of NumericUpDown)().ToList()
+                           margins(0).Value = 10
+                           margins(1).Value = 20
+                           TestSupport.ClickButton(dialog, "Cắt trang")
+                       End Sub)
+        _view.ShowPageMarginsDialog()
+        Dim size = WidthsAndHeights(Working)(0)
+        Assert.InRange(size.Width, 566, 567)
+        Assert.InRange(size.Height, 785, 786)
+    End Sub
+
+    <Fact>
+    Public Sub ContentScaleShrinksThePageContent()
+        Open("one")
+        _view.StartPageContentScaleMode()
+        MouseAt("MouseDown", Picture.Width - 3, Picture.Height - 3)
+        MouseAt("MouseMove", Picture.Width \ 2, Picture.Height \ 2)
+        MouseAt("MouseUp", Picture.Width \ 2, Picture.Height \ 2)
+        TestSupport.ClickButton(Field(Of Panel)("_pageContentScaleToolbar"), "Áp dụng")
+
+        Using document = PdfiumDocumentLoader.Load(Working)
+            Dim bounds = document.GetPdfTextBounds(0, 0, 3)(0)
+            Assert.InRange(bounds.Left, 36, 42)
+            Assert.InRange(bounds.Bottom, 36, 42)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ExtractWritesTheShownPageToTheChosenFile()
+        Open("one", "two")
+        _view.GoToNextPage()
+        Dim output = Path.Combine(_folder, "extract.pdf")
+        _modals.Expect(ChoosePath(output))
+        _view.ExtractSelectedPagesDialog()
+        Assert.Equal({"two"}, PageTexts(output))
+    End Sub
+
+    <Fact>
+    Public Sub SplitWritesAFilePerPage()
+        Open("one", "two")
+        Dim output = Path.Combine(_folder, "split")
+        Directory.CreateDirectory(output)
+        _modals.Expect(ChoosePath(output), ModalAnswers.Reply(DialogResult.OK))
+        _view.SplitDocumentDialog()
+        Assert.Equal({"one"}, PageTexts(Path.Combine(output, "doc_Trang_001.pdf")))
+        Assert.Equal({"two"}, PageTexts(Path.Combine(output, "doc_Trang_002.pdf")))
+    End Sub
+
+    <Fact>
+    Public Sub ReplacePutsTheChosenPdfInPlaceOfTheShownPage()
+        Open("one", "two", "three")
+        Dim replacement = TestSupport.MakePdf(Path.Combine(_folder, "new.pdf"), "new A", "new B")
+        _view.GoToNextPage()
+        _modals.Expect(ChoosePath(replacement))
+        _view.ReplaceSelectedPagesDialog()
+        Assert.Equal({"one", "new A", "new B", "three"}, PageTexts(Working))
+        Assert.Equal(1, _view.CurrentPageIndex)
+    End Sub
+
+    <Fact>
+    Public Sub HeaderAndFooterGoOnEveryPage()
+        Open("one", "two")
+        _modals.Expect(Sub(dialog)
+                           Dim boxes = dialog.Controls.OfType(Of TextBox)().ToList()
+                           boxes(0).Text = "Report head"
+                           boxes(1).Text = "Foot note"
+                           TestSupport.ClickButton(dialog, "Áp dụng")
+                       End Sub)
+        _view.HeaderFooterDialog()
+        _view.SaveDocumentWithEditableText()
+        Dim texts = PageTexts(_path)
+        For Each page In {0, 1}
+            Assert.Contains("Report head", texts(page))
+            Assert.Contains("Foot note", texts(page))
+            Assert.Contains($"Page {page + 1} / 2", texts(page))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub WatermarkIsAddedUpdatedAndDeleted()
+        Open("one")
+        _modals.Expect(FillAndClick("DRAFT", "Thêm"))
+        _view.WatermarkDialog()
+        Assert.Equal({"DRAFT"}, TextObjects("Watermark").Select(Function(item) item.Text).ToArray())
+
+        _modals.Expect(FillAndClick("FINAL", "Cập nhật"))
+        _view.WatermarkDialog()
+        Assert.Equal({"FINAL"}, TextObjects("Watermark").Select(Function(item) item.Text).ToArray())
+
+        _modals.Expect(Sub(dialog) TestSupport.ClickButton(dialog, "Xóa"))
+        _view.WatermarkDialog()
+        Assert.Empty(TextObjects("Watermark"))
+    End Sub
+
+    <Fact>
+    Public Sub WatermarkScanRemovesARepeatedPicture()
+        Dim png = Path.Combine(_folder, "logo.png")
+        Using bitmap As New Bitmap(100, 100)
+            Using g = Graphics.FromImage(bitmap)
+                g.Clear(Color.Red)
+            End Using
+            bitmap.Save(png, Imaging.ImageFormat.Png)
+        End Using
+        _path = Path.Combine(_folder, "marked.pdf")
+        Using document As New PdfSharp.Pdf.PdfDocument(), image = PdfSharp.Drawing.XImage.FromFile(png)
+            For index = 1 To 2
+                Using gfx = PdfSharp.Drawing.XGraphics.FromPdfPage(document.AddPage())
+                    gfx.DrawImage(image, 200, 300, 100, 100)
+                End Using
+            Next
+            document.Save(_path)
+        End Using
+        ShowView()
+
+        _modals.Expect(Sub(dialog)
+                           TestSupport.ClickButton(dialog, "Quét / xóa Watermark có sẵn trong PDF...")
+                           dialog.DialogResult = DialogResult.Cancel
+                       End Sub,
+                       Sub(dialog)
+                           TestSupport.Descendants(dialog).OfType(Of CheckedListBox)().Single().SetItemChecked(0, True)
+                           TestSupport.ClickButton(dialog, "Xóa đã chọn")
+                       End Sub,
+                       ModalAnswers.Reply(DialogResult.Yes),
+                       ModalAnswers.Reply(DialogResult.OK))
+        _view.WatermarkDialog()
+
+        Assert.Empty(PdfWatermarkRemovalService.Scan(Working).Candidates)
+        Using page = Render(Working, 1)
+            Assert.Equal(Color.White.ToArgb(), page.GetPixel(250, 350).ToArgb())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BatesNumberGoesOnTheShownPage()
+        Open("one", "two")
+        _view.GoToNextPage()
+        _modals.Expect(FillAndClick("CASE-", "Áp dụng"))
+        _view.BatesNumberDialog()
+        Dim texts = PageTexts(Working)
+        Assert.DoesNotContain("CASE-", texts(0))
+        Assert.Contains("CASE-000001", texts(1))
     End Sub
 
 #End Region

@@ -114,8 +114,15 @@ Public NotInheritable Class ModalAnswers
         End If
         _idleTicks = 0
         _answered.Add(modal)
+        ' Mono does not raise Tick again while a handler runs, so an answer that opens a nested
+        ' dialog runs after this handler returns.
+        Dim answer = _pending.Dequeue()
+        modal.BeginInvoke(New Action(Sub() RunAnswer(modal, answer)))
+    End Sub
+
+    Private Sub RunAnswer(modal As Form, answer As Action(Of Form))
         Try
-            _pending.Dequeue()(modal)
+            answer(modal)
         Catch ex As Exception
             Unanswered.Add(modal.Text & ": " & ex.ToString())
             modal.DialogResult = DialogResult.Cancel
