@@ -106,6 +106,15 @@ Public Class PdfDocumentViewTests
         End Using
     End Function
 
+    ''' <summary>Where a piece of a page's text lies, in points from the top left.</summary>
+    Private Shared Function WordBounds(pdfPath As String, pageIndex As Integer, word As String) As PdfiumViewer.PdfTextBounds
+        Using document = PdfiumDocumentLoader.Load(pdfPath)
+            Dim start = document.GetPdfText(pageIndex).IndexOf(word)
+            Assert.True(start >= 0, word & " is not on the page")
+            Return document.GetPdfTextBounds(pageIndex, start, word.Length)(0)
+        End Using
+    End Function
+
     Private Shared Function OpenPdf(pdfPath As String) As PdfSharp.Pdf.PdfDocument
         Return PdfReader.Open(pdfPath, PdfDocumentOpenMode.Import)
     End Function
@@ -141,14 +150,14 @@ Public Class PdfDocumentViewTests
 
     <Fact>
     Public Sub PagesRenderAndNavigateByCommandAndThumbnail()
-        Open("one", "two", "three")
-        Assert.NotNull(Picture.Image)
+        Open("one", "two", vbLf & vbLf & vbLf & "three")
         Assert.Equal(3, Field(Of List(Of Image))("_thumbnailImages").Count)
 
         _view.GoToNextPage()
         _view.GoToNextPage()
         _view.GoToNextPage()
         Assert.Equal(2, _view.CurrentPageIndex)
+        Assert.True(Ink(CType(Picture.Image, Bitmap), 0.1, 0.15, 0.1, 0.04) > 0)
         _view.GoToPreviousPage()
         Assert.Equal(1, _view.CurrentPageIndex)
 
@@ -156,6 +165,7 @@ Public Class PdfDocumentViewTests
         thumbnails.ClearSelected()
         thumbnails.SetSelected(0, True)
         Assert.Equal(0, _view.CurrentPageIndex)
+        Assert.Equal(0, Ink(CType(Picture.Image, Bitmap), 0.1, 0.15, 0.1, 0.04))
     End Sub
 
     <Fact>
@@ -190,7 +200,9 @@ Public Class PdfDocumentViewTests
 
         _view.SaveDocumentWithEditableText()
 
-        Assert.Contains("Added words", PageTexts(_path)(0))
+        Dim added = WordBounds(_path, 0, "Added words")
+        Assert.InRange(added.Left, 0.2 * 595 - 5, 0.2 * 595 + 10)
+        Assert.InRange(added.Top, 0.3 * 842, 0.3 * 842 + 20)
         Assert.False(_view.DocumentSession.IsDirty)
     End Sub
 
@@ -419,11 +431,9 @@ Public Class PdfDocumentViewTests
         MouseAt("MouseUp", Picture.Width \ 2, Picture.Height \ 2)
         TestSupport.ClickButton(Field(Of Panel)("_pageContentScaleToolbar"), "Áp dụng")
 
-        Using document = PdfiumDocumentLoader.Load(Working)
-            Dim bounds = document.GetPdfTextBounds(0, 0, 3)(0)
-            Assert.InRange(bounds.Left, 36, 42)
-            Assert.InRange(bounds.Bottom, 36, 42)
-        End Using
+        Dim bounds = WordBounds(Working, 0, "one")
+        Assert.InRange(bounds.Left, 36, 42)
+        Assert.InRange(bounds.Bottom, 36, 42)
     End Sub
 
     <Fact>
@@ -483,6 +493,8 @@ Public Class PdfDocumentViewTests
         _modals.Expect(FillAndClick("DRAFT", "Thêm"))
         _view.WatermarkDialog()
         Assert.Equal({"DRAFT"}, TextObjects("Watermark").Select(Function(item) item.Text).ToArray())
+        _view.SaveDocumentWithEditableText()
+        Assert.Contains("DRAFT", PageTexts(_path)(0))
 
         _modals.Expect(FillAndClick("FINAL", "Cập nhật"))
         _view.WatermarkDialog()
