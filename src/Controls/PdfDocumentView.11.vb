@@ -709,6 +709,10 @@ Partial Public NotInheritable Class PdfDocumentView
         ' Each thumbnail row is as tall as the sidebar is wide. A ListBox ItemHeight above 255
         ' throws, so this cannot grow much.
         _pages.ItemHeight = 235
+        ' Mono's ListBox scrolls one row past the focused item when its handle is made while it is
+        ' shorter than a row, as when FrmMain puts the view in a new tab; a one-page list then
+        ' throws while painting. At least one row tall, it keeps the current page in view.
+        _pages.MinimumSize = New Size(0, _pages.ItemHeight)
         ' Multi-selection is needed by SelectAllPagesForLayout, which selects every page at once.
         _pages.SelectionMode = SelectionMode.MultiExtended
         _pages.AllowDrop = True

@@ -6,8 +6,9 @@ Imports PdfSharp.Pdf.IO
 
 ''' <summary>
 ''' One test per job of the document view, driven through the view as FrmMain joins it: a
-''' workspace opens the session and the view fills a shown form. Dialogs are answered by
-''' ModalAnswers; mouse input is raised on the page picture.
+''' workspace opens the session and the view is put into a form that is already shown. Dialogs
+''' are answered by ModalAnswers; mouse input is raised on the page picture; an exception on the
+''' UI thread (painting, layout) fails the test.
 ''' </summary>
 Public Class PdfDocumentViewTests
     Implements IDisposable
@@ -16,18 +17,25 @@ Public Class PdfDocumentViewTests
     Private ReadOnly _workspace As New Core.PdfWorkspace()
     Private ReadOnly _modals As New ModalAnswers()
     Private ReadOnly _form As New Form With {.ClientSize = New Size(1200, 900)}
+    Private ReadOnly _uiErrors As New List(Of String)()
+    Private ReadOnly _onUiError As Threading.ThreadExceptionEventHandler = Sub(sender, e) _uiErrors.Add(e.Exception.ToString())
     Private _view As PdfDocumentView
     Private _path As String
 
     Public Sub New()
         TestSupport.Init()
+        AddHandler Application.ThreadException, _onUiError
+        _form.Show()
+        Application.DoEvents()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         _modals.Dispose()
         _form.Dispose()
         _workspace.Dispose()
+        RemoveHandler Application.ThreadException, _onUiError
         Assert.Empty(_modals.Unanswered)
+        Assert.Empty(_uiErrors)
     End Sub
 
 #Region "Helpers"
@@ -40,7 +48,6 @@ Public Class PdfDocumentViewTests
     Private Sub ShowView()
         _view = New PdfDocumentView(_workspace.OpenDocument(_path)) With {.Dock = DockStyle.Fill}
         _form.Controls.Add(_view)
-        _form.Show()
         Application.DoEvents()
     End Sub
 
@@ -151,7 +158,9 @@ Public Class PdfDocumentViewTests
     <Fact>
     Public Sub PagesRenderAndNavigateByCommandAndThumbnail()
         Open("one", "two", vbLf & vbLf & vbLf & "three")
+        Dim thumbnails = Field(Of ListBox)("_pages")
         Assert.Equal(3, Field(Of List(Of Image))("_thumbnailImages").Count)
+        Assert.Equal(0, thumbnails.TopIndex)
 
         _view.GoToNextPage()
         _view.GoToNextPage()
@@ -161,7 +170,6 @@ Public Class PdfDocumentViewTests
         _view.GoToPreviousPage()
         Assert.Equal(1, _view.CurrentPageIndex)
 
-        Dim thumbnails = Field(Of ListBox)("_pages")
         thumbnails.ClearSelected()
         thumbnails.SetSelected(0, True)
         Assert.Equal(0, _view.CurrentPageIndex)
