@@ -343,7 +343,7 @@ Namespace Controls
                     .Enabled = scan.StandardWatermarkAnnotations > 0
                 }
                 Dim listLabel As New Label With {.Text = BilingualUi.L("Đối tượng XObject lặp lại (có thể là Watermark):", "重复 XObject（可能是水印）："), .Location = New Point(18, 116), .AutoSize = True}
-                Dim objectList As New CheckedListBox With {.Location = New Point(18, 142), .Size = New Size(644, 205), .CheckOnClick = True}
+                Dim objectList As New CheckedListBox With {.Location = New Point(18, 142), .Size = New Size(644, 205), .CheckOnClick = True, .FormattingEnabled = True}
                 For Each candidate In scan.Candidates
                     objectList.Items.Add(candidate, False)
                 Next
