@@ -55,6 +55,8 @@ Public NotInheritable Class PdfObjectExportService
 
         Try
             Using pdfDoc = PdfReader.Open(sourcePath, PdfDocumentOpenMode.Modify)
+                ' PDFsharp writes soft masks and alpha only into PDF 1.4 or later.
+                If pdfDoc.Version < 14 Then pdfDoc.Version = 14
                 ' Drawing order per page sets stacking: BelowText images, then text, then other
                 ' images, then shapes. Later items cover earlier ones.
                 For pageIndex = 0 To pdfDoc.PageCount - 1

@@ -321,6 +321,34 @@ Public Class PdfDocumentViewTests
         Assert.Contains("CHECKED", PageTexts(_path)(0))
     End Sub
 
+    <Fact>
+    Public Sub ImageBackgroundAndOpacityKeepTheirTransparencyInAPdf13File()
+        _path = TestSupport.NewPdf("one")
+        Using document = PdfReader.Open(_path, PdfDocumentOpenMode.Modify)
+            document.Version = 13
+            document.Save(_path)
+        End Using
+        ShowView()
+        Dim png = Path.Combine(_folder, "dot.png")
+        Using bitmap As New Bitmap(200, 200)
+            Using g = Graphics.FromImage(bitmap)
+                g.Clear(Color.White)
+                g.FillEllipse(Brushes.Blue, 50, 50, 100, 100)
+            End Using
+            bitmap.Save(png, Imaging.ImageFormat.Png)
+        End Using
+
+        _view.InsertImageOnCurrentPage(png)
+        _view.RemoveSelectedImageBackground()
+        _view.CycleSelectedImageOpacity()
+        _view.SaveDocumentWithEditableText()
+
+        Dim info As New Diagnostics.ProcessStartInfo("pdfimages", "-list """ & _path & """") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Using process = Diagnostics.Process.Start(info)
+            Assert.Contains(" smask ", process.StandardOutput.ReadToEnd())
+        End Using
+    End Sub
+
 #End Region
 
 #Region "Pages"
