@@ -325,10 +325,10 @@ Partial Public NotInheritable Class PdfDocumentView
             Dim buttonPanel As New Panel() With {.Dock = DockStyle.Bottom, .Height = 52, .BackColor = Color.FromArgb(247, 247, 247)}
             ' Anchored right so the button keeps its right-hand place in the panel.
             Dim okButton As New Button() With {.Text = "OK", .DialogResult = DialogResult.OK, .Size = New Size(82, 30), .Location = New Point(dialog.ClientSize.Width - 100, 11), .Anchor = AnchorStyles.Top Or AnchorStyles.Right}
-            buttonPanel.Controls.Add(okButton)
             dialog.Controls.Add(icon)
             dialog.Controls.Add(label)
             dialog.Controls.Add(buttonPanel)
+            buttonPanel.Controls.Add(okButton)
             dialog.AcceptButton = okButton
             BilingualUi.Apply(dialog)
             Dim owner As Form = FindForm()

@@ -508,6 +508,7 @@ Namespace Controls
             Dim info As PdfDocumentInfoData = Nothing
             Try
                 info = PdfDocumentInfoService.ReadInfo(DocumentSession.WorkingPath)
+                info.FullPath = DocumentSession.OriginalPath
             Catch ex As Exception
                 ShowCenteredInfo("Không thể đọc thông tin tài liệu", ex.Message)
                 Return

@@ -12,7 +12,7 @@ Partial Public NotInheritable Class PdfDocumentView
     Public Sub CopyDocumentPathToClipboard()
         If String.IsNullOrWhiteSpace(DocumentSession.WorkingPath) Then Return
         Try
-            Clipboard.SetText(DocumentSession.WorkingPath)
+            Clipboard.SetText(DocumentSession.OriginalPath)
             ShowCenteredInfo("Thông tin tài liệu", "Đã sao chép đường dẫn file vào Clipboard.")
         Catch exception As Exception
             ShowCenteredInfo("Không thể sao chép đường dẫn", exception.Message)

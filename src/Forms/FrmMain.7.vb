@@ -319,21 +319,20 @@ Partial Public NotInheritable Class FrmMain
     End Sub
 
     Private Sub OpenDocument(filePath As String)
+        Dim document As Models.PdfDocumentSession = Nothing
         Try
-            Dim document = _workspace.OpenDocument(filePath)
+            document = _workspace.OpenDocument(filePath)
             ' Tabs are matched by the document handle stored in Tag. If the workspace returns a
             ' handle equal to one already shown, that tab is selected instead of a second tab
             ' being added. This depends on Tag being set when the tab is created below.
             Dim existingTab = _tabs.TabPages.Cast(Of TabPage)().FirstOrDefault(Function(tab) Equals(TryCast(tab.Tag, Models.PdfDocumentSession), document))
 
-            ' Add to recently opened files
-            RecentFileService.AddFile(filePath)
-            ' The file is recorded before the existing-tab check, so switching to a document that
-            ' is already open still refreshes its recent-file entry. If opening throws, the recent
-            ' list is not touched and ShowError reports the failure.
-            RefreshRecentFilesUI()
-
+            ' The recent list records the file only once it is shown: an open tab when it is
+            ' selected again, a new file once its view has loaded it. If opening throws, the
+            ' recent list is not touched and ShowError reports the failure.
             If existingTab IsNot Nothing Then
+                RecentFileService.AddFile(filePath)
+                RefreshRecentFilesUI()
                 _tabs.SelectedTab = existingTab
                 Return
             End If
@@ -341,6 +340,8 @@ Partial Public NotInheritable Class FrmMain
             ' Handlers are attached only for new views. The early return above means an existing
             ' view is never subscribed twice.
             Dim view = New PdfDocumentView(document) With {.Dock = DockStyle.Fill}
+            RecentFileService.AddFile(filePath)
+            RefreshRecentFilesUI()
             AddHandler view.PageChanged, AddressOf DocumentView_PageChanged
             AddHandler view.ImageSelectionChanged, AddressOf DocumentView_ImageSelectionChanged
             AddHandler view.TextSelectionChanged, AddressOf DocumentView_TextSelectionChanged
@@ -359,6 +360,9 @@ Partial Public NotInheritable Class FrmMain
 
             UpdateStatus("Đã mở tài liệu.")
         Catch ex As Exception
+            ' A session that no tab holds was opened by this call only; closing it drops its
+            ' working copy, so the next open of the path reads the file again.
+            If Not _tabs.TabPages.Cast(Of TabPage)().Any(Function(tab) Equals(tab.Tag, document)) Then _workspace.CloseDocument(document)
             ShowError("Không thể mở PDF.", ex)
         End Try
     End Sub

@@ -58,6 +58,30 @@ Public Class FrmMainTests
     End Sub
 
     <Fact>
+    Public Sub AFileThatIsNoPdfShowsTheErrorAndOpensOnceItHoldsAPdf()
+        Dim broken = Path.Combine(Path.GetDirectoryName(_alpha), "broken.pdf")
+        File.WriteAllText(broken, "not a pdf")
+        Dim caption = ""
+        Using modals As New ModalAnswers()
+            modals.Expect(Sub(box)
+                              caption = box.Text
+                              box.DialogResult = DialogResult.OK
+                          End Sub)
+            Invoke("OpenDocument", broken)
+            Assert.Equal("CALRILIO PDF Studio", caption)
+            Assert.Equal(2, Tabs.TabPages.Count)
+            Assert.DoesNotContain(broken, RecentFileService.LoadRecentFiles())
+
+            TestSupport.MakePdf(broken, "now a pdf")
+            Invoke("OpenDocument", broken)
+            Assert.Empty(modals.Unanswered)
+        End Using
+        Assert.Equal(3, Tabs.TabPages.Count)
+        Assert.Equal({"now a pdf"}, TestSupport.PageTexts(CType(Tabs.SelectedTab.Tag, PdfDocumentSession).WorkingPath))
+        Assert.Equal(broken, RecentFileService.LoadRecentFiles().First())
+    End Sub
+
+    <Fact>
     Public Sub ClosingAnUnchangedTabReleasesItsWorkingCopy()
         Dim session = CType(Tabs.SelectedTab.Tag, PdfDocumentSession)
         Invoke("CloseSelectedTab")
@@ -80,6 +104,31 @@ Public Class FrmMainTests
         Dim active = Field(Of Button)("_activeNavButton")
         Assert.Equal("TRANG CHỦ", CStr(active.Tag))
         Assert.NotEqual("TRANG CHỦ", active.Text)
+    End Sub
+
+    <Fact>
+    Public Sub DocumentInformationAndCopyPathGiveTheUsersFile()
+        Dim infoTab = Field(Of List(Of Button))("_navButtons").Single(Function(button) CStr(button.Tag) = "THÔNG TIN PHẦN MỀM")
+        infoTab.PerformClick()
+        Dim command = Function(name As String) TestSupport.Descendants(_form).OfType(Of Button)().Single(Function(button) button.AccessibleName = name)
+        Dim summary = ""
+        Using modals As New ModalAnswers()
+            modals.Expect(Sub(dialog)
+                              summary = String.Join(" ", TestSupport.Descendants(dialog).OfType(Of Label)().Select(Function(label) label.Text))
+                              dialog.DialogResult = DialogResult.Cancel
+                          End Sub,
+                          Sub(box)
+                              ' The info box's OK button lies inside its panel, where the user sees it.
+                              Dim ok = TestSupport.Descendants(box).OfType(Of Button)().Single()
+                              Assert.True(ok.Parent.ClientRectangle.Contains(ok.Bounds), ok.Bounds.ToString())
+                              ok.PerformClick()
+                          End Sub)
+            command("Thông tin tài liệu").PerformClick()
+            command("Sao chép đường dẫn").PerformClick()
+            Assert.Empty(modals.Unanswered)
+        End Using
+        Assert.Contains("Đường dẫn: " & _beta, summary)
+        Assert.Equal(_beta, Clipboard.GetText())
     End Sub
 
     <Fact>
