@@ -110,7 +110,7 @@ Public Class LicenseServiceTests
         })
     End Sub
 
-    Private Shared Function FreePort() As Integer
+    Friend Shared Function FreePort() As Integer
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
         Dim port = CType(listener.LocalEndpoint, IPEndPoint).Port
@@ -119,7 +119,7 @@ Public Class LicenseServiceTests
     End Function
 
     ''' <summary>Starts the built stand-in (copied beside the tests) and waits until it accepts connections.</summary>
-    Private Shared Function StartStandIn(port As Integer) As Process
+    Friend Shared Function StartStandIn(port As Integer) As Process
         Dim exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "LicenseServer.exe")
         Dim onMono = Type.GetType("Mono.Runtime") IsNot Nothing
         Dim info As New ProcessStartInfo(If(onMono, "mono", exe), If(onMono, """" & exe & """ ", String.Empty) & port.ToString(CultureInfo.InvariantCulture)) With {
