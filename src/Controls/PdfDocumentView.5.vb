@@ -93,7 +93,8 @@ Partial Public NotInheritable Class PdfDocumentView
             Dim y1 = CSng(item.Y1Ratio * _pagePicture.Height)
             Dim x2 = CSng(item.X2Ratio * _pagePicture.Width)
             Dim y2 = CSng(item.Y2Ratio * _pagePicture.Height)
-            Dim shapeBounds As New RectangleF(Math.Min(x1, x2), Math.Min(y1, y2), Math.Abs(x2 - x1), Math.Abs(y2 - y1))
+            ' A drawing's bounds come from its points, so it turns about their centre.
+            Dim shapeBounds As RectangleF = GetShapePixelBounds(item)
 
             ' The saved state is restored at the end, so this shape's rotation does not carry into
             ' later drawing on the same Graphics.

@@ -450,8 +450,9 @@ Namespace Controls
         End Function
 
         ''' <summary>
-        ''' Swapping the width and height ratios keeps the box fitted to the turned image. Adding
-        ''' 270 turns it a quarter anticlockwise without a negative result, e.g. 0 -&gt; 270.
+        ''' Swapping the width and height in page units, each ratio scaled by the page's aspect, keeps
+        ''' the box fitted to the turned image. Adding 270 turns it a quarter anticlockwise without a
+        ''' negative result, e.g. 0 -&gt; 270.
         ''' </summary>
         Public Sub RotateSelectedImage(clockwise As Boolean)
             CaptureUndoPoint("Xoay hình ảnh", False)
@@ -463,9 +464,10 @@ Namespace Controls
                     _selectedImageObject.Rotation = (_selectedImageObject.Rotation + 270) Mod 360
                 End If
 
+                Dim pageSize As SizeF = _pdfDocument.PageSizes(_selectedImageObject.PageIndex)
                 Dim oldWidth As Double = _selectedImageObject.WidthRatio
-                _selectedImageObject.WidthRatio = _selectedImageObject.HeightRatio
-                _selectedImageObject.HeightRatio = oldWidth
+                _selectedImageObject.WidthRatio = _selectedImageObject.HeightRatio * pageSize.Height / pageSize.Width
+                _selectedImageObject.HeightRatio = oldWidth * pageSize.Width / pageSize.Height
                 DocumentSession.IsDirty = True
                 RefreshEditableImageOverlays()
             End If

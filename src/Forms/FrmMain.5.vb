@@ -293,7 +293,11 @@ Partial Public NotInheritable Class FrmMain
                                                                   PopulateImageFormatRibbon()
                                                               End Sub), False, False),
             CreateCommandButton("↶", "Xoay trái", New Action(Sub() Me.RunView(Sub(v) v.RotateSelectedImage(False))), False, False),
-            CreateCommandButton("↷", "Xoay phải", New Action(Sub() Me.RunView(Sub(v) v.RotateSelectedImage(True))), False, False)
+            CreateCommandButton("↷", "Xoay phải", New Action(Sub() Me.RunView(Sub(v) v.RotateSelectedImage(True))), False, False),
+            CreateCommandButton(If(view.SelectedImageIsLocked, "🔓", "🔒"), If(view.SelectedImageIsLocked, "Mở khóa", "Khóa"), New Action(Sub()
+                                                                                                                                    Me.RunView(Sub(v) v.ToggleSelectedImageLock())
+                                                                                                                                    PopulateImageFormatRibbon()
+                                                                                                                                End Sub), False, False)
         }))
         _ribbonCommands.Controls.Add(CreateCommandGroup("SẮP LỚP", New Button() {
             CreateCommandButton("↑T", "Trên chữ", New Action(Sub() Me.RunView(Sub(v) v.SetSelectedImageAboveText())), False, False),

@@ -182,6 +182,7 @@ Namespace Services
             {"KIỂU / KÍCH THƯỚC", "形状 / 尺寸"},
             {"Kiểu dáng", "形状"},
             {"Kích thước", "尺寸"},
+            {"Khóa", "锁定"},
             {"Mở khóa", "解锁"},
             {"Xóa phông", "移除背景"},
             {"Không thể xóa phông ảnh.", "无法移除图片背景。"},

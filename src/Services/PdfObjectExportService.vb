@@ -345,6 +345,11 @@ Public NotInheritable Class PdfObjectExportService
             If Math.Abs(item.Rotation) > 0.01 Then
                 Dim centerX = (x1 + x2) / 2
                 Dim centerY = (y1 + y2) / 2
+                ' A drawing turns about the centre of its points' bounds; it never sets X1..Y2.
+                If String.Equals(item.ShapeType, "Drawing", StringComparison.OrdinalIgnoreCase) AndAlso item.Points.Count > 0 Then
+                    centerX = (item.Points.Min(Function(pt) Clamp01(pt.X)) + item.Points.Max(Function(pt) Clamp01(pt.X))) / 2 * page.Width.Point
+                    centerY = (item.Points.Min(Function(pt) Clamp01(pt.Y)) + item.Points.Max(Function(pt) Clamp01(pt.Y))) / 2 * page.Height.Point
+                End If
                 gfx.TranslateTransform(centerX, centerY)
                 gfx.RotateTransform(item.Rotation)
                 gfx.TranslateTransform(-centerX, -centerY)

@@ -237,7 +237,7 @@ Namespace Services
 
         ''' <summary>
         ''' Ratios are fractions of the page width and height; each selected page is redrawn, shrunk
-        ''' into that frame, on a fresh page of the same size.
+        ''' into that frame, on a fresh unturned page of the size it is shown at.
         ''' </summary>
         Public Shared Sub ScalePageContent(path As String, pageIndices As IEnumerable(Of Integer), leftRatio As Double, topRatio As Double, widthRatio As Double, heightRatio As Double)
             If pageIndices Is Nothing Then
@@ -281,11 +281,11 @@ Namespace Services
 
                             Dim sourcePage As PdfPage = document.Pages(pageIndex)
                             Dim page As PdfPage = destination.AddPage()
-                            page.Width = sourcePage.Width
-                            page.Height = sourcePage.Height
-                            ' Rotation is copied so the new page is shown turned the same way as
-                            ' the original.
-                            page.Rotate = sourcePage.Rotate
+                            ' The form below is drawn already turned by the source page's
+                            ' /Rotate, so the new page takes the turned size and no rotation.
+                            Dim turned As Boolean = sourcePage.Rotate Mod 180 <> 0
+                            page.Width = If(turned, sourcePage.Height, sourcePage.Width)
+                            page.Height = If(turned, sourcePage.Width, sourcePage.Height)
 
                             ' XPdfForm page numbers start at 1, unlike the 0-based page index.
                             form.PageNumber = pageIndex + 1
@@ -295,11 +295,13 @@ Namespace Services
                                 ' XGraphics measures from the top-left, so topRatio is the
                                 ' distance from the top edge. Example: ratios 0.1, 0.1, 0.8, 0.8
                                 ' on a 595 x 842 pt page give a frame at (59.5, 84.2) sized 476 x
-                                ' 673.6.
+                                ' 673.6. The form is scaled by its unturned size and its turned
+                                ' content sits at its bottom, so a turned page passes a frame
+                                ' with the unturned sides ending at the frame's bottom.
                                 Dim contentRect As New XRect(leftRatio * pageWidth,
-                                                            topRatio * pageHeight,
-                                                            widthRatio * pageWidth,
-                                                            heightRatio * pageHeight)
+                                                            (topRatio + heightRatio) * pageHeight - heightRatio * form.PointHeight,
+                                                            widthRatio * form.PointWidth,
+                                                            heightRatio * form.PointHeight)
                                 graphics.DrawImage(form, contentRect)
                             End Using
                         Next

@@ -83,6 +83,25 @@ Public Class FrmMainTests
     End Sub
 
     <Fact>
+    Public Sub ImageLockedFromTheRibbonDoesNotMoveWhenDragged()
+        Dim view = Tabs.SelectedTab.Controls.OfType(Of PdfDocumentView)().Single()
+        view.InsertImageOnCurrentPage(TestSupport.MakeRedPng(TestSupport.NewTempFolder()))
+        Dim ribbonButton = Function(caption As String) TestSupport.Descendants(Field(Of FlowLayoutPanel)("_ribbonCommands")).OfType(Of Button)().Single(Function(button) button.AccessibleName = caption)
+        ribbonButton("Khóa").PerformClick()
+        Assert.NotNull(ribbonButton("Mở khóa"))
+
+        ' The view rebuilds the image's panel when the image is selected, so it is looked up anew.
+        Dim imagePanel = Function() TestSupport.Descendants(view).OfType(Of Panel)().First(Function(control) TypeOf control.Tag Is PdfImageObject)
+        Dim start = imagePanel().Location
+        Dim grip = imagePanel().PointToScreen(New Point(20, 20))
+        For Each [step] In {"MouseDown", "MouseMove", "MouseUp"}
+            Cursor.Position = If([step] = "MouseDown", grip, grip + New Size(80, 60))
+            GetType(Control).GetMethod("On" & [step], Flags).Invoke(imagePanel(), {New MouseEventArgs(MouseButtons.Left, 1, 20, 20, 0)})
+        Next
+        Assert.Equal(start, imagePanel().Location)
+    End Sub
+
+    <Fact>
     Public Sub TypedNumbersAreClampedAndBadTextFallsBack()
         Dim readDouble = Function(text As String) CDbl(Invoke("ReadDouble", text, 1.0, 1000.0, 12.0))
         Assert.Equal(10.5, readDouble("10.5"))

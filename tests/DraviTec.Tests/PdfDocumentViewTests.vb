@@ -272,15 +272,7 @@ Public Class PdfDocumentViewTests
     <Fact>
     Public Sub InsertedImageIsInTheSavedOriginal()
         Open("one")
-        Dim png = Path.Combine(_folder, "red.png")
-        Using bitmap As New Bitmap(200, 100)
-            Using g = Graphics.FromImage(bitmap)
-                g.Clear(Color.Red)
-            End Using
-            bitmap.Save(png, Imaging.ImageFormat.Png)
-        End Using
-
-        _view.InsertImageOnCurrentPage(png)
+        _view.InsertImageOnCurrentPage(TestSupport.MakeRedPng(_folder))
         _view.SaveDocumentWithEditableText()
 
         Using page = Render(_path, 0)
@@ -305,6 +297,80 @@ Public Class PdfDocumentViewTests
             Assert.True(Ink(page, 0.59, 0.55, 0.02, 0.1) > 0)
             Assert.Equal(0, Ink(page, 0.3, 0.55, 0.2, 0.1))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub RotatedImageKeepsItsAspect()
+        Open("one")
+        _view.InsertImageOnCurrentPage(TestSupport.MakeRedPng(_folder))
+        _view.RotateSelectedImage(True)
+        _view.SaveDocumentWithEditableText()
+
+        Using page = Render(_path, 0)
+            Dim red = (From x In Enumerable.Range(0, page.Width \ 2) From y In Enumerable.Range(0, page.Height \ 2)
+                       Let c = page.GetPixel(x, y) Where c.R > 200 AndAlso c.G < 80 Select New Point(x, y)).ToList()
+            Dim width = red.Max(Function(p) p.X) - red.Min(Function(p) p.X) + 1
+            Dim height = red.Max(Function(p) p.Y) - red.Min(Function(p) p.Y) + 1
+            Assert.InRange(width / height, 0.47, 0.53)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ShapeBorderColourAndWidthReachTheSavedPdf()
+        Open("one")
+        _view.BeginShapeMode("Rectangle")
+        Mouse("MouseDown", 0.2, 0.5)
+        Mouse("MouseUp", 0.6, 0.7)
+        _view.ApplySelectedFormatColor(Color.Blue)
+        _view.ApplySelectedFormatWidth(10)
+        _view.SaveDocumentWithEditableText()
+
+        Using page = Render(_path, 0)
+            Dim row = CInt(page.Height * 0.6)
+            Dim blue = Enumerable.Range(CInt(page.Width * 0.15), CInt(page.Width * 0.1)).Count(Function(x) page.GetPixel(x, row).B > 200 AndAlso page.GetPixel(x, row).R < 80)
+            Assert.InRange(blue, 9, 11)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RotatedDrawingKeepsItsCentre()
+        Open("one")
+        _view.BeginDrawingMode()
+        Mouse("MouseDown", 0.3, 0.5)
+        Mouse("MouseMove", 0.5, 0.5)
+        Mouse("MouseUp", 0.5, 0.5)
+        _view.ApplySelectedShapeRotation(90)
+        _view.SaveDocumentWithEditableText()
+
+        Using shown As New Bitmap(Picture.Width, Picture.Height)
+            Picture.DrawToBitmap(shown, New Rectangle(Point.Empty, shown.Size))
+            Assert.True(Ink(shown, 0.39, 0.45, 0.02, 0.02) > 0)
+            Assert.Equal(0, Ink(shown, 0.31, 0.5, 0.02, 0))
+        End Using
+        Using page = Render(_path, 0)
+            Assert.True(Ink(page, 0.39, 0.45, 0.02, 0.02) > 0)
+            Assert.Equal(0, Ink(page, 0.31, 0.49, 0.02, 0.02))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MarqueeOverTwoObjectsThenDeleteRemovesBoth()
+        Open("one")
+        For Each top In {0.4, 0.7}
+            _view.BeginShapeMode("Rectangle")
+            Mouse("MouseDown", 0.3, top)
+            Mouse("MouseUp", 0.6, top + 0.1)
+        Next
+        Mouse("MouseDown", 0.1, 0.3)
+        Mouse("MouseMove", 0.5, 0.6)
+        Mouse("MouseUp", 0.9, 0.9)
+        GetType(PdfDocumentView).GetMethod("ProcessCmdKey", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(_view, {New Message(), Keys.Delete})
+        _view.SaveDocumentWithEditableText()
+
+        Using page = Render(_path, 0)
+            Assert.Equal(0, Ink(page, 0.25, 0.35, 0.4, 0.6))
+        End Using
+        Assert.Equal("one", PageTexts(_path)(0))
     End Sub
 
     <Fact>
@@ -442,6 +508,23 @@ Public Class PdfDocumentViewTests
         Dim bounds = WordBounds(Working, 0, "one")
         Assert.InRange(bounds.Left, 36, 42)
         Assert.InRange(bounds.Bottom, 36, 42)
+    End Sub
+
+    <Fact>
+    Public Sub ContentScaleKeepsTheTextOfATurnedPage()
+        Open("one" & vbLf & "two" & vbLf & "three")
+        _view.RotateCurrent(True)
+        _view.StartPageContentScaleMode()
+        MouseAt("MouseDown", Picture.Width - 3, Picture.Height - 3)
+        MouseAt("MouseMove", Picture.Width \ 2, Picture.Height \ 2)
+        MouseAt("MouseUp", Picture.Width \ 2, Picture.Height \ 2)
+        TestSupport.ClickButton(Field(Of Panel)("_pageContentScaleToolbar"), "Áp dụng")
+
+        Assert.Equal(New SizeF(842, 595), WidthsAndHeights(Working)(0))
+        Assert.Equal("one" & vbLf & "two" & vbLf & "three", TestSupport.PageTexts(Working)(0))
+        Dim bounds = WordBounds(Working, 0, "one")
+        Assert.InRange(bounds.Left, 380, 421)
+        Assert.InRange(bounds.Top, 0, 60)
     End Sub
 
     <Fact>

@@ -68,6 +68,20 @@ Public Module TestSupport
     End Function
 
     ''' <summary>
+    ''' A plain red 200 x 100 PNG in the folder.
+    ''' </summary>
+    Public Function MakeRedPng(folder As String) As String
+        Dim png = Path.Combine(folder, "red.png")
+        Using bitmap As New Bitmap(200, 100)
+            Using g = Graphics.FromImage(bitmap)
+                g.Clear(Color.Red)
+            End Using
+            bitmap.Save(png, Imaging.ImageFormat.Png)
+        End Using
+        Return png
+    End Function
+
+    ''' <summary>
     ''' A PDF in the scratch folder with one page per text.
     ''' </summary>
     Public Function NewPdf(ParamArray pageTexts As String()) As String
