@@ -766,8 +766,8 @@ Partial Public NotInheritable Class PdfDocumentView
         AddHandler _pagePicture.MouseEnter,
             Sub(sender, e)
                 ' Focusing the viewport on hover lets wheel scrolling and zoom reach it without a
-                ' click first.
-                _viewerViewport.Focus()
+                ' click first. An open inline editor keeps the focus.
+                If _inlineTextEditor Is Nothing Then _viewerViewport.Focus()
             End Sub
     End Sub
 

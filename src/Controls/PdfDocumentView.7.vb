@@ -381,6 +381,12 @@ Partial Public NotInheritable Class PdfDocumentView
         If e.Button <> MouseButtons.Left OrElse _resizingTextObject Then Return
         Dim item = GetTextObjectFromSender(sender)
         If item Is Nothing Then Return
+        ' The first click rebuilds the text controls, so the second click of a double-click lands
+        ' on a new control that never raises DoubleClick. It opens the editor here instead.
+        If e.Clicks >= 2 Then
+            EditableText_DoubleClick(sender, e)
+            Return
+        End If
         ' An open inline editor is committed before the selection changes.
         If _inlineTextEditor IsNot Nothing Then FinishInlineTextEdit(True, True)
         Dim panel = GetTextPanel(item)
@@ -407,6 +413,7 @@ Partial Public NotInheritable Class PdfDocumentView
 
     Private Sub EditableText_MouseMove(sender As Object, e As MouseEventArgs)
         ' The move always applies to the selected object, whichever control raised the event.
+        If e.Button <> MouseButtons.Left Then _draggingTextObject = False
         If Not _draggingTextObject OrElse _selectedTextObject Is Nothing Then Return
         Dim panel = GetTextPanel(_selectedTextObject)
         If panel Is Nothing Then Return
@@ -449,10 +456,10 @@ Partial Public NotInheritable Class PdfDocumentView
         ' Any open editor is committed first, so at most one exists at a time.
         If _inlineTextEditor IsNot Nothing Then FinishInlineTextEdit(True, False)
 
+        SelectEditableTextObject(item)
         Dim panel = GetTextPanel(item)
         If panel Is Nothing Then Return
 
-        SelectEditableTextObject(item)
         Dim style = FontStyle.Regular
         If item.Bold Then style = style Or FontStyle.Bold
         If item.Italic Then style = style Or FontStyle.Italic

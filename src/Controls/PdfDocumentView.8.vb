@@ -54,6 +54,9 @@ Namespace Controls
                 End If
             End If
 
+            ' A focused editor hands the focus to the viewport, so keys such as Ctrl+S still reach
+            ' the window once it is gone.
+            If editor.Focused Then _viewerViewport.Focus()
             ' Failures while removing or disposing the editor are ignored so the selection refresh
             ' below still runs.
             Try

@@ -209,6 +209,7 @@ Namespace Controls
                 item.Alignment = If(alignmentCombo.SelectedIndex = 1, "Center",
                                     If(alignmentCombo.SelectedIndex = 2, "Right", "Left"))
                 item.ForeColor = dialogColor
+                item.IsModified = True
                 DocumentSession.IsDirty = True
                 RefreshEditableTextOverlays()
             End Using
