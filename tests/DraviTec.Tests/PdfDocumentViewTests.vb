@@ -151,6 +151,45 @@ Public Class PdfDocumentViewTests
         Return Field(Of List(Of PdfTextObject))("_editableTextObjects").Where(Function(item) item.Role = role).ToList()
     End Function
 
+    Private Function TextPanel(item As PdfTextObject) As Panel
+        Return Field(Of Dictionary(Of String, Panel))("_textObjectControls")(item.Id)
+    End Function
+
+    ''' <summary>
+    ''' Presses the left button on the control that shows a text object now (its label, else its
+    ''' panel), as the n-th click of a series. The release is not raised: under Mono it never
+    ''' arrives once the press has rebuilt the text controls.
+    ''' </summary>
+    Private Sub ClickText(item As PdfTextObject, clicks As Integer)
+        Dim target As Control = If(CType(TextPanel(item).Controls.OfType(Of Label)().FirstOrDefault(), Control), TextPanel(item))
+        GetType(Control).GetMethod("OnMouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, {New MouseEventArgs(MouseButtons.Left, clicks, 5, 5, 0)})
+    End Sub
+
+    Private Sub DoubleClickText(item As PdfTextObject)
+        ClickText(item, 1)
+        ClickText(item, 2)
+    End Sub
+
+    ''' <summary>The inline editor, checked to be shown in the text's current panel on the page.</summary>
+    Private Function ShownEditor(item As PdfTextObject) As TextBox
+        Dim editor = Field(Of TextBox)("_inlineTextEditor")
+        Assert.True(editor IsNot Nothing AndAlso editor.Visible, "no inline editor is shown")
+        Assert.Same(TextPanel(item), editor.Parent)
+        Assert.Same(Picture, editor.Parent.Parent)
+        Return editor
+    End Function
+
+    ''' <summary>
+    ''' The saved original reads the new text (pdftotext) and shows no ink where a word of the old
+    ''' line was: the old text stays in the content under a white cover.
+    ''' </summary>
+    Private Sub AssertLineReplaced(newText As String, oldWord As PdfiumViewer.PdfTextBounds)
+        Assert.Contains(newText, TestSupport.PageTexts(_path)(0))
+        Using page = Render(_path, 0)
+            Assert.Equal(0, Ink(page, oldWord.Left / page.Width, oldWord.Top / page.Height, (oldWord.Right - oldWord.Left) / page.Width, (oldWord.Bottom - oldWord.Top) / page.Height))
+        End Using
+    End Sub
+
 #End Region
 
 #Region "Viewing"
@@ -222,14 +261,92 @@ Public Class PdfDocumentViewTests
         Field(Of TextBox)("_textEditor").Text = "Before edit"
         TestSupport.ClickButton(Field(Of Panel)("_textOverlay"), "Áp dụng")
 
-        _view.BeginEditSelectedText()
-        Field(Of TextBox)("_inlineTextEditor").Text = "After edit"
+        Mouse("MouseDown", 0.8, 0.8)
+        Mouse("MouseUp", 0.8, 0.8)
+        Dim item = TextObjects("").Single()
+        DoubleClickText(item)
+        ShownEditor(item).Text = "After edit"
         Mouse("MouseDown", 0.8, 0.8)
         _view.SaveDocumentWithEditableText()
 
         Dim text = PageTexts(_path)(0)
         Assert.Contains("After edit", text)
         Assert.DoesNotContain("Before edit", text)
+    End Sub
+
+    <Fact>
+    Public Sub ClickedTextStaysWhereItIsOnceTheButtonIsUp()
+        Open("one")
+        _view.BeginAddTextMode()
+        Mouse("MouseDown", 0.2, 0.3)
+        Field(Of TextBox)("_textEditor").Text = "Clicked"
+        TestSupport.ClickButton(Field(Of Panel)("_textOverlay"), "Áp dụng")
+        Dim item = TextObjects("").Single()
+
+        ClickText(item, 1)
+        Cursor.Position = Cursor.Position + New Size(40, 40)
+        GetType(Control).GetMethod("OnMouseMove", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(TextPanel(item), {New MouseEventArgs(MouseButtons.None, 0, 5, 5, 0)})
+
+        Assert.Equal({0.2, 0.3}, {Math.Round(item.XRatio, 2), Math.Round(item.YRatio, 2)})
+    End Sub
+
+    <Fact>
+    Public Sub InlineEditOfALineOfThePageIsSaved()
+        Open("alpha beta" & vbLf & "gamma delta")
+        Dim oldWord = WordBounds(_path, 0, "delta")
+        _view.BeginEditTextMode()
+        Dim line = TextObjects("PdfOriginalText")(1)
+
+        DoubleClickText(line)
+        ShownEditor(line).Text = "new"
+        Mouse("MouseDown", 0.8, 0.8)
+        _view.SaveDocumentWithEditableText()
+
+        AssertLineReplaced("new", oldWord)
+    End Sub
+
+    <Fact>
+    Public Sub PropertiesDialogEditOfALineOfThePageIsSaved()
+        Open("alpha beta" & vbLf & "gamma delta")
+        Dim oldWord = WordBounds(_path, 0, "delta")
+        _view.BeginEditTextMode()
+        Dim line = TextObjects("PdfOriginalText")(1)
+
+        ClickText(line, 1)
+        _modals.Expect(FillAndClick("new", "Áp dụng"))
+        TextPanel(line).ContextMenuStrip.Items.Cast(Of ToolStripItem)().First(Function(entry) CStr(entry.Tag) = "Thuộc tính...").PerformClick()
+        _view.SaveDocumentWithEditableText()
+
+        AssertLineReplaced("new", oldWord)
+    End Sub
+
+    <Fact>
+    Public Sub TextFormatRibbonBoldAndColourAreSaved()
+        _path = TestSupport.MakePdf(Path.Combine(_folder, "doc.pdf"), "one")
+        Using main As New Forms.FrmMain({_path})
+            main.Show()
+            Application.DoEvents()
+            _view = TestSupport.Descendants(main).OfType(Of PdfDocumentView)().Single()
+            _view.BeginAddTextMode()
+            Mouse("MouseDown", 0.2, 0.3)
+            Field(Of TextBox)("_textEditor").Text = "Styled words"
+            TestSupport.ClickButton(Field(Of Panel)("_textOverlay"), "Áp dụng")
+
+            TestSupport.ClickButton(main, "B")
+            _modals.Expect(Sub(form)
+                               DirectCast(form.GetType().GetField("owner", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form), ColorDialog).Color = Color.Red
+                               TestSupport.ClickButton(form, "OK")
+                           End Sub)
+            TestSupport.ClickButton(main, "A▾")
+            _view.SaveDocumentWithEditableText()
+        End Using
+
+        Dim fonts = OpenPdf(_path).Pages(0).Resources.Elements.GetDictionary("/Font")
+        Assert.Contains(fonts.Elements.Values.Select(Function(font) CType(CType(font, PdfSharp.Pdf.Advanced.PdfReference).Value, PdfSharp.Pdf.PdfDictionary).Elements.GetName("/BaseFont")), Function(name) name.Contains("Bold"))
+        Using page = Render(_path, 0)
+            Dim red = Enumerable.Range(CInt(page.Width * 0.2), 100).Count(Function(x) Enumerable.Range(CInt(page.Height * 0.3), 20).Any(Function(y) page.GetPixel(x, y).R > 200 AndAlso page.GetPixel(x, y).G < 80))
+            Assert.True(red > 20, red.ToString())
+        End Using
     End Sub
 
     <Fact>
