@@ -151,45 +151,6 @@ Public Class PdfDocumentViewTests
         Return Field(Of List(Of PdfTextObject))("_editableTextObjects").Where(Function(item) item.Role = role).ToList()
     End Function
 
-    Private Function TextPanel(item As PdfTextObject) As Panel
-        Return Field(Of Dictionary(Of String, Panel))("_textObjectControls")(item.Id)
-    End Function
-
-    ''' <summary>
-    ''' Presses the left button on the control that shows a text object now (its label, else its
-    ''' panel), as the n-th click of a series. The release is not raised: under Mono it never
-    ''' arrives once the press has rebuilt the text controls.
-    ''' </summary>
-    Private Sub ClickText(item As PdfTextObject, clicks As Integer)
-        Dim target As Control = If(CType(TextPanel(item).Controls.OfType(Of Label)().FirstOrDefault(), Control), TextPanel(item))
-        GetType(Control).GetMethod("OnMouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, {New MouseEventArgs(MouseButtons.Left, clicks, 5, 5, 0)})
-    End Sub
-
-    Private Sub DoubleClickText(item As PdfTextObject)
-        ClickText(item, 1)
-        ClickText(item, 2)
-    End Sub
-
-    ''' <summary>The inline editor, checked to be shown in the text's current panel on the page.</summary>
-    Private Function ShownEditor(item As PdfTextObject) As TextBox
-        Dim editor = Field(Of TextBox)("_inlineTextEditor")
-        Assert.True(editor IsNot Nothing AndAlso editor.Visible, "no inline editor is shown")
-        Assert.Same(TextPanel(item), editor.Parent)
-        Assert.Same(Picture, editor.Parent.Parent)
-        Return editor
-    End Function
-
-    ''' <summary>
-    ''' The saved original reads the new text (pdftotext) and shows no ink where a word of the old
-    ''' line was: the old text stays in the content under a white cover.
-    ''' </summary>
-    Private Sub AssertLineReplaced(newText As String, oldWord As PdfiumViewer.PdfTextBounds)
-        Assert.Contains(newText, TestSupport.PageTexts(_path)(0))
-        Using page = Render(_path, 0)
-            Assert.Equal(0, Ink(page, oldWord.Left / page.Width, oldWord.Top / page.Height, (oldWord.Right - oldWord.Left) / page.Width, (oldWord.Bottom - oldWord.Top) / page.Height))
-        End Using
-    End Sub
-
 #End Region
 
 #Region "Viewing"
@@ -346,6 +307,45 @@ Public Class PdfDocumentViewTests
         Using page = Render(_path, 0)
             Dim red = Enumerable.Range(CInt(page.Width * 0.2), 100).Count(Function(x) Enumerable.Range(CInt(page.Height * 0.3), 20).Any(Function(y) page.GetPixel(x, y).R > 200 AndAlso page.GetPixel(x, y).G < 80))
             Assert.True(red > 20, red.ToString())
+        End Using
+    End Sub
+
+    Private Function TextPanel(item As PdfTextObject) As Panel
+        Return Field(Of Dictionary(Of String, Panel))("_textObjectControls")(item.Id)
+    End Function
+
+    ''' <summary>
+    ''' Presses the left button on the control that shows a text object now (its label, else its
+    ''' panel), as the n-th click of a series. The release is not raised: under Mono it never
+    ''' arrives once the press has rebuilt the text controls.
+    ''' </summary>
+    Private Sub ClickText(item As PdfTextObject, clicks As Integer)
+        Dim target As Control = If(CType(TextPanel(item).Controls.OfType(Of Label)().FirstOrDefault(), Control), TextPanel(item))
+        GetType(Control).GetMethod("OnMouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, {New MouseEventArgs(MouseButtons.Left, clicks, 5, 5, 0)})
+    End Sub
+
+    Private Sub DoubleClickText(item As PdfTextObject)
+        ClickText(item, 1)
+        ClickText(item, 2)
+    End Sub
+
+    ''' <summary>The inline editor, checked to be shown in the text's current panel on the page.</summary>
+    Private Function ShownEditor(item As PdfTextObject) As TextBox
+        Dim editor = Field(Of TextBox)("_inlineTextEditor")
+        Assert.True(editor IsNot Nothing AndAlso editor.Visible, "no inline editor is shown")
+        Assert.Same(TextPanel(item), editor.Parent)
+        Assert.Same(Picture, editor.Parent.Parent)
+        Return editor
+    End Function
+
+    ''' <summary>
+    ''' The saved original reads the new text (pdftotext) and shows no ink where a word of the old
+    ''' line was: the old text stays in the content under a white cover.
+    ''' </summary>
+    Private Sub AssertLineReplaced(newText As String, oldWord As PdfiumViewer.PdfTextBounds)
+        Assert.Contains(newText, TestSupport.PageTexts(_path)(0))
+        Using page = Render(_path, 0)
+            Assert.Equal(0, Ink(page, oldWord.Left / page.Width, oldWord.Top / page.Height, (oldWord.Right - oldWord.Left) / page.Width, (oldWord.Bottom - oldWord.Top) / page.Height))
         End Using
     End Sub
 
