@@ -337,6 +337,14 @@ Public NotInheritable Class PdfObjectExportService
         Dim y1 = Clamp01(item.Y1Ratio) * page.Height.Point
         Dim x2 = Clamp01(item.X2Ratio) * page.Width.Point
         Dim y2 = Clamp01(item.Y2Ratio) * page.Height.Point
+        ' A drawing never sets X1..Y2: its box, and so its centre of rotation, comes from its
+        ' points, as on screen.
+        If String.Equals(item.ShapeType, "Drawing", StringComparison.OrdinalIgnoreCase) AndAlso item.Points.Count > 0 Then
+            x1 = item.Points.Min(Function(pt) Clamp01(pt.X)) * page.Width.Point
+            y1 = item.Points.Min(Function(pt) Clamp01(pt.Y)) * page.Height.Point
+            x2 = item.Points.Max(Function(pt) Clamp01(pt.X)) * page.Width.Point
+            y2 = item.Points.Max(Function(pt) Clamp01(pt.Y)) * page.Height.Point
+        End If
 
         Dim strokePen As New XPen(XColor.FromArgb(item.StrokeColor.A, item.StrokeColor.R, item.StrokeColor.G, item.StrokeColor.B), Math.Max(0.5, item.StrokeWidth))
         ApplyPdfDashStyle(strokePen, item.StrokeStyle)
@@ -347,11 +355,6 @@ Public NotInheritable Class PdfObjectExportService
             If Math.Abs(item.Rotation) > 0.01 Then
                 Dim centerX = (x1 + x2) / 2
                 Dim centerY = (y1 + y2) / 2
-                ' A drawing turns about the centre of its points' bounds; it never sets X1..Y2.
-                If String.Equals(item.ShapeType, "Drawing", StringComparison.OrdinalIgnoreCase) AndAlso item.Points.Count > 0 Then
-                    centerX = (item.Points.Min(Function(pt) Clamp01(pt.X)) + item.Points.Max(Function(pt) Clamp01(pt.X))) / 2 * page.Width.Point
-                    centerY = (item.Points.Min(Function(pt) Clamp01(pt.Y)) + item.Points.Max(Function(pt) Clamp01(pt.Y))) / 2 * page.Height.Point
-                End If
                 gfx.TranslateTransform(centerX, centerY)
                 gfx.RotateTransform(item.Rotation)
                 gfx.TranslateTransform(-centerX, -centerY)
