@@ -526,10 +526,7 @@ Public Class PdfDocumentViewTests
         _view.CycleSelectedImageOpacity()
         _view.SaveDocumentWithEditableText()
 
-        Dim info As New Diagnostics.ProcessStartInfo("pdfimages", "-list """ & _path & """") With {.UseShellExecute = False, .RedirectStandardOutput = True}
-        Using process = Diagnostics.Process.Start(info)
-            Assert.Contains(" smask ", process.StandardOutput.ReadToEnd())
-        End Using
+        Assert.Contains(" smask ", MainWindowSupport.RunTool("pdfimages", "-list """ & _path & """"))
     End Sub
 
 #End Region
