@@ -424,6 +424,9 @@ Partial Public NotInheritable Class PdfDocumentView
         ' picture, which pins it to the top-left.
         x = Math.Max(0, Math.Min(x, Math.Max(0, _pagePicture.Width - panel.Width)))
         y = Math.Max(0, Math.Min(y, Math.Max(0, _pagePicture.Height - panel.Height)))
+        ' A move that leaves the panel where it is, such as the one that follows the press, changes
+        ' nothing, so a plain click does not mark the text modified.
+        If panel.Location = New Point(x, y) Then Return
         panel.Location = New Point(x, y)
         ' Positions are stored as ratios so they survive zoom. With x = 400 on an 800 px picture,
         ' the ratio is 0.5.
@@ -455,6 +458,8 @@ Partial Public NotInheritable Class PdfDocumentView
 
         ' Any open editor is committed first, so at most one exists at a time.
         If _inlineTextEditor IsNot Nothing Then FinishInlineTextEdit(True, False)
+        ' Opening the editor ends a drag that the first click of a double-click started.
+        _draggingTextObject = False
 
         SelectEditableTextObject(item)
         Dim panel = GetTextPanel(item)

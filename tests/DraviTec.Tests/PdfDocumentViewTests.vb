@@ -252,6 +252,42 @@ Public Class PdfDocumentViewTests
     End Sub
 
     <Fact>
+    Public Sub DoubleClickedLineStaysInPlaceWhenThePointerMovesOn()
+        Open("alpha beta" & vbLf & "gamma delta")
+        Dim oldWord = WordBounds(_path, 0, "gamma")
+        _view.BeginEditTextMode()
+        Dim line = TextObjects("PdfOriginalText")(1)
+
+        DoubleClickText(line)
+        MoveOverText(line, New Size(-20, 30))
+        ShownEditor(line).Text = "new"
+        Mouse("MouseDown", 0.8, 0.8)
+        _view.SaveDocumentWithEditableText()
+
+        Dim newWord = WordBounds(_path, 0, "new")
+        Assert.InRange(newWord.Left, oldWord.Left - 3, oldWord.Left + 3)
+        Assert.InRange(newWord.Top, oldWord.Top - 3, oldWord.Top + 3)
+    End Sub
+
+    <Fact>
+    Public Sub PlainClickOnALineOfThePageLeavesTheSavedPageAsItWas()
+        Open("alpha beta" & vbLf & "gamma delta")
+        Dim before = Render(_path, 0)
+        _view.BeginEditTextMode()
+        Dim line = TextObjects("PdfOriginalText")(1)
+
+        ClickText(line, 1)
+        MoveOverText(line, Size.Empty)
+        Mouse("MouseDown", 0.8, 0.8)
+        _view.SaveDocumentWithEditableText()
+
+        ' A cover box or a second copy of the line would change the rendered page.
+        Using after = Render(_path, 0)
+            Assert.Equal(0, Enumerable.Range(0, after.Width).Sum(Function(x) Enumerable.Range(0, after.Height).Count(Function(y) after.GetPixel(x, y) <> before.GetPixel(x, y))))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub InlineEditOfALineOfThePageIsSaved()
         Open("alpha beta" & vbLf & "gamma delta")
         Dim oldWord = WordBounds(_path, 0, "delta")
@@ -327,6 +363,15 @@ Public Class PdfDocumentViewTests
     Private Sub DoubleClickText(item As PdfTextObject)
         ClickText(item, 1)
         ClickText(item, 2)
+    End Sub
+
+    ''' <summary>
+    ''' Moves the pointer by the offset and raises MouseMove on the text's panel with the left
+    ''' button, as Mono reports the moves that follow a press whose release never arrived.
+    ''' </summary>
+    Private Sub MoveOverText(item As PdfTextObject, offset As Size)
+        Cursor.Position = Cursor.Position + offset
+        GetType(Control).GetMethod("OnMouseMove", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(TextPanel(item), {New MouseEventArgs(MouseButtons.Left, 0, 5, 5, 0)})
     End Sub
 
     ''' <summary>The inline editor, checked to be shown in the text's current panel on the page.</summary>
