@@ -252,24 +252,6 @@ Public Class PdfDocumentViewTests
     End Sub
 
     <Fact>
-    Public Sub DoubleClickedLineStaysInPlaceWhenThePointerMovesOn()
-        Open("alpha beta" & vbLf & "gamma delta")
-        Dim oldWord = WordBounds(_path, 0, "gamma")
-        _view.BeginEditTextMode()
-        Dim line = TextObjects("PdfOriginalText")(1)
-
-        DoubleClickText(line)
-        MoveOverText(line, New Size(-20, 30))
-        ShownEditor(line).Text = "new"
-        Mouse("MouseDown", 0.8, 0.8)
-        _view.SaveDocumentWithEditableText()
-
-        Dim newWord = WordBounds(_path, 0, "new")
-        Assert.InRange(newWord.Left, oldWord.Left - 3, oldWord.Left + 3)
-        Assert.InRange(newWord.Top, oldWord.Top - 3, oldWord.Top + 3)
-    End Sub
-
-    <Fact>
     Public Sub PlainClickOnALineOfThePageLeavesTheSavedPageAsItWas()
         Open("alpha beta" & vbLf & "gamma delta")
         Dim before = Render(_path, 0)
@@ -290,16 +272,22 @@ Public Class PdfDocumentViewTests
     <Fact>
     Public Sub InlineEditOfALineOfThePageIsSaved()
         Open("alpha beta" & vbLf & "gamma delta")
+        Dim lineStart = WordBounds(_path, 0, "gamma")
         Dim oldWord = WordBounds(_path, 0, "delta")
         _view.BeginEditTextMode()
         Dim line = TextObjects("PdfOriginalText")(1)
 
         DoubleClickText(line)
+        ' The pointer moves on once the editor is open; the line stays at its place.
+        MoveOverText(line, New Size(-20, 30))
         ShownEditor(line).Text = "new"
         Mouse("MouseDown", 0.8, 0.8)
         _view.SaveDocumentWithEditableText()
 
         AssertLineReplaced("new", oldWord)
+        Dim newWord = WordBounds(_path, 0, "new")
+        Assert.InRange(newWord.Left, lineStart.Left - 3, lineStart.Left + 3)
+        Assert.InRange(newWord.Top, lineStart.Top - 3, lineStart.Top + 3)
     End Sub
 
     <Fact>
