@@ -383,6 +383,15 @@ Partial Public NotInheritable Class PdfDocumentView
                     End If
                 Next
 
+                For i As Integer = _shapeObjects.Count - 1 To 0 Step -1
+                    Dim shapeObject As PdfShapeObject = _shapeObjects(i)
+                    If shapeObject.PageIndex >= minPage AndAlso shapeObject.PageIndex <= maxPage Then
+                        _shapeObjects.RemoveAt(i)
+                    ElseIf shapeObject.PageIndex > maxPage Then
+                        shapeObject.PageIndex += oldCount - replacedCount
+                    End If
+                Next
+
                 DocumentSession.IsDirty = True
                 ' The view jumps to the first replaced page.
                 DocumentSession.CurrentPageIndex = minPage

@@ -209,9 +209,9 @@ Namespace Controls
                 .ClientSize = New Size(520, 380),
                 .Font = New Font("Segoe UI", 9.0F)
             }
-                ' Only the first Watermark object is picked up. When one exists, Apply changes
-                ' that object alone and Delete removes that object alone. The all-pages checkbox
-                ' is used only when adding.
+                ' The dialog shows the first Watermark object. When one exists, Apply changes
+                ' every Watermark object and Delete removes them all. The all-pages checkbox is
+                ' used only when adding.
                 Dim existing = _editableTextObjects.FirstOrDefault(Function(existingItem) String.Equals(existingItem.Role, "Watermark", StringComparison.OrdinalIgnoreCase))
                 Dim watermarkText As New TextBox With {.Location = New Point(18, 42), .Size = New Size(484, 27), .Text = If(existing Is Nothing, "CALRILIO PDF Studio", existing.Text)}
                 ' Stored values are clamped to the control range before being assigned, so a
@@ -275,11 +275,13 @@ Namespace Controls
                                                           })
                                                       Next
                                                   Else
-                                                      existing.Text = targetText
-                                                      existing.FontSize = targetFont
-                                                      existing.Rotation = targetRotation
-                                                      existing.ForeColor = watermarkColor
-                                                      MoveTextObject(existing, existing.XRatio, existing.YRatio)
+                                                      For Each watermarkItem In _editableTextObjects.Where(Function(item) String.Equals(item.Role, "Watermark", StringComparison.OrdinalIgnoreCase))
+                                                          watermarkItem.Text = targetText
+                                                          watermarkItem.FontSize = targetFont
+                                                          watermarkItem.Rotation = targetRotation
+                                                          watermarkItem.ForeColor = watermarkColor
+                                                          MoveTextObject(watermarkItem, watermarkItem.XRatio, watermarkItem.YRatio)
+                                                      Next
                                                       SelectedTextObject = existing
                                                   End If
                                                   DocumentSession.IsDirty = True
@@ -294,7 +296,7 @@ Namespace Controls
                                                        Return
                                                    End If
                                                    CaptureUndoPoint("Watermark", False)
-                                                   _editableTextObjects.Remove(existing)
+                                                   _editableTextObjects.RemoveAll(Function(item) String.Equals(item.Role, "Watermark", StringComparison.OrdinalIgnoreCase))
                                                    DocumentSession.IsDirty = True
                                                    RefreshEditableTextOverlays()
                                                    dlg.DialogResult = DialogResult.OK
@@ -383,6 +385,7 @@ Namespace Controls
                                                        ' The viewer's document is released before the
                                                        ' service writes to the working file. Finally
                                                        ' reloads it whether the removal succeeded or threw.
+                                                       CaptureUndoPoint("Watermark", True)
                                                        ReleasePdfDocumentForWrite()
                                                        Dim removalResult = PdfWatermarkRemovalService.Remove(DocumentSession.WorkingPath, selected.Select(Function(candidate) candidate.ResourceName), standardCheck.Checked)
                                                        DocumentSession.IsDirty = True

@@ -102,10 +102,10 @@ Namespace Services
                 Throw New FileNotFoundException("Không tìm thấy file chứng thư số (.pfx/.p12).", certificatePath)
             End If
 
-            ' MachineKeySet with PersistKeySet keeps the imported private key in the machine key
-            ' store rather than the user profile.
+            ' Without PersistKeySet the imported private key is not kept in a key store: it goes
+            ' when the certificate is disposed.
             Dim cert As New X509Certificate2(File.ReadAllBytes(certificatePath), If(certificatePassword, String.Empty),
-                                             X509KeyStorageFlags.MachineKeySet Or X509KeyStorageFlags.Exportable Or X509KeyStorageFlags.PersistKeySet)
+                                             X509KeyStorageFlags.Exportable)
             ' The certificate is disposed here because the Finally block below has not been
             ' entered yet.
             If Not cert.HasPrivateKey Then

@@ -21,8 +21,8 @@ Namespace Services
             End If
 
             Dim result As New WatermarkScanResult()
-            ' Keys are the names used by Do operators, not object references, so the same name on
-            ' different pages is counted as one candidate.
+            ' Keys are the names used by Do operators together with the object they stand for, so
+            ' the same name on different pages is one candidate only when it draws the same object.
             Dim resourcePages As New Dictionary(Of String, HashSet(Of Integer))(StringComparer.Ordinal)
             Dim drawCounts As New Dictionary(Of String, Integer)(StringComparer.Ordinal)
 
@@ -54,7 +54,7 @@ Namespace Services
                             Continue For
                         End If
 
-                        Dim resourceName As String = GetDoResourceName(op)
+                        Dim resourceName As String = GetDoResourceName(page, op)
                         If String.IsNullOrWhiteSpace(resourceName) Then
                             Continue For
                         End If
@@ -168,7 +168,7 @@ Namespace Services
                                     Dim op = TryCast(item, COperator)
                                     If op IsNot Nothing AndAlso
                                        String.Equals(op.Name, "Do", StringComparison.Ordinal) Then
-                                        Dim resourceName As String = GetDoResourceName(op)
+                                        Dim resourceName As String = GetDoResourceName(page, op)
                                         If Not String.IsNullOrWhiteSpace(resourceName) AndAlso
                                            removalSet.Contains(resourceName) Then
                                             skipItem = True
@@ -218,10 +218,11 @@ Namespace Services
         End Function
 
         ''' <summary>
-        ''' Returns the last operand when it is a name, otherwise an empty string, which callers
+        ''' Returns the last operand when it is a name, followed by the object number of the
+        ''' XObject that the page's resources give it, otherwise an empty string, which callers
         ''' treat as no match.
         ''' </summary>
-        Private Shared Function GetDoResourceName(op As COperator) As String
+        Private Shared Function GetDoResourceName(page As PdfPage, op As COperator) As String
             If op Is Nothing Then
                 Return String.Empty
             End If
@@ -234,7 +235,10 @@ Namespace Services
             If nameOperand Is Nothing Then
                 Return String.Empty
             End If
-            Return nameOperand.Name
+            Dim resources = CType(page, PdfDictionary).Elements.GetDictionary("/Resources")
+            Dim xObjects = If(resources Is Nothing, Nothing, resources.Elements.GetDictionary("/XObject"))
+            Dim reference = If(xObjects Is Nothing, Nothing, TryCast(xObjects.Elements(nameOperand.Name), PdfReference))
+            Return If(reference Is Nothing, nameOperand.Name, nameOperand.Name & " #" & reference.ObjectNumber.ToString())
         End Function
 
         ''' <summary>

@@ -57,6 +57,9 @@ Public NotInheritable Class UpdateService
                 Throw New InvalidDataException(BilingualUi.L("update.json chưa có URL tải gói cập nhật.", "update.json 中缺少更新包下载 URL。"))
             End If
             manifest.Url = ResolvePackageUrl(feedUrl, manifest.Url)
+            If String.IsNullOrWhiteSpace(manifest.Sha256) Then
+                Throw New InvalidDataException(BilingualUi.L("update.json chưa có SHA-256 của gói cập nhật.", "update.json 中缺少更新包的 SHA-256。"))
+            End If
 
             Dim message = BilingualUi.L("Đã có CALRILIO PDF Studio ", "CALRILIO PDF Studio 新版本: ") & availableVersion.ToString() & "." & Environment.NewLine _
                 & BilingualUi.L("Phiên bản hiện tại: ", "当前版本： ") & currentVersion.ToString() & Environment.NewLine & Environment.NewLine

@@ -67,15 +67,16 @@ Public Class InformationRibbonTests
         Dim folder = TestSupport.NewTempFolder()
         Dim seen = RunWithSettings(AddressOf CheckFeedsInMainWindow, folder, "UpdateFeedUrl", New Uri(Path.Combine(folder, "update.json")).AbsoluteUri)
         Dim current = GetType(FrmMain).Assembly.GetName().Version
-        Assert.Equal(4, seen.Length)
+        Assert.Equal(5, seen.Length)
         Assert.Equal("Bạn đang dùng phiên bản mới nhất: " & current.ToString(), seen(0))
         Assert.StartsWith($"Đã có CALRILIO PDF Studio {current.Major + 1}.0.0.0.", seen(1))
         Assert.Contains("SHA-256 của gói cập nhật không khớp", seen(3))
+        Assert.Contains("update.json chưa có SHA-256", seen(4))
     End Sub
 
     ''' <summary>
-    ''' Checks three times from the ribbon: a feed of the running version, then a newer one whose
-    ''' package hash does not match, declined and then accepted.
+    ''' Checks four times from the ribbon: a feed of the running version, then a newer one whose
+    ''' package hash does not match, declined and then accepted, then a newer one with no hash.
     ''' </summary>
     Private Shared Sub CheckFeedsInMainWindow()
         Dim folder = CStr(AppDomain.CurrentDomain.GetData("folder"))
@@ -101,6 +102,9 @@ Public Class InformationRibbonTests
             check(2)
             modals.Expect(answer(DialogResult.Yes), answer(DialogResult.OK), answer(DialogResult.OK))
             check(4)
+            File.WriteAllText(feed, $"{{""version"":""{GetType(FrmMain).Assembly.GetName().Version.Major + 1}.0.0.0"",""url"":""package.zip""}}")
+            modals.Expect(answer(DialogResult.OK))
+            check(5)
             seen.AddRange(modals.Unanswered)
         End Using
         AppDomain.CurrentDomain.SetData("seen", seen.ToArray())

@@ -727,11 +727,25 @@ Public Class PdfDocumentViewTests
     Public Sub ReplacePutsTheChosenPdfInPlaceOfTheShownPage()
         Open("one", "two", "three")
         Dim replacement = TestSupport.MakePdf(Path.Combine(_folder, "new.pdf"), "new A", "new B")
-        _view.GoToNextPage()
+        ' A rectangle on the replaced page goes with it; one on the page after it follows that page.
+        For count = 1 To 2
+            _view.GoToNextPage()
+            _view.BeginShapeMode("Rectangle")
+            Mouse("MouseDown", 0.2, 0.5)
+            Mouse("MouseUp", 0.6, 0.7)
+        Next
+        _view.GoToPreviousPage()
         _modals.Expect(ChoosePath(replacement))
         _view.ReplaceSelectedPagesDialog()
         Assert.Equal({"one", "new A", "new B", "three"}, PageTexts(Working))
         Assert.Equal(1, _view.CurrentPageIndex)
+
+        _view.SaveDocumentWithEditableText()
+        For Each index In {1, 2, 3}
+            Using page = Render(_path, index)
+                Assert.Equal(index = 3, Ink(page, 0.19, 0.55, 0.02, 0.1) > 0)
+            End Using
+        Next
     End Sub
 
     <Fact>
@@ -755,16 +769,16 @@ Public Class PdfDocumentViewTests
 
     <Fact>
     Public Sub WatermarkIsAddedUpdatedAndDeleted()
-        Open("one")
+        Open("one", "two")
         _modals.Expect(FillAndClick("DRAFT", "Thêm"))
         _view.WatermarkDialog()
-        Assert.Equal({"DRAFT"}, TextObjects("Watermark").Select(Function(item) item.Text).ToArray())
+        Assert.Equal({"DRAFT", "DRAFT"}, TextObjects("Watermark").Select(Function(item) item.Text).ToArray())
         _view.SaveDocumentWithEditableText()
-        Assert.Contains("DRAFT", PageTexts(_path)(0))
+        Assert.Contains("DRAFT", PageTexts(_path)(1))
 
         _modals.Expect(FillAndClick("FINAL", "Cập nhật"))
         _view.WatermarkDialog()
-        Assert.Equal({"FINAL"}, TextObjects("Watermark").Select(Function(item) item.Text).ToArray())
+        Assert.Equal({"FINAL", "FINAL"}, TextObjects("Watermark").Select(Function(item) item.Text).ToArray())
 
         _modals.Expect(Sub(dialog) TestSupport.ClickButton(dialog, "Xóa"))
         _view.WatermarkDialog()
@@ -807,6 +821,39 @@ Public Class PdfDocumentViewTests
         Using page = Render(Working, 1)
             Assert.Equal(Color.White.ToArgb(), page.GetPixel(250, 350).ToArgb())
         End Using
+        Assert.True(_view.UndoLastAction())
+        Assert.Single(PdfWatermarkRemovalService.Scan(Working).Candidates)
+    End Sub
+
+    <Fact>
+    Public Sub WatermarkScanLeavesAPictureOfEachPageOwn()
+        _path = Path.Combine(_folder, "scans.pdf")
+        Using document As New PdfSharp.Pdf.PdfDocument()
+            For Each colour In {Color.Red, Color.Blue}
+                Dim png = Path.Combine(_folder, colour.Name & ".png")
+                Using bitmap As New Bitmap(100, 100)
+                    Using g = Graphics.FromImage(bitmap)
+                        g.Clear(colour)
+                    End Using
+                    bitmap.Save(png, Imaging.ImageFormat.Png)
+                End Using
+                Using gfx = PdfSharp.Drawing.XGraphics.FromPdfPage(document.AddPage()), image = PdfSharp.Drawing.XImage.FromFile(png)
+                    gfx.DrawImage(image, 200, 300, 100, 100)
+                End Using
+            Next
+            document.Save(_path)
+        End Using
+        ShowView()
+
+        _modals.Expect(Sub(dialog)
+                           TestSupport.ClickButton(dialog, "Quét / xóa Watermark có sẵn trong PDF...")
+                           dialog.DialogResult = DialogResult.Cancel
+                       End Sub,
+                       Sub(dialog)
+                           Assert.False(TestSupport.Descendants(dialog).OfType(Of CheckedListBox)().Single().Enabled)
+                           dialog.DialogResult = DialogResult.Cancel
+                       End Sub)
+        _view.WatermarkDialog()
     End Sub
 
     <Fact>
