@@ -383,8 +383,8 @@ Namespace Controls
                 newBounds.Height = Math.Max(30, newBounds.Height + delta.Y)
             End If
 
-            newBounds.X = Math.Max(0, newBounds.X)
-            newBounds.Y = Math.Max(0, newBounds.Y)
+            ' A left or top edge past the page stops at it while the opposite edge stays.
+            newBounds = Rectangle.FromLTRB(Math.Max(0, newBounds.Left), Math.Max(0, newBounds.Top), newBounds.Right, newBounds.Bottom)
             ' The panel is trimmed to the page, but never below the 40 x 30 minimum.
             If newBounds.Right > _pagePicture.Width Then newBounds.Width = Math.Max(40, _pagePicture.Width - newBounds.X)
             If newBounds.Bottom > _pagePicture.Height Then newBounds.Height = Math.Max(30, _pagePicture.Height - newBounds.Y)

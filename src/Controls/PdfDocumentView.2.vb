@@ -262,7 +262,9 @@ Partial Public NotInheritable Class PdfDocumentView
             y = 24
         End If
 
-        _pagePicture.Location = New Point(x, y)
+        ' A child's location is in the viewport's visible area, so the scroll offset (negative)
+        ' is added to keep the page at its place in the scrolled content.
+        _pagePicture.Location = New Point(x + _viewerViewport.AutoScrollPosition.X, y + _viewerViewport.AutoScrollPosition.Y)
     End Sub
 
     Private Sub DisposeRenderedPage()

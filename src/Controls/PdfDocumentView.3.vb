@@ -183,9 +183,9 @@ Namespace Controls
             End If
 
             ' Page clamping runs after the ratio step, so at the page edge the clamp wins over the
-            ' locked ratio.
-            groupBounds.X = Math.Max(0.0F, groupBounds.X)
-            groupBounds.Y = Math.Max(0.0F, groupBounds.Y)
+            ' locked ratio. The left and top edges stop at the page and the right and bottom
+            ' edges stay.
+            groupBounds = RectangleF.FromLTRB(Math.Max(0.0F, groupBounds.Left), Math.Max(0.0F, groupBounds.Top), groupBounds.Right, groupBounds.Bottom)
             If groupBounds.Right > _pagePicture.Width Then groupBounds.Width = Math.Max(20.0F, _pagePicture.Width - groupBounds.X)
             If groupBounds.Bottom > _pagePicture.Height Then groupBounds.Height = Math.Max(20.0F, _pagePicture.Height - groupBounds.Y)
 

@@ -417,6 +417,7 @@ Namespace Controls
                     _resizeShapeHandle = shapeHandle
                     _resizeShapeStartMouse = e.Location
                     _resizeShapeStartBounds = GetShapePixelBounds(_selectedShapeObject)
+                    _moveShapeStartPoints = _selectedShapeObject.Points.ToList()
                     _pagePicture.Capture = True
                     Return
                 End If

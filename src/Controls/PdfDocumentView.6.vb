@@ -190,16 +190,20 @@ Partial Public NotInheritable Class PdfDocumentView
             End If
         End If
         ' The final clamp keeps the shape on the picture with at least 10 px of room. It can trim
-        ' a Shift-squared shape back to a non-square at the page edge.
+        ' a Shift-squared shape back to a non-square at the page edge. A left or top edge past
+        ' the page stops at it while the opposite edge stays.
+        bounds = RectangleF.FromLTRB(Math.Max(0.0F, bounds.Left), Math.Max(0.0F, bounds.Top), bounds.Right, bounds.Bottom)
         bounds.X = Math.Max(0, Math.Min(bounds.X, _pagePicture.Width - 10))
         bounds.Y = Math.Max(0, Math.Min(bounds.Y, _pagePicture.Height - 10))
         bounds.Width = Math.Min(bounds.Width, _pagePicture.Width - bounds.X)
         bounds.Height = Math.Min(bounds.Height, _pagePicture.Height - bounds.Y)
         If String.Equals(_selectedShapeObject.ShapeType, "Drawing", StringComparison.OrdinalIgnoreCase) AndAlso _selectedShapeObject.Points.Count > 0 Then
+            ' Points are mapped from the ones held at the press, so each move starts from the
+            ' start bounds and moves do not add up.
             Dim old = _resizeShapeStartBounds
             For i = 0 To _selectedShapeObject.Points.Count - 1
-                Dim pointX = _selectedShapeObject.Points(i).X * _pagePicture.Width
-                Dim pointY = _selectedShapeObject.Points(i).Y * _pagePicture.Height
+                Dim pointX = _moveShapeStartPoints(i).X * _pagePicture.Width
+                Dim pointY = _moveShapeStartPoints(i).Y * _pagePicture.Height
                 ' Bounds under 0.1 px have no usable proportion, so points go to the left or top
                 ' edge of the new bounds instead of dividing by near zero.
                 Dim xr = If(old.Width < 0.1F, 0.0F, (pointX - old.X) / old.Width)

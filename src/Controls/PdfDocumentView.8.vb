@@ -126,10 +126,10 @@ Namespace Controls
                 bounds.Height = Math.Max(22, bounds.Height + deltaY)
             End If
 
-            ' The box is kept inside the page picture. The width and height are clamped again but
-            ' never below 45 x 22.
-            bounds.X = Math.Max(0, bounds.X)
-            bounds.Y = Math.Max(0, bounds.Y)
+            ' The box is kept inside the page picture: a left or top edge past it stops at it while
+            ' the opposite edge stays. The width and height are clamped again but never below
+            ' 45 x 22.
+            bounds = Rectangle.FromLTRB(Math.Max(0, bounds.Left), Math.Max(0, bounds.Top), bounds.Right, bounds.Bottom)
             If bounds.Right > _pagePicture.Width Then bounds.Width = Math.Max(45, _pagePicture.Width - bounds.X)
             If bounds.Bottom > _pagePicture.Height Then bounds.Height = Math.Max(22, _pagePicture.Height - bounds.Y)
 

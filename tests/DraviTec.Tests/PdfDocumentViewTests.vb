@@ -192,6 +192,16 @@ Public Class PdfDocumentViewTests
         Assert.InRange(Picture.Width, viewport.ClientSize.Width - 41, viewport.ClientSize.Width - 39)
         _view.FitPage()
         Assert.Equal(fitted, Picture.Width)
+
+        ' A zoom while the view is scrolled down keeps the page at its place in the scrolled
+        ' content: scrolled back up, its top is 24 px down, with no gap above it.
+        For count = 1 To 4
+            _view.ZoomInDocument()
+        Next
+        viewport.AutoScrollPosition = New Point(0, 100000)
+        _view.ZoomInDocument()
+        viewport.AutoScrollPosition = Point.Empty
+        Assert.Equal(24, Picture.Top)
     End Sub
 
 #End Region
@@ -504,6 +514,37 @@ Public Class PdfDocumentViewTests
     End Sub
 
     <Fact>
+    Public Sub DrawingResizedByItsHandlesFollowsThePointer()
+        Open("one")
+        _view.BeginDrawingMode()
+        Mouse("MouseDown", 0.3, 0.5)
+        Mouse("MouseMove", 0.4, 0.55)
+        Mouse("MouseMove", 0.5, 0.6)
+        Mouse("MouseUp", 0.5, 0.6)
+        Dim points = Field(Of List(Of PdfShapeObject))("_shapeObjects").Single().Points
+        Dim right = CInt(Picture.Width * 0.5)
+        Dim bottom = CInt(Picture.Height * 0.6)
+
+        ' The corner handle is dragged in two moves; the far end lands under the pointer.
+        MouseAt("MouseDown", right, bottom)
+        MouseAt("MouseMove", right + 20, bottom + 20)
+        MouseAt("MouseMove", right + 40, bottom + 40)
+        MouseAt("MouseUp", right + 40, bottom + 40)
+        Assert.InRange(points.Last().X * Picture.Width, right + 39, right + 41)
+        Assert.InRange(points.Last().Y * Picture.Height, bottom + 39, bottom + 41)
+
+        ' The left handle dragged past the page stops the left end at the page edge; the right
+        ' end stays.
+        Dim left = CInt(Picture.Width * 0.3)
+        Dim middle = (CInt(Picture.Height * 0.5) + bottom + 40) \ 2
+        MouseAt("MouseDown", left, middle)
+        MouseAt("MouseMove", -30, middle)
+        MouseAt("MouseUp", -30, middle)
+        Assert.Equal(0, points.First().X)
+        Assert.InRange(points.Last().X * Picture.Width, right + 39, right + 41)
+    End Sub
+
+    <Fact>
     Public Sub MarqueeOverTwoObjectsThenDeleteRemovesBoth()
         Open("one")
         For Each top In {0.4, 0.7}
@@ -521,6 +562,55 @@ Public Class PdfDocumentViewTests
             Assert.Equal(0, Ink(page, 0.25, 0.35, 0.4, 0.6))
         End Using
         Assert.Equal("one", PageTexts(_path)(0))
+    End Sub
+
+    ''' <summary>
+    ''' The left handle of an image, a text and a group, each dragged past the page's left edge:
+    ''' the left side stops at the edge and the right side stays where it was.
+    ''' </summary>
+    <Fact>
+    Public Sub LeftHandlesDraggedPastThePageKeepTheRightEdge()
+        Open("one")
+        Dim dragPastThePage = Sub(tag As String)
+                                  Dim handle = TestSupport.Descendants(Picture).Single(Function(control) Equals(control.Tag, tag) AndAlso control.Visible)
+                                  Dim raise = Sub(eventName As String) GetType(Control).GetMethod("On" & eventName, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(handle, {New MouseEventArgs(MouseButtons.Left, 1, 3, 3, 0)})
+                                  Cursor.Position = handle.PointToScreen(New Point(3, 3))
+                                  raise("MouseDown")
+                                  Cursor.Position = Picture.PointToScreen(New Point(-40, handle.Top))
+                                  raise("MouseMove")
+                                  raise("MouseUp")
+                              End Sub
+
+        _view.InsertImageOnCurrentPage(TestSupport.MakeRedPng(_folder))
+        Dim image = Field(Of List(Of PdfImageObject))("_editableImageObjects").Single()
+        Dim imageRight = image.XRatio + image.WidthRatio
+        dragPastThePage("imgresize:L")
+        Assert.Equal(0, image.XRatio)
+        Assert.InRange(image.XRatio + image.WidthRatio, imageRight - 0.002, imageRight + 0.002)
+
+        _view.BeginAddTextMode()
+        Mouse("MouseDown", 0.2, 0.6)
+        Field(Of TextBox)("_textEditor").Text = "Resized"
+        TestSupport.ClickButton(Field(Of Panel)("_textOverlay"), "Áp dụng")
+        Dim text = TextObjects("").Single()
+        Dim textRight = text.XRatio + text.WidthRatio
+        dragPastThePage("resize:L")
+        Assert.Equal(0, text.XRatio)
+        Assert.InRange(text.XRatio + text.WidthRatio, textRight - 0.002, textRight + 0.002)
+
+        For Each top In {0.75, 0.85}
+            _view.BeginShapeMode("Rectangle")
+            Mouse("MouseDown", 0.3, top)
+            Mouse("MouseUp", 0.6, top + 0.05)
+        Next
+        Mouse("MouseDown", 0.1, 0.72)
+        Mouse("MouseMove", 0.5, 0.8)
+        Mouse("MouseUp", 0.9, 0.95)
+        dragPastThePage("groupresize:L")
+        For Each shape In Field(Of List(Of PdfShapeObject))("_shapeObjects")
+            Assert.Equal(0, shape.X1Ratio)
+            Assert.InRange(shape.X2Ratio, 0.598, 0.602)
+        Next
     End Sub
 
     <Fact>
