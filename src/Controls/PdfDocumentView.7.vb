@@ -125,12 +125,12 @@ Partial Public NotInheritable Class PdfDocumentView
         Dim mnuDuplicate = New ToolStripMenuItem(BilingualUi.T("Nhân bản")) With {.Tag = "Nhân bản"}
         Dim mnuProperties = New ToolStripMenuItem(BilingualUi.T("Thuộc tính...")) With {.Tag = "Thuộc tính..."}
         Dim mnuDelete = New ToolStripMenuItem(BilingualUi.T("Xóa")) With {.Tag = "Xóa", .ForeColor = Color.Firebrick}
-        ' Only Edit is bound to this item. The other entries act on the current selection.
+        ' Every entry acts on this item, the one right-clicked, whatever is selected.
         AddHandler mnuEdit.Click, Sub() BeginInlineTextEdit(item)
-        AddHandler mnuCopy.Click, Sub() CopyEditableTextObject(_selectedTextObject)
-        AddHandler mnuDuplicate.Click, Sub() DuplicateEditableTextObject(_selectedTextObject)
-        AddHandler mnuProperties.Click, Sub() EditEditableTextObject(_selectedTextObject)
-        AddHandler mnuDelete.Click, Sub() DeleteEditableTextObject(_selectedTextObject)
+        AddHandler mnuCopy.Click, Sub() CopyEditableTextObject(item)
+        AddHandler mnuDuplicate.Click, Sub() DuplicateEditableTextObject(item)
+        AddHandler mnuProperties.Click, Sub() EditEditableTextObject(item)
+        AddHandler mnuDelete.Click, Sub() DeleteEditableTextObject(item)
         ctxMenu.Items.Add(mnuEdit)
         ctxMenu.Items.Add(New ToolStripSeparator())
         ctxMenu.Items.Add(mnuCopy)

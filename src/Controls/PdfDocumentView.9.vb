@@ -294,7 +294,9 @@ Namespace Controls
                 Using output As New Bitmap(Math.Max(1, sourceImage.Width), Math.Max(1, sourceImage.Height), Imaging.PixelFormat.Format32bppArgb)
                     Using canvas As Graphics = Graphics.FromImage(output)
                         canvas.Clear(Color.Transparent)
-                        canvas.DrawImageUnscaled(sourceImage, 0, 0)
+                        ' Drawn to the pixel size, so a source stored at another resolution than
+                        ' the canvas is not scaled by its dpi.
+                        canvas.DrawImage(sourceImage, New Rectangle(0, 0, output.Width, output.Height))
                     End Using
 
                     RemoveConnectedBackground(output, 62)

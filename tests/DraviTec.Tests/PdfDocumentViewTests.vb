@@ -316,6 +316,25 @@ Public Class PdfDocumentViewTests
     End Sub
 
     <Fact>
+    Public Sub ContextMenuDeleteRemovesTheTextRightClicked()
+        Open("one")
+        For Each top In {0.3, 0.5}
+            _view.BeginAddTextMode()
+            Mouse("MouseDown", 0.2, top)
+            Field(Of TextBox)("_textEditor").Text = If(top < 0.4, "first", "second")
+            TestSupport.ClickButton(Field(Of Panel)("_textOverlay"), "Áp dụng")
+        Next
+        Dim texts = TextObjects("")
+        ClickText(texts(0), 1)
+
+        Dim target As Control = TextPanel(texts(1)).Controls.OfType(Of Label)().Single()
+        GetType(Control).GetMethod("OnMouseDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(target, {New MouseEventArgs(MouseButtons.Right, 1, 5, 5, 0)})
+        target.ContextMenuStrip.Items.Cast(Of ToolStripItem)().First(Function(entry) CStr(entry.Tag) = "Xóa").PerformClick()
+
+        Assert.Equal({"first"}, TextObjects("").Select(Function(item) item.Text).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub TextFormatRibbonBoldAndColourAreSaved()
         _path = TestSupport.MakePdf(Path.Combine(_folder, "doc.pdf"), "one")
         Using main As New Forms.FrmMain({_path})
