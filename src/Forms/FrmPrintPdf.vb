@@ -614,8 +614,11 @@ Namespace Forms
 
             Using document As New PrintDocument()
                 ' The dialog edits a clone, so cancelling leaves _printerSettings untouched.
-                ' ClonePrinterSettings carries over only the printer name, copies and collate.
+                ' ClonePrinterSettings carries over only the printer name, copies, collate and
+                ' duplex. The dialog starts from the form's paper, copies and orientation.
                 document.PrinterSettings = ClonePrinterSettings(_printerSettings)
+                document.PrinterSettings.Copies = Convert.ToInt16(_numCopies.Value)
+                document.DefaultPageSettings.Landscape = _chkLandscape.Checked
                 ApplySelectedPaper(document)
 
                 Using dialog As New PrintDialog() With {
@@ -626,17 +629,22 @@ Namespace Forms
                     .PrintToFile = False
                 }
                     If dialog.ShowDialog(Me) = DialogResult.OK Then
-                        ' After OK, the combo is moved to the printer picked in the dialog and the
-                        ' paper list is rebuilt for that printer.
-                        _printerSettings = ClonePrinterSettings(document.PrinterSettings)
-                        Dim printerName As String = _printerSettings.PrinterName
+                        ' After OK, the combo is moved to the printer picked in the dialog, which
+                        ' gives it fresh settings; the dialog's settings then replace them, the
+                        ' paper list is rebuilt for that printer and the form shows the dialog's
+                        ' paper, copies and orientation, which printing reads.
+                        Dim printerName As String = document.PrinterSettings.PrinterName
                         For i As Integer = 0 To _cmbPrinter.Items.Count - 1
                             If String.Equals(CStr(_cmbPrinter.Items(i)), printerName, StringComparison.OrdinalIgnoreCase) Then
                                 _cmbPrinter.SelectedIndex = i
                                 Exit For
                             End If
                         Next
+                        _printerSettings = ClonePrinterSettings(document.PrinterSettings)
                         PopulatePaperSizes()
+                        _cmbPaper.SelectedItem = If(_cmbPaper.Items.OfType(Of PaperChoice)().FirstOrDefault(Function(choice) String.Equals(choice.Size.PaperName, document.DefaultPageSettings.PaperSize.PaperName, StringComparison.OrdinalIgnoreCase)), _cmbPaper.SelectedItem)
+                        _numCopies.Value = Math.Max(_numCopies.Minimum, Math.Min(_numCopies.Maximum, document.PrinterSettings.Copies))
+                        _chkLandscape.Checked = document.DefaultPageSettings.Landscape
                     End If
                 End Using
             End Using
@@ -737,6 +745,7 @@ Namespace Forms
                 result.PrinterName = source.PrinterName
                 result.Copies = source.Copies
                 result.Collate = source.Collate
+                result.Duplex = source.Duplex
             End If
             Return result
         End Function

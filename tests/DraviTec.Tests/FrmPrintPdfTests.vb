@@ -9,6 +9,30 @@ Public Class FrmPrintPdfTests
     End Sub
 
     ''' <summary>
+    ''' The copies chosen in the printer's dialog (Mono's has no paper or orientation) show in the
+    ''' form, which prints with them; the form's landscape choice stays.
+    ''' </summary>
+    <Fact>
+    Public Sub PrinterPropertiesChoicesReachTheForm()
+        Dim source = TestSupport.MakePdf(Path.Combine(TestSupport.NewTempFolder(), "one.pdf"), "one")
+        Using document = PdfiumDocumentLoader.Load(source), form As New FrmPrintPdf(document, source, 0, Nothing), modals As New ModalAnswers()
+            Dim field = Function(name As String) GetType(FrmPrintPdf).GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(form)
+            form.Show()
+            CType(field("_cmbPrinter"), ComboBox).SelectedItem = "PDF"
+            CType(field("_chkLandscape"), CheckBox).Checked = True
+            modals.Expect(Sub(dialog)
+                              TestSupport.Descendants(dialog).OfType(Of NumericUpDown)().Single().Value = 3D
+                              TestSupport.ClickButton(dialog, "OK")
+                          End Sub)
+            CType(field("_btnProperties"), Button).PerformClick()
+
+            Assert.Empty(modals.Unanswered)
+            Assert.Equal(3D, CType(field("_numCopies"), NumericUpDown).Value)
+            Assert.True(CType(field("_chkLandscape"), CheckBox).Checked)
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' Prints pages 2–4 of a five-page PDF through the dialog's own Print button to the cups-pdf
     ''' printer "PDF" (setup-printer.sh), which writes the job to $HOME/PDF.
     ''' </summary>
