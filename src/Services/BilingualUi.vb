@@ -711,8 +711,11 @@ Namespace Services
             If items Is Nothing Then Return
             For Each item As ToolStripItem In items
                 If item Is Nothing Then Continue For
-                Dim originalText = GetOriginalText(item, item.Text)
-                item.Text = T(originalText)
+                ' Hosted text and combo boxes keep their Text, as the boxes themselves do in Apply.
+                If TypeOf item IsNot ToolStripTextBox AndAlso TypeOf item IsNot ToolStripComboBox Then
+                    Dim originalText = GetOriginalText(item, item.Text)
+                    item.Text = T(originalText)
+                End If
                 ' Only ToolStripMenuItem sub-items are visited; drop-down items attached to other
                 ' item kinds keep their text.
                 Dim menuItem = TryCast(item, ToolStripMenuItem)

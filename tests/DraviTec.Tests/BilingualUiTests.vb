@@ -19,6 +19,19 @@ Public Class BilingualUiTests
         Assert.Equal("TRANG CHỦ", BilingualUi.T("首页"))
     End Sub
 
+    <Fact>
+    Public Sub ApplyAgainKeepsWhatIsTypedInAToolStripBox()
+        Dim box As New ToolStripTextBox() With {.Text = "Mở"}
+        Using form As New Form(), strip As New ToolStrip()
+            strip.Items.Add(box)
+            form.Controls.Add(strip)
+            BilingualUi.Apply(form)
+            box.Text = "report.pdf"
+            BilingualUi.Apply(form)
+        End Using
+        Assert.Equal("report.pdf", box.Text)
+    End Sub
+
     ''' <summary>
     ''' The language a fresh start of the program loads: BilingualUi is first touched in a new
     ''' AppDomain, which runs its type initializer on the settings file again.
