@@ -148,7 +148,10 @@ Partial Public NotInheritable Class PdfDocumentView
 
                 Case "arrow"
                     ' The arrow head sits at (x2, y2). Its size is in multiples of the pen width.
-                    strokePen.CustomEndCap = New AdjustableArrowCap(5, 6, True)
+                    ' The pen keeps its own copy of the cap, so this one is disposed at once.
+                    Using arrowCap As New AdjustableArrowCap(5, 6, True)
+                        strokePen.CustomEndCap = arrowCap
+                    End Using
                     g.DrawLine(strokePen, x1, y1, x2, y2)
 
                 Case "drawing"
@@ -492,8 +495,8 @@ Partial Public NotInheritable Class PdfDocumentView
     ''' selection is reconciled.
     ''' </summary>
     Public Sub DeleteSelectedShape()
-        CaptureUndoPoint("Xóa Shape", False)
         If _selectedShapeObject Is Nothing Then Return
+        CaptureUndoPoint("Xóa Shape", False)
         Dim deletedId As String = _selectedShapeObject.Id
         _shapeObjects.Remove(_selectedShapeObject)
         _selectedObjectIds.Remove(deletedId)

@@ -148,8 +148,10 @@ Partial Public NotInheritable Class PdfDocumentView
         _pagePicture.Invalidate()
     End Sub
 
+    ''' <summary>
+    ''' The undo point is taken by ApplySelectedShapeRotation, so a step undoes in one.
+    ''' </summary>
     Public Sub RotateSelectedShape(delta As Double)
-        CaptureUndoPoint("Xoay Shape", False)
         If _selectedShapeObject Is Nothing Then Return
         ApplySelectedShapeRotation(_selectedShapeObject.Rotation + delta)
     End Sub

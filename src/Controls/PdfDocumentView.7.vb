@@ -101,6 +101,9 @@ Partial Public NotInheritable Class PdfDocumentView
                 .Tag = item
             }
             panel.Controls.Add(label)
+        Else
+            ' Without a label the font only sized the box.
+            font.Dispose()
         End If
 
         ' Đăng ký events cho panel (và label nếu có)

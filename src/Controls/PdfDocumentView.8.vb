@@ -201,8 +201,8 @@ Namespace Controls
         End Sub
 
         Private Sub PasteEditableTextObject()
-            CaptureUndoPoint("Dán văn bản", False)
             If _copiedTextObject Is Nothing OrElse PageCount <= 0 Then Return
+            CaptureUndoPoint("Dán văn bản", False)
             ' The paste goes to the current page, not the source page. It is shifted by 2% of the
             ' page so it does not cover the original, capped at 0.95. Example: XRatio 0.50 becomes
             ' 0.52, and 0.94 becomes 0.95.

@@ -458,9 +458,9 @@ Namespace Controls
         ''' negative result, e.g. 0 -&gt; 270.
         ''' </summary>
         Public Sub RotateSelectedImage(clockwise As Boolean)
-            CaptureUndoPoint("Xoay hình ảnh", False)
-            ' A locked image is not rotated.
+            ' A locked image is not rotated, and then no undo point is taken.
             If _selectedImageObject IsNot Nothing AndAlso Not _selectedImageObject.IsLocked Then
+                CaptureUndoPoint("Xoay hình ảnh", False)
                 If clockwise Then
                     _selectedImageObject.Rotation = (_selectedImageObject.Rotation + 90) Mod 360
                 Else

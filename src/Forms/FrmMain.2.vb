@@ -287,7 +287,7 @@ Partial Public NotInheritable Class FrmMain
                     ' Only the first exported image is opened.
                     Me.OpenConvertedFile(images(0))
                 End If
-                MessageBox.Show(Me, BilingualUi.L("Chuyển đổi hoàn tất.", "转换完成。") & Environment.NewLine & BilingualUi.L("Đã xuất ", "已导出 ") & images.Count.ToString() & BilingualUi.L(" trang vào:", " 页到：") & Environment.NewLine & Path.GetDirectoryName(images(0)), BilingualUi.L("Chuyển đổi", "转换"), MessageBoxButtons.OK, MessageBoxIcon.Information)
+                MessageBox.Show(Me, BilingualUi.L("Chuyển đổi hoàn tất.", "转换完成。") & Environment.NewLine & BilingualUi.L("Đã xuất ", "已导出 ") & images.Count.ToString() & BilingualUi.L(" trang vào:", " 页到：") & Environment.NewLine & Path.GetDirectoryName(If(images.Count > 0, images(0), dialog.FileName)), BilingualUi.L("Chuyển đổi", "转换"), MessageBoxButtons.OK, MessageBoxIcon.Information)
             Catch ex As Exception
                 Me.ShowError("Không thể chuyển PDF sang hình ảnh.", ex)
             Finally

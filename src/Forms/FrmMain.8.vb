@@ -279,8 +279,10 @@ Namespace Forms
                                   TextFormatFlags.EndEllipsis Or TextFormatFlags.SingleLine Or TextFormatFlags.VerticalCenter)
 
             Dim closeRect As New Rectangle(rect.Right - 25, rect.Top + 6, 18, 18)
-            TextRenderer.DrawText(e.Graphics, "×", New Font("Segoe UI", 10, FontStyle.Bold), closeRect, TextMuted,
-                                  TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter)
+            Using closeFont As New Font("Segoe UI", 10, FontStyle.Bold)
+                TextRenderer.DrawText(e.Graphics, "×", closeFont, closeRect, TextMuted,
+                                      TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter)
+            End Using
         End Sub
 
         Private Sub Tabs_MouseDown(sender As Object, e As MouseEventArgs)

@@ -200,7 +200,7 @@ Namespace Services
                                              ' of the top-left corner.
                                              graphics.TranslateTransform(page.Width.Point / 2R, page.Height.Point / 2R)
                                              graphics.RotateTransform(angle)
-                                             graphics.DrawString(text, font, brush, New XRect(-page.Width.Point / 2R, -fontSize, page.Width.Point, fontSize * 2.5), XStringFormats.Center)
+                                             graphics.DrawString(text, font, brush, New XRect(-page.Width.Point / 2R, -safeSize, page.Width.Point, safeSize * 2.5), XStringFormats.Center)
                                              graphics.Restore(state)
                                          End Using
                                      Next
