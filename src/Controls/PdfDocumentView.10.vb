@@ -509,6 +509,14 @@ Namespace Controls
                         im.PageIndex -= sortedTargets.Where(Function(ti) ti < im.PageIndex).Count()
                     End If
                 Next
+                For i = _shapeObjects.Count - 1 To 0 Step -1
+                    Dim sh = _shapeObjects(i)
+                    If sortedTargets.Contains(sh.PageIndex) Then
+                        _shapeObjects.RemoveAt(i)
+                    Else
+                        sh.PageIndex -= sortedTargets.Where(Function(ti) ti < sh.PageIndex).Count()
+                    End If
+                Next
 
                 DocumentSession.IsDirty = True
                 ' The page count is the one before deletion. With 10 pages and 3 deleted,
@@ -532,6 +540,7 @@ Namespace Controls
             Try
                 ReleasePdfDocumentForWrite()
                 PdfPageService.DuplicatePage(DocumentSession.WorkingPath, pageIndex)
+                ShiftObjectsAfterPage(pageIndex, 1)
                 DocumentSession.IsDirty = True
                 ' The view moves to the index right after the duplicated source page.
                 DocumentSession.CurrentPageIndex = pageIndex + 1
@@ -540,6 +549,22 @@ Namespace Controls
             Finally
                 ReloadDocument()
             End Try
+        End Sub
+
+        ''' <summary>
+        ''' Pages put in after pageIndex push the objects of the later pages on by their count, so
+        ''' they stay with their pages.
+        ''' </summary>
+        Private Sub ShiftObjectsAfterPage(pageIndex As Integer, count As Integer)
+            For Each textObject In _editableTextObjects.Where(Function(item) item.PageIndex > pageIndex)
+                textObject.PageIndex += count
+            Next
+            For Each imageObject In _editableImageObjects.Where(Function(item) item.PageIndex > pageIndex)
+                imageObject.PageIndex += count
+            Next
+            For Each shapeObject In _shapeObjects.Where(Function(item) item.PageIndex > pageIndex)
+                shapeObject.PageIndex += count
+            Next
         End Sub
 
     End Class

@@ -42,8 +42,8 @@ Partial Public NotInheritable Class PdfDocumentView
                 End If
             Next
 
-            ' Same remapping as for text objects. The two loops must stay identical or images and
-            ' text drift apart.
+            ' Same remapping as for text objects. The loops must stay identical or images, shapes
+            ' and text drift apart.
             For Each imageObject In _editableImageObjects
                 If imageObject.PageIndex = sourceIndex Then
                     imageObject.PageIndex = targetIndex
@@ -51,6 +51,15 @@ Partial Public NotInheritable Class PdfDocumentView
                     imageObject.PageIndex -= 1
                 ElseIf sourceIndex > targetIndex AndAlso imageObject.PageIndex >= targetIndex AndAlso imageObject.PageIndex < sourceIndex Then
                     imageObject.PageIndex += 1
+                End If
+            Next
+            For Each shapeObject In _shapeObjects
+                If shapeObject.PageIndex = sourceIndex Then
+                    shapeObject.PageIndex = targetIndex
+                ElseIf sourceIndex < targetIndex AndAlso shapeObject.PageIndex > sourceIndex AndAlso shapeObject.PageIndex <= targetIndex Then
+                    shapeObject.PageIndex -= 1
+                ElseIf sourceIndex > targetIndex AndAlso shapeObject.PageIndex >= targetIndex AndAlso shapeObject.PageIndex < sourceIndex Then
+                    shapeObject.PageIndex += 1
                 End If
             Next
 
@@ -137,6 +146,7 @@ Partial Public NotInheritable Class PdfDocumentView
         Try
             ReleasePdfDocumentForWrite()
             PdfPageService.InsertPdf(DocumentSession.WorkingPath, insertAfter, sourcePdf)
+            ShiftObjectsAfterPage(insertAfter, PdfPageService.GetPageCount(sourcePdf))
             DocumentSession.IsDirty = True
             DocumentSession.CurrentPageIndex = insertAfter + 1
         Catch ex As Exception
@@ -157,6 +167,7 @@ Partial Public NotInheritable Class PdfDocumentView
         Try
             ReleasePdfDocumentForWrite()
             PdfPageService.InsertBlankPage(DocumentSession.WorkingPath, insertAfter)
+            ShiftObjectsAfterPage(insertAfter, 1)
             DocumentSession.IsDirty = True
             DocumentSession.CurrentPageIndex = insertAfter + 1
         Catch ex As Exception

@@ -210,6 +210,7 @@ Partial Public NotInheritable Class PdfDocumentView
                                             CaptureUndoPoint("Dán trang", True)
                                             ReleasePdfDocumentForWrite()
                                             PdfPageService.InsertPageCopy(DocumentSession.WorkingPath, sourcePageIndex, insertIndex)
+                                            ShiftObjectsAfterPage(insertIndex, 1)
                                             DocumentSession.IsDirty = True
                                             DocumentSession.CurrentPageIndex = insertIndex + 1
                                         Catch ex As Exception

@@ -675,6 +675,22 @@ Public Class PdfDocumentViewTests
 
 #Region "Pages"
 
+    ''' <summary>
+    ''' Draws a rectangle with the mouse on the page after the shown one and comes back, so a page
+    ''' tool can be checked to carry the drawn object with its page.
+    ''' </summary>
+    Private Sub DrawOnTheNextPage()
+        _view.GoToNextPage()
+        _view.BeginShapeMode("Rectangle")
+        Mouse("MouseDown", 0.2, 0.5)
+        Mouse("MouseUp", 0.6, 0.7)
+        _view.GoToPreviousPage()
+    End Sub
+
+    Private Function ShapePages() As Integer()
+        Return Field(Of List(Of PdfShapeObject))("_shapeObjects").Select(Function(item) item.PageIndex).ToArray()
+    End Function
+
     <Fact>
     Public Sub RotateCurrentTurnsOnlyTheShownPage()
         Open("one", "two")
@@ -690,38 +706,69 @@ Public Class PdfDocumentViewTests
     Public Sub DeleteCurrentPageAsksThenShowsTheNextPage()
         Open("one", "two", "three")
         _view.GoToNextPage()
+        DrawOnTheNextPage()
         _modals.Expect(ModalAnswers.Reply(DialogResult.Yes), ModalAnswers.Reply(DialogResult.Yes))
         _view.DeleteCurrentPage()
         Assert.Equal({"one", "three"}, PageTexts(Working))
         Assert.Equal(1, _view.CurrentPageIndex)
+        Assert.Equal({1}, ShapePages())
 
         _view.DeleteCurrentPage()
         Assert.Equal({"one"}, PageTexts(Working))
         Assert.Equal(0, _view.CurrentPageIndex)
+        Assert.Empty(ShapePages())
     End Sub
 
     <Fact>
     Public Sub DuplicateCurrentPageShowsTheCopy()
         Open("one", "two")
+        DrawOnTheNextPage()
         _view.DuplicateCurrentPage()
         Assert.Equal({"one", "one", "two"}, PageTexts(Working))
         Assert.Equal(1, _view.CurrentPageIndex)
+        Assert.Equal({2}, ShapePages())
+    End Sub
+
+    <Fact>
+    Public Sub PastedPageGoesAfterTheShownPage()
+        Open("one", "two")
+        DrawOnTheNextPage()
+        Dim menu = Field(Of ContextMenuStrip)("_pageContextMenu")
+        menu.Items.Cast(Of ToolStripItem)().First(Function(entry) entry.Text = "Sao chép").PerformClick()
+        menu.Items.Cast(Of ToolStripItem)().First(Function(entry) entry.Text = "Dán").PerformClick()
+        Assert.Equal({"one", "one", "two"}, PageTexts(Working))
+        Assert.Equal(1, _view.CurrentPageIndex)
+        Assert.Equal({2}, ShapePages())
     End Sub
 
     <Fact>
     Public Sub MoveCurrentPageFollowsThePage()
         Open("one", "two", "three")
+        DrawOnTheNextPage()
         _view.MoveCurrentPage(1)
         Assert.Equal({"two", "one", "three"}, PageTexts(Working))
         Assert.Equal(1, _view.CurrentPageIndex)
+        Assert.Equal({0}, ShapePages())
     End Sub
 
     <Fact>
     Public Sub InsertBlankPageAfterCurrentShowsIt()
         Open("one", "two")
+        DrawOnTheNextPage()
         _view.InsertBlankPageAfterCurrent()
         Assert.Equal({"one", "", "two"}, PageTexts(Working))
         Assert.Equal(1, _view.CurrentPageIndex)
+        Assert.Equal({2}, ShapePages())
+    End Sub
+
+    <Fact>
+    Public Sub InsertedPdfGoesAfterTheShownPage()
+        Open("one", "two")
+        DrawOnTheNextPage()
+        _view.InsertPdfAfterCurrent(TestSupport.MakePdf(Path.Combine(_folder, "add.pdf"), "add A", "add B"))
+        Assert.Equal({"one", "add A", "add B", "two"}, PageTexts(Working))
+        Assert.Equal(1, _view.CurrentPageIndex)
+        Assert.Equal({3}, ShapePages())
     End Sub
 
     <Fact>
