@@ -212,7 +212,8 @@ Namespace Controls
                 ' The dialog shows the first Watermark object. When one exists, Apply changes
                 ' every Watermark object and Delete removes them all. The all-pages checkbox is
                 ' used only when adding.
-                Dim existing = _editableTextObjects.FirstOrDefault(Function(existingItem) String.Equals(existingItem.Role, "Watermark", StringComparison.OrdinalIgnoreCase))
+                Dim watermarks = _editableTextObjects.Where(Function(existingItem) String.Equals(existingItem.Role, "Watermark", StringComparison.OrdinalIgnoreCase)).ToList()
+                Dim existing = watermarks.FirstOrDefault()
                 Dim watermarkText As New TextBox With {.Location = New Point(18, 42), .Size = New Size(484, 27), .Text = If(existing Is Nothing, "CALRILIO PDF Studio", existing.Text)}
                 ' Stored values are clamped to the control range before being assigned, so a
                 ' watermark whose font size is outside 18–150 still opens the dialog instead of
@@ -275,7 +276,7 @@ Namespace Controls
                                                           })
                                                       Next
                                                   Else
-                                                      For Each watermarkItem In _editableTextObjects.Where(Function(item) String.Equals(item.Role, "Watermark", StringComparison.OrdinalIgnoreCase))
+                                                      For Each watermarkItem In watermarks
                                                           watermarkItem.Text = targetText
                                                           watermarkItem.FontSize = targetFont
                                                           watermarkItem.Rotation = targetRotation
@@ -296,7 +297,7 @@ Namespace Controls
                                                        Return
                                                    End If
                                                    CaptureUndoPoint("Watermark", False)
-                                                   _editableTextObjects.RemoveAll(Function(item) String.Equals(item.Role, "Watermark", StringComparison.OrdinalIgnoreCase))
+                                                   _editableTextObjects.RemoveAll(AddressOf watermarks.Contains)
                                                    DocumentSession.IsDirty = True
                                                    RefreshEditableTextOverlays()
                                                    dlg.DialogResult = DialogResult.OK
