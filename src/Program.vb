@@ -64,10 +64,10 @@ Friend Module Program
             Dim exePath = Assembly.GetExecutingAssembly().Location
             Dim baseDir = AppDomain.CurrentDomain.BaseDirectory
             Dim version = Assembly.GetExecutingAssembly().GetName().Version.ToString()
-            Dim sourcePath = Path.Combine(baseDir, "CALRILIO_RUNTIME_INFO.txt")
+            Dim runtimeInfoPath = Path.Combine(baseDir, "CALRILIO_RUNTIME_INFO.txt")
             ' Rewritten on every start as UTF-8 without a BOM. The timestamp is local time. A
             ' failed write, for example to a read-only install folder, is ignored.
-            File.WriteAllLines(sourcePath, New String() {"ExePath=" & exePath, "Version=" & version, "UpdateEngine=CmdV9-DirectTemp-VerifiedRuntime", "BaseDir=" & baseDir, "StartedAt=" & DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss")}, New UTF8Encoding(False))
+            File.WriteAllLines(runtimeInfoPath, New String() {"ExePath=" & exePath, "Version=" & version, "UpdateEngine=CmdV9-DirectTemp-VerifiedRuntime", "BaseDir=" & baseDir, "StartedAt=" & DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss")}, New UTF8Encoding(False))
 
             Dim tempDir = Path.Combine(Path.GetTempPath(), "DraviTecUpdate")
             Directory.CreateDirectory(tempDir)

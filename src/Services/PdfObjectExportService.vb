@@ -432,7 +432,7 @@ Public NotInheritable Class PdfObjectExportService
     Private Shared Sub DrawMultilineText(gfx As XGraphics, text As String, font As XFont, brush As XBrush, x As Double, y As Double, availableWidth As Double, alignment As String)
         ' CRLF and lone CR are turned into LF before splitting, so every break style gives one
         ' line, and empty lines still take up space.
-        Dim lines = text.Replace(Environment.NewLine, Convert.ToChar(10).ToString()).Replace(Convert.ToChar(13).ToString(), Convert.ToChar(10).ToString()).Split({Convert.ToChar(10)})
+        Dim lines = text.Replace(Environment.NewLine, vbLf).Replace(vbCr, vbLf).Split({ControlChars.Lf})
         ' Line spacing is at least 1.28 times the font size. A 12pt font gives 15.36pt.
         Dim lineHeight As Double = Math.Max(font.Size * 1.28, font.GetHeight())
         Dim currentY = y

@@ -80,12 +80,12 @@ Namespace Services
 
             ' The last resort is any installed language. Directory.GetFiles gives no guaranteed
             ' order, so which file is picked can vary.
-            Dim firstLanuage = Directory.GetFiles(tessDataPath, "*.traineddata").FirstOrDefault()
-            If String.IsNullOrWhiteSpace(firstLanuage) Then
+            Dim firstLanguage = Directory.GetFiles(tessDataPath, "*.traineddata").FirstOrDefault()
+            If String.IsNullOrWhiteSpace(firstLanguage) Then
                 Return String.Empty
             End If
 
-            Return Path.GetFileNameWithoutExtension(firstLanuage)
+            Return Path.GetFileNameWithoutExtension(firstLanguage)
         End Function
 
         ''' <summary>
@@ -168,16 +168,15 @@ Namespace Services
                                                         ' Size ratios are clamped to [0.005, 1] so no box
                                                         ' has zero size. X and Y are clamped to [0, 1], but
                                                         ' X plus width can still exceed 1.
-                                                        Dim boxHeightRatio = Math.Max(0.005R, Math.Min(1.0R, rect.Height / height))
+                                                        Dim hRatio = Math.Max(0.005R, Math.Min(1.0R, rect.Height / height))
                                                         Dim resolvedFontName = CjkTextSupport.ResolveFontName(lineText, "Arial")
                                                         ' No attributes are passed, so the size comes from
                                                         ' the box height alone.
                                                         Dim resolvedFontSize = ResolveDetectedFontSize(rect.Height, sourceDpi, Nothing)
                                                         Dim looksBold = LooksBoldFromPixels(workingBitmap, rect)
-                                                        Dim x = Math.Max(0.0R, Math.Min(1.0R, CDbl(rect.X1) / width))
-                                                        Dim y = Math.Max(0.0R, Math.Min(1.0R, CDbl(rect.Y1) / height))
-                                                        Dim wRatio = Math.Max(0.005R, Math.Min(1.0R, CDbl(rect.Width) / width))
-                                                        Dim hRatio = boxHeightRatio
+                                                        Dim x = Math.Max(0.0R, Math.Min(1.0R, rect.X1 / width))
+                                                        Dim y = Math.Max(0.0R, Math.Min(1.0R, rect.Y1 / height))
+                                                        Dim wRatio = Math.Max(0.005R, Math.Min(1.0R, rect.Width / width))
 
                                                         ' The Source fields and the single erase rectangle
                                                         ' repeat the detected box in page ratios, so the
@@ -312,8 +311,8 @@ Namespace Services
                 Return False
             End If
 
-            Dim avgRunLength = CDbl(darkPixels) / CDbl(horizontalRuns)
-            Dim density = CDbl(darkPixels) / CDbl(verticalRuns)
+            Dim avgRunLength = darkPixels / horizontalRuns
+            Dim density = darkPixels / verticalRuns
             Dim height = Math.Max(1.0R, bottom - top + 1.0R)
             ' Thresholds grow with line height. For example, at 30 px the run must average at
             ' least max(2.8, 3.6) = 3.6 px, and the density at least max(3.8, 5.1) = 5.1.
@@ -326,7 +325,7 @@ Namespace Services
         Private Shared Function ResolveDetectedFontSize(boxHeight As Integer, sourceDpi As Single, attributes As FontAttributes) As Double
             ' Pixels convert to points at 72 per inch, scaled down by 0.95 and clamped to 5–96.
             ' For example, 40 px at 220 DPI gives 13.09, then 12.44 pt.
-            Dim estimated = CDbl(Math.Max(1, boxHeight)) * 72.0R / CDbl(Math.Max(72.0F, sourceDpi))
+            Dim estimated = Math.Max(1, boxHeight) * 72.0R / Math.Max(72.0F, sourceDpi)
             Dim normalized = Math.Max(5.0R, Math.Min(96.0R, estimated * 0.95R))
 
             If attributes IsNot Nothing AndAlso attributes.PointSize >= 5 AndAlso attributes.PointSize <= 96 Then

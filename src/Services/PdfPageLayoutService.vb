@@ -127,11 +127,10 @@ Namespace Services
                                              End If
 
                                              Dim pen = BuildLinePen(safeLineThickness, lineStyle)
-                                             Dim margin = sideMargin
                                              ' The rule is centred between the 10 mm margins. On a
                                              ' 595 pt page at 50 % it is 269.2 pt wide and starts
                                              ' at 162.9.
-                                             Dim lineWidth = (page.Width.Point - margin * 2) * (safeLineWidthPercent / 100R)
+                                             Dim lineWidth = (page.Width.Point - sideMargin * 2) * (safeLineWidthPercent / 100R)
                                              Dim lineX1 = (page.Width.Point - lineWidth) / 2R
                                              Dim lineX2 = lineX1 + lineWidth
                                              If drawHeaderLine Then

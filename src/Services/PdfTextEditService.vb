@@ -31,7 +31,7 @@ Namespace Services
 
             ' Null items and items with empty text are dropped. Whitespace-only text is still
             ' drawn.
-            Dim safeText = If(textObjects, Enumerable.Empty(Of PdfTextObject)()).
+            Dim exportedTexts = If(textObjects, Enumerable.Empty(Of PdfTextObject)()).
                            Where(Function(item) item IsNot Nothing AndAlso Not String.IsNullOrEmpty(item.Text)).
                            ToList()
 
@@ -47,32 +47,32 @@ Namespace Services
                 ' The source is changed only in memory and saved to the temporary file, so
                 ' destinationPath may equal sourcePath.
                 Using pdfDocument As PdfDocument = PdfReader.Open(sourcePath, PdfDocumentOpenMode.Modify)
-                    For Each theTextItem In safeText
+                    For Each textItem In exportedTexts
                         ' Items that point at a page that does not exist are skipped silently.
-                        If theTextItem.PageIndex < 0 OrElse theTextItem.PageIndex >= pdfDocument.PageCount Then Continue For
+                        If textItem.PageIndex < 0 OrElse textItem.PageIndex >= pdfDocument.PageCount Then Continue For
 
-                        Dim targetPage As PdfPage = pdfDocument.Pages(theTextItem.PageIndex)
+                        Dim targetPage As PdfPage = pdfDocument.Pages(textItem.PageIndex)
 
                         Dim fontStyle As XFontStyleEx = XFontStyleEx.Regular
-                        If theTextItem.Bold Then fontStyle = fontStyle Or XFontStyleEx.Bold
-                        If theTextItem.Italic Then fontStyle = fontStyle Or XFontStyleEx.Italic
-                        If theTextItem.Underline Then fontStyle = fontStyle Or XFontStyleEx.Underline
-                        If theTextItem.Strikeout Then fontStyle = fontStyle Or XFontStyleEx.Strikeout
+                        If textItem.Bold Then fontStyle = fontStyle Or XFontStyleEx.Bold
+                        If textItem.Italic Then fontStyle = fontStyle Or XFontStyleEx.Italic
+                        If textItem.Underline Then fontStyle = fontStyle Or XFontStyleEx.Underline
+                        If textItem.Strikeout Then fontStyle = fontStyle Or XFontStyleEx.Strikeout
 
                         ' Chọn font phù hợp với nội dung text (kể cả CJK) và dùng mã hóa Unicode.
-                        Dim fontName = CjkTextSupport.ResolveFontName(theTextItem.Text, theTextItem.FontName)
+                        Dim fontName = CjkTextSupport.ResolveFontName(textItem.Text, textItem.FontName)
                         ' Font sizes below 1 point are raised to 1.
-                        Dim theGdiFont = New XFont(fontName, Math.Max(1.0, theTextItem.FontSize), fontStyle, New XPdfFontOptions(PdfFontEncoding.Unicode))
-                        Dim theBrush As XBrush = New XSolidBrush(XColor.FromArgb(CInt(theTextItem.ForeColor.A), CInt(theTextItem.ForeColor.R), CInt(theTextItem.ForeColor.G), CInt(theTextItem.ForeColor.B)))
+                        Dim font = New XFont(fontName, Math.Max(1.0, textItem.FontSize), fontStyle, New XPdfFontOptions(PdfFontEncoding.Unicode))
+                        Dim brush As XBrush = New XSolidBrush(XColor.FromArgb(textItem.ForeColor.A, textItem.ForeColor.R, textItem.ForeColor.G, textItem.ForeColor.B))
                         ' Ratios are clamped to 0..1 and scaled by the page size in points. For
                         ' example, XRatio 0.5 on a 612-point-wide page gives x = 306.
-                        Dim drawX As Double = Math.Max(0, Math.Min(1, theTextItem.XRatio)) * targetPage.Width.Point
-                        Dim drawY As Double = Math.Max(0, Math.Min(1, theTextItem.YRatio)) * targetPage.Height.Point
+                        Dim drawX As Double = Math.Max(0, Math.Min(1, textItem.XRatio)) * targetPage.Width.Point
+                        Dim drawY As Double = Math.Max(0, Math.Min(1, textItem.YRatio)) * targetPage.Height.Point
 
-                        Using theGraphics = XGraphics.FromPdfPage(targetPage)
+                        Using gfx = XGraphics.FromPdfPage(targetPage)
                             ' Without a width ratio the box runs to 6 points short of the right
                             ' edge. In either case it is at least 10 points wide.
-                            DrawMultilineText(theGraphics, theTextItem.Text, theGdiFont, theBrush, drawX, drawY, If(theTextItem.WidthRatio > 0, Math.Max(10.0, theTextItem.WidthRatio * targetPage.Width.Point), Math.Max(10.0, targetPage.Width.Point - drawX - 6.0)), theTextItem.Alignment)
+                            DrawMultilineText(gfx, textItem.Text, font, brush, drawX, drawY, If(textItem.WidthRatio > 0, Math.Max(10.0, textItem.WidthRatio * targetPage.Width.Point), Math.Max(10.0, targetPage.Width.Point - drawX - 6.0)), textItem.Alignment)
                         End Using
                     Next
 
@@ -96,13 +96,13 @@ Namespace Services
         Private Shared Sub DrawMultilineText(gfx As XGraphics, text As String, font As XFont, brush As XBrush, x As Double, y As Double, availableWidth As Double, alignment As String)
             ' CRLF, a lone CR and a lone LF all end a line. Empty lines still advance the
             ' position.
-            Dim lines() As String = text.Replace(Environment.NewLine, Convert.ToChar(10).ToString()).Replace(Convert.ToChar(13).ToString(), Convert.ToChar(10).ToString()).Split(Convert.ToChar(10))
+            Dim lines() As String = text.Replace(Environment.NewLine, vbLf).Replace(vbCr, vbLf).Split(ControlChars.Lf)
             ' The line step is at least 1.28 times the font size. For example, a 10-point font
             ' steps 12.8 points unless the font's own height is larger.
             Dim lineHeight As Double = Math.Max(font.Size * 1.28, font.GetHeight())
             Dim baselineY As Double = y
 
-            For Each one_line In lines
+            For Each line In lines
                 Dim stringFormat As New XStringFormat()
                 stringFormat.LineAlignment = XLineAlignment.Near
 
@@ -117,7 +117,7 @@ Namespace Services
 
                 ' Each box starts at the running y and is 1.2 line steps tall. Near line alignment
                 ' puts the text at the top of the box.
-                gfx.DrawString(one_line, font, brush, New XRect(x, baselineY, availableWidth, lineHeight * 1.2), stringFormat)
+                gfx.DrawString(line, font, brush, New XRect(x, baselineY, availableWidth, lineHeight * 1.2), stringFormat)
                 baselineY += lineHeight
             Next
         End Sub

@@ -235,7 +235,7 @@ Namespace Services
             If nameOperand Is Nothing Then
                 Return String.Empty
             End If
-            Dim resources = CType(page, PdfDictionary).Elements.GetDictionary("/Resources")
+            Dim resources = page.Elements.GetDictionary("/Resources")
             Dim xObjects = If(resources Is Nothing, Nothing, resources.Elements.GetDictionary("/XObject"))
             Dim reference = If(xObjects Is Nothing, Nothing, TryCast(xObjects.Elements(nameOperand.Name), PdfReference))
             Return If(reference Is Nothing, nameOperand.Name, nameOperand.Name & " #" & reference.ObjectNumber.ToString())
@@ -252,7 +252,7 @@ Namespace Services
 
             Dim annots As PdfArray = Nothing
             Try
-                annots = CType(page, PdfDictionary).Elements.GetArray("/Annots")
+                annots = page.Elements.GetArray("/Annots")
             Catch
                 Return 0
             End Try
@@ -289,7 +289,7 @@ Namespace Services
 
             Dim annots As PdfArray = Nothing
             Try
-                annots = CType(page, PdfDictionary).Elements.GetArray("/Annots")
+                annots = page.Elements.GetArray("/Annots")
             Catch
                 Return 0
             End Try

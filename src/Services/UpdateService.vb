@@ -191,7 +191,7 @@ Public NotInheritable Class UpdateService
 
         Dim exeName = Path.GetFileName(Assembly.GetExecutingAssembly().Location)
         If String.IsNullOrWhiteSpace(exeName) Then exeName = "DraviTec.exe"
-        ' V9: updater không bắt buộc nữa. CMD file tạm chép file và tự restart.
+        ' Updater không bắt buộc nữa. CMD file tạm chép file và tự restart.
         ' File cũ CALRILIOPdfUpdater.exe sẽ bị xóa sau khi update thành công.
         Dim processId = Process.GetCurrentProcess().Id
         Dim stagingDir = Path.Combine(updateDir, "staging_v9_" & Guid.NewGuid().ToString("N"))
@@ -207,12 +207,12 @@ Public NotInheritable Class UpdateService
             Throw New InvalidDataException(BilingualUi.L("Không thể giải nén gói cập nhật trước khi cài đặt.", "安装前无法解压更新包。"), ex)
         End Try
 
-        Dim staleExe = Path.Combine(stagingDir, exeName)
-        If Not File.Exists(staleExe) Then
+        Dim stagedExe = Path.Combine(stagingDir, exeName)
+        If Not File.Exists(stagedExe) Then
             Throw New InvalidDataException(BilingualUi.L("Gói cập nhật không chứa DraviTec.exe ở thư mục gốc.", "更新包根目录不包含 DraviTec.exe。"))
         End If
 
-        Dim packageVersionText = FileVersionInfo.GetVersionInfo(staleExe).FileVersion
+        Dim packageVersionText = FileVersionInfo.GetVersionInfo(stagedExe).FileVersion
         Dim packageVersion As Version = Nothing
         If String.IsNullOrWhiteSpace(packageVersionText) OrElse Not Version.TryParse(packageVersionText, packageVersion) Then
             Throw New InvalidDataException(BilingualUi.L("Không đọc được phiên bản DraviTec.exe trong gói cập nhật.", "无法读取更新包中 DraviTec.exe 的版本。"))
@@ -274,7 +274,7 @@ Public NotInheritable Class UpdateService
             Throw New InvalidOperationException(BilingualUi.L("Không thể khởi chạy bộ tự cập nhật V9.", "无法启动 V9 自动更新程序。"))
         End If
 
-        ' PHASE 1: chỉ đóng CHƯƠNG TRÌNH sau khi CMD trong TEMP đã chạy và ghi file .ready.
+        ' Chỉ đóng CHƯƠNG TRÌNH sau khi CMD trong TEMP đã chạy và ghi file .ready.
         ' CMD sẽ chờ app đóng rồi cập nhật thư mục app.
         Dim readyDeadline = DateTime.UtcNow.AddSeconds(60)
         Dim readyConfirmed = False
@@ -447,7 +447,7 @@ Public NotInheritable Class UpdateService
         lines.Add("if exist " & Chr(34) & "%TARGET%\CALRILIOPdfUpdater.exe" & Chr(34) & " del /f /q " & Chr(34) & "%TARGET%\CALRILIOPdfUpdater.exe" & Chr(34) & " >nul 2>&1")
         lines.Add("echo [%date% %time%] SUCCESS copy verified version=%VERSION%>>" & Chr(34) & "%LOG%" & Chr(34))
         lines.Add("echo Version=%VERSION%>" & Chr(34) & "%TARGET%\CALRILIO_UPDATE_LAST_SUCCESS.txt" & Chr(34))
-        lines.Add("echo Engine=CmdV9-DirectTemp-VerifiedRuntime>>" & Chr(34) & "%TARGET%\CALRILIO_UPDATE_LAST_SUCCESS.txt" & Chr(34))
+        lines.Add("echo Engine=" & UpdateEngineName & ">>" & Chr(34) & "%TARGET%\CALRILIO_UPDATE_LAST_SUCCESS.txt" & Chr(34))
         lines.Add("echo UpdatedAt=%date% %time%>>" & Chr(34) & "%TARGET%\CALRILIO_UPDATE_LAST_SUCCESS.txt" & Chr(34))
 
         lines.Add("echo [%date% %time%] Starting updated app>>" & Chr(34) & "%LOG%" & Chr(34))
