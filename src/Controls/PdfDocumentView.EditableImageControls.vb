@@ -122,8 +122,8 @@ Namespace Controls
 
                 ' This normalises negative angles, for example -90 becomes 270. Only exact
                 ' multiples of 90 rotate; any other angle leaves the image unrotated.
-                Dim rotationQuarterTurns As Integer = ((item.Rotation Mod 360) + 360) Mod 360
-                Select Case rotationQuarterTurns
+                Dim normalizedRotation As Integer = ((item.Rotation Mod 360) + 360) Mod 360
+                Select Case normalizedRotation
                     Case 90
                         rotated.RotateFlip(RotateFlipType.Rotate90FlipNone)
                     Case 180
@@ -255,8 +255,8 @@ Namespace Controls
 
             panel.Location = New Point(newLeft, newTop)
             ' Math.Max(1, ...) avoids division by zero on an empty page picture.
-            _selectedImageObject.XRatio = CDbl(newLeft) / Math.Max(1, _pagePicture.Width)
-            _selectedImageObject.YRatio = CDbl(newTop) / Math.Max(1, _pagePicture.Height)
+            _selectedImageObject.XRatio = newLeft / Math.Max(1, _pagePicture.Width)
+            _selectedImageObject.YRatio = newTop / Math.Max(1, _pagePicture.Height)
             DocumentSession.IsDirty = True
         End Sub
 
@@ -390,10 +390,10 @@ Namespace Controls
             If newBounds.Bottom > _pagePicture.Height Then newBounds.Height = Math.Max(30, _pagePicture.Height - newBounds.Y)
 
             panel.Bounds = newBounds
-            _selectedImageObject.XRatio = CDbl(newBounds.X) / Math.Max(1, _pagePicture.Width)
-            _selectedImageObject.YRatio = CDbl(newBounds.Y) / Math.Max(1, _pagePicture.Height)
-            _selectedImageObject.WidthRatio = CDbl(newBounds.Width) / Math.Max(1, _pagePicture.Width)
-            _selectedImageObject.HeightRatio = CDbl(newBounds.Height) / Math.Max(1, _pagePicture.Height)
+            _selectedImageObject.XRatio = newBounds.X / Math.Max(1, _pagePicture.Width)
+            _selectedImageObject.YRatio = newBounds.Y / Math.Max(1, _pagePicture.Height)
+            _selectedImageObject.WidthRatio = newBounds.Width / Math.Max(1, _pagePicture.Width)
+            _selectedImageObject.HeightRatio = newBounds.Height / Math.Max(1, _pagePicture.Height)
 
             ' Handles are repositioned because the panel size changed.
             For Each ctrl As Control In panel.Controls

@@ -275,7 +275,7 @@ Partial Public NotInheritable Class PdfDocumentView
                 Try
                     e.Graphics.TranslateTransform(panel.ClientSize.Width / 2.0F, panel.ClientSize.Height / 2.0F)
                     e.Graphics.RotateTransform(CSng(item.Rotation))
-                    Using brush As New SolidBrush(Color.FromArgb(item.ForeColor.A, item.ForeColor.R, item.ForeColor.G, item.ForeColor.B))
+                    Using brush As New SolidBrush(item.ForeColor)
                         Using sf As New StringFormat() With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center, .Trimming = StringTrimming.EllipsisCharacter}
                             ' After the translate, the origin is the panel centre, so this
                             ' rectangle is centred on it and the text rotates about the middle.
@@ -433,8 +433,8 @@ Partial Public NotInheritable Class PdfDocumentView
         panel.Location = New Point(x, y)
         ' Positions are stored as ratios so they survive zoom. With x = 400 on an 800 px picture,
         ' the ratio is 0.5.
-        _selectedTextObject.XRatio = If(_pagePicture.Width <= 0, 0, x / CDbl(_pagePicture.Width))
-        _selectedTextObject.YRatio = If(_pagePicture.Height <= 0, 0, y / CDbl(_pagePicture.Height))
+        _selectedTextObject.XRatio = If(_pagePicture.Width <= 0, 0, x / _pagePicture.Width)
+        _selectedTextObject.YRatio = If(_pagePicture.Height <= 0, 0, y / _pagePicture.Height)
         _selectedTextObject.IsModified = True
         DocumentSession.IsDirty = True
         _pagePicture.Invalidate()

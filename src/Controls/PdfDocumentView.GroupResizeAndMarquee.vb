@@ -1,5 +1,4 @@
 Imports DraviTec.Models
-Imports DraviTec.Utilities
 
 Namespace Controls
 
@@ -141,8 +140,8 @@ Namespace Controls
         ''' </summary>
         Private Sub ResizeSelectedGroup(mouse As Point)
             Dim groupBounds = _groupResizeStartBounds
-            Dim deltaX As Single = CSng(mouse.X - _groupResizeStartMouse.X)
-            Dim deltaY As Single = CSng(mouse.Y - _groupResizeStartMouse.Y)
+            Dim deltaX As Single = mouse.X - _groupResizeStartMouse.X
+            Dim deltaY As Single = mouse.Y - _groupResizeStartMouse.Y
 
             If _groupResizeHandle.Contains("L") Then
                 Dim newLeft As Single = Math.Min(groupBounds.Right - 20.0F, groupBounds.Left + deltaX)
@@ -228,10 +227,10 @@ Namespace Controls
                         textBounds.Height = Math.Max(4.0F, textBounds.Height)
                         ' Positions are stored as fractions of the picture size. Max(1) guards
                         ' against a zero-sized picture.
-                        item.TextObject.XRatio = textBounds.Left / Math.Max(1.0F, CSng(_pagePicture.Width))
-                        item.TextObject.YRatio = textBounds.Top / Math.Max(1.0F, CSng(_pagePicture.Height))
-                        item.TextObject.WidthRatio = textBounds.Width / Math.Max(1.0F, CSng(_pagePicture.Width))
-                        item.TextObject.HeightRatio = textBounds.Height / Math.Max(1.0F, CSng(_pagePicture.Height))
+                        item.TextObject.XRatio = textBounds.Left / Math.Max(1.0F, _pagePicture.Width)
+                        item.TextObject.YRatio = textBounds.Top / Math.Max(1.0F, _pagePicture.Height)
+                        item.TextObject.WidthRatio = textBounds.Width / Math.Max(1.0F, _pagePicture.Width)
+                        item.TextObject.HeightRatio = textBounds.Height / Math.Max(1.0F, _pagePicture.Height)
                         ' Font size scales by the smaller of the two group scale factors, taken
                         ' from the font size snapshotted on press. Going from 200x100 to 300x120
                         ' gives 1.5 and 1.2, so a 10 pt font becomes 12 pt. The factor is held to
@@ -248,10 +247,10 @@ Namespace Controls
                         Dim imageBounds = TransformGroupBounds(item.Bounds, _groupResizeStartBounds, newBounds)
                         imageBounds.Width = Math.Max(8.0F, imageBounds.Width)
                         imageBounds.Height = Math.Max(8.0F, imageBounds.Height)
-                        item.ImageObject.XRatio = imageBounds.Left / Math.Max(1.0F, CSng(_pagePicture.Width))
-                        item.ImageObject.YRatio = imageBounds.Top / Math.Max(1.0F, CSng(_pagePicture.Height))
-                        item.ImageObject.WidthRatio = imageBounds.Width / Math.Max(1.0F, CSng(_pagePicture.Width))
-                        item.ImageObject.HeightRatio = imageBounds.Height / Math.Max(1.0F, CSng(_pagePicture.Height))
+                        item.ImageObject.XRatio = imageBounds.Left / Math.Max(1.0F, _pagePicture.Width)
+                        item.ImageObject.YRatio = imageBounds.Top / Math.Max(1.0F, _pagePicture.Height)
+                        item.ImageObject.WidthRatio = imageBounds.Width / Math.Max(1.0F, _pagePicture.Width)
+                        item.ImageObject.HeightRatio = imageBounds.Height / Math.Max(1.0F, _pagePicture.Height)
                         Dim imagePanel = GetImagePanel(item.ImageObject)
                         If imagePanel IsNot Nothing Then imagePanel.Bounds = Rectangle.Round(imageBounds)
                     Case "Shape"
@@ -262,16 +261,16 @@ Namespace Controls
                             item.ShapeObject.Points.Clear()
                             For Each shapePoint In item.ShapePoints
                                 Dim newPoint = TransformGroupPoint(shapePoint, _groupResizeStartBounds, newBounds)
-                                item.ShapeObject.Points.Add(New PointF(newPoint.X / Math.Max(1.0F, CSng(_pagePicture.Width)), newPoint.Y / Math.Max(1.0F, CSng(_pagePicture.Height))))
+                                item.ShapeObject.Points.Add(New PointF(newPoint.X / Math.Max(1.0F, _pagePicture.Width), newPoint.Y / Math.Max(1.0F, _pagePicture.Height)))
                             Next
                             Continue For
                         End If
                         Dim p1 = TransformGroupPoint(item.ShapeStart, _groupResizeStartBounds, newBounds)
                         Dim p2 = TransformGroupPoint(item.ShapeEnd, _groupResizeStartBounds, newBounds)
-                        item.ShapeObject.X1Ratio = p1.X / Math.Max(1.0F, CSng(_pagePicture.Width))
-                        item.ShapeObject.Y1Ratio = p1.Y / Math.Max(1.0F, CSng(_pagePicture.Height))
-                        item.ShapeObject.X2Ratio = p2.X / Math.Max(1.0F, CSng(_pagePicture.Width))
-                        item.ShapeObject.Y2Ratio = p2.Y / Math.Max(1.0F, CSng(_pagePicture.Height))
+                        item.ShapeObject.X1Ratio = p1.X / Math.Max(1.0F, _pagePicture.Width)
+                        item.ShapeObject.Y1Ratio = p1.Y / Math.Max(1.0F, _pagePicture.Height)
+                        item.ShapeObject.X2Ratio = p2.X / Math.Max(1.0F, _pagePicture.Width)
+                        item.ShapeObject.Y2Ratio = p2.Y / Math.Max(1.0F, _pagePicture.Height)
                 End Select
             Next
         End Sub

@@ -251,7 +251,7 @@ Namespace Controls
                                                   ' maps to alpha 13–255.
                                                   Dim watermarkColor = Color.FromArgb(CInt(opacity.Value / 100.0 * 255), Color.FromArgb(190, 190, 190))
                                                   Dim targetText As String = watermarkText.Text
-                                                  Dim targetFont As Single = CSng(fontSize.Value)
+                                                  Dim targetFontSize As Single = CSng(fontSize.Value)
                                                   Dim targetRotation As Single = CSng(rotation.Value)
                                                   ' When adding, one new object is placed on each
                                                   ' chosen page. The undo point is taken after the
@@ -269,7 +269,7 @@ Namespace Controls
                                                               .WidthRatio = 0.74,
                                                               .HeightRatio = 0.18,
                                                               .FontName = "Arial",
-                                                              .FontSize = targetFont,
+                                                              .FontSize = targetFontSize,
                                                               .Rotation = targetRotation,
                                                               .ForeColor = watermarkColor,
                                                               .Alignment = "Center"
@@ -278,7 +278,7 @@ Namespace Controls
                                                   Else
                                                       For Each watermarkItem In watermarks
                                                           watermarkItem.Text = targetText
-                                                          watermarkItem.FontSize = targetFont
+                                                          watermarkItem.FontSize = targetFontSize
                                                           watermarkItem.Rotation = targetRotation
                                                           watermarkItem.ForeColor = watermarkColor
                                                           MoveTextObject(watermarkItem, watermarkItem.XRatio, watermarkItem.YRatio)
@@ -407,7 +407,7 @@ Namespace Controls
 
 #End Region
 
-#Region "Other top-menu Future-safe tools"
+#Region "Other top-menu tools"
 
         ''' <summary>
         ''' Asks for the Bates prefix, start number, digit count and font size, then writes them on

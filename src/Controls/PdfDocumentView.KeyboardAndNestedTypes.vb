@@ -108,8 +108,8 @@ Partial Public NotInheritable Class PdfDocumentView
                         ' Positions are kept as ratios of the rendered page size, so they survive
                         ' zoom changes. For example, Left 150 on a 600-pixel-wide page gives 0.25.
                         ' Math.Max(1, …) guards against a zero-size picture.
-                        _selectedImageObject.XRatio = CDbl(imagePanel.Left) / Math.Max(1, _pagePicture.Width)
-                        _selectedImageObject.YRatio = CDbl(imagePanel.Top) / Math.Max(1, _pagePicture.Height)
+                        _selectedImageObject.XRatio = imagePanel.Left / Math.Max(1, _pagePicture.Width)
+                        _selectedImageObject.YRatio = imagePanel.Top / Math.Max(1, _pagePicture.Height)
                         DocumentSession.IsDirty = True
                         Return True
                     End If
@@ -119,8 +119,8 @@ Partial Public NotInheritable Class PdfDocumentView
                     If textPanel IsNot Nothing Then
                         CaptureUndoPoint("Di chuyển văn bản", False)
                         MovePanelWithArrow(textPanel, keyCode, stepSize)
-                        _selectedTextObject.XRatio = CDbl(textPanel.Left) / Math.Max(1, _pagePicture.Width)
-                        _selectedTextObject.YRatio = CDbl(textPanel.Top) / Math.Max(1, _pagePicture.Height)
+                        _selectedTextObject.XRatio = textPanel.Left / Math.Max(1, _pagePicture.Width)
+                        _selectedTextObject.YRatio = textPanel.Top / Math.Max(1, _pagePicture.Height)
                         DocumentSession.IsDirty = True
                         Return True
                     End If

@@ -2,9 +2,6 @@ Imports System.Runtime.InteropServices
 Imports DraviTec.Models
 Imports DraviTec.Services
 Imports PdfiumViewer
-Imports DrawingImage = System.Drawing.Image
-Imports WinFormsCursors = System.Windows.Forms.Cursors
-Imports WinFormsDockStyle = System.Windows.Forms.DockStyle
 
 Namespace Controls
     Partial Public NotInheritable Class PdfDocumentView
@@ -15,12 +12,12 @@ Namespace Controls
         ''' first hit wins. Returns an empty string when no handle is hit.
         ''' </summary>
         Private Function HitTestPageContentScaleHandle(location As Point) As String
-            Dim [handles] = New String() {"TL", "T", "TR", "R", "BR", "B", "BL", "L"}
+            Dim handleNames = New String() {"TL", "T", "TR", "R", "BR", "B", "BL", "L"}
 
-            For Each handle1 In [handles]
-                Dim rect1 = GetPageContentScaleHandleRect(handle1)
-                rect1.Inflate(4, 4)
-                If rect1.Contains(location) Then Return handle1
+            For Each handleName In handleNames
+                Dim hitRect = GetPageContentScaleHandleRect(handleName)
+                hitRect.Inflate(4, 4)
+                If hitRect.Contains(location) Then Return handleName
             Next
 
             Return String.Empty
@@ -28,11 +25,11 @@ Namespace Controls
 
         Private Function PageContentScaleCursor(handleName As String) As System.Windows.Forms.Cursor
             Select Case handleName
-                Case "TL", "BR" : Return WinFormsCursors.SizeNWSE
-                Case "TR", "BL" : Return WinFormsCursors.SizeNESW
-                Case "T", "B" : Return WinFormsCursors.SizeNS
-                Case "L", "R" : Return WinFormsCursors.SizeWE
-                Case Else : Return WinFormsCursors.SizeAll
+                Case "TL", "BR" : Return Cursors.SizeNWSE
+                Case "TR", "BL" : Return Cursors.SizeNESW
+                Case "T", "B" : Return Cursors.SizeNS
+                Case "L", "R" : Return Cursors.SizeWE
+                Case Else : Return Cursors.SizeAll
             End Select
         End Function
 
@@ -42,15 +39,15 @@ Namespace Controls
         ''' frame. A press outside both starts nothing.
         ''' </summary>
         Private Sub StartPageContentScaleDrag(location As Point)
-            Dim handle1 = HitTestPageContentScaleHandle(location)
+            Dim hitHandle = HitTestPageContentScaleHandle(location)
             _pageContentScaleStartMouse = location
             _pageContentScaleStartRect = _pageContentScaleRect
 
-            If Not String.IsNullOrWhiteSpace(handle1) Then
+            If Not String.IsNullOrWhiteSpace(hitHandle) Then
                 _pageContentScaleDragging = True
                 _pageContentScaleMoving = False
-                _pageContentScaleHandle = handle1
-                _pagePicture.Cursor = PageContentScaleCursor(handle1)
+                _pageContentScaleHandle = hitHandle
+                _pagePicture.Cursor = PageContentScaleCursor(hitHandle)
                 _pagePicture.Capture = True
                 Return
             End If
@@ -59,20 +56,20 @@ Namespace Controls
                 _pageContentScaleMoving = True
                 _pageContentScaleDragging = False
                 _pageContentScaleHandle = "MOVE"
-                _pagePicture.Cursor = WinFormsCursors.SizeAll
+                _pagePicture.Cursor = Cursors.SizeAll
                 _pagePicture.Capture = True
             End If
         End Sub
 
         Private Sub UpdatePageContentScaleDrag(location As Point)
             If Not _pageContentScaleDragging AndAlso Not _pageContentScaleMoving Then
-                Dim handle1 = HitTestPageContentScaleHandle(location)
-                If Not String.IsNullOrWhiteSpace(handle1) Then
-                    _pagePicture.Cursor = PageContentScaleCursor(handle1)
+                Dim hitHandle = HitTestPageContentScaleHandle(location)
+                If Not String.IsNullOrWhiteSpace(hitHandle) Then
+                    _pagePicture.Cursor = PageContentScaleCursor(hitHandle)
                 ElseIf _pageContentScaleRect.Contains(location) Then
-                    _pagePicture.Cursor = WinFormsCursors.SizeAll
+                    _pagePicture.Cursor = Cursors.SizeAll
                 Else
-                    _pagePicture.Cursor = WinFormsCursors.Default
+                    _pagePicture.Cursor = Cursors.Default
                 End If
                 Return
             End If
@@ -165,7 +162,7 @@ Namespace Controls
             _pageContentScaleMoving = False
             _pageContentScaleHandle = String.Empty
             _pagePicture.Capture = False
-            _pagePicture.Cursor = WinFormsCursors.SizeAll
+            _pagePicture.Cursor = Cursors.SizeAll
             _pagePicture.Invalidate()
         End Sub
 
@@ -188,14 +185,14 @@ Namespace Controls
                 g.DrawRectangle(framePen, _pageContentScaleRect.X, _pageContentScaleRect.Y, _pageContentScaleRect.Width, _pageContentScaleRect.Height)
             End Using
 
-            Dim [handles] = New String() {"TL", "T", "TR", "R", "BR", "B", "BL", "L"}
-            For Each handle1 In [handles]
-                Dim r = GetPageContentScaleHandleRect(handle1)
-                Using brush1 As New SolidBrush(Color.White)
-                    g.FillRectangle(brush1, r)
+            Dim handleNames = New String() {"TL", "T", "TR", "R", "BR", "B", "BL", "L"}
+            For Each handleName In handleNames
+                Dim r = GetPageContentScaleHandleRect(handleName)
+                Using handleBrush As New SolidBrush(Color.White)
+                    g.FillRectangle(handleBrush, r)
                 End Using
-                Using pen1 As New Pen(AccentColor, 1.4F)
-                    g.DrawRectangle(pen1, r)
+                Using handlePen As New Pen(AccentColor, 1.4F)
+                    g.DrawRectangle(handlePen, r)
                 End Using
             Next
 
@@ -220,10 +217,10 @@ Namespace Controls
         Private Sub ApplyPageContentScale()
             If Not _pageContentScaleMode OrElse _pagePicture.Width <= 0 OrElse _pagePicture.Height <= 0 Then Return
 
-            Dim leftRatio = Math.Max(0.0, Math.Min(1.0, CDbl(_pageContentScaleRect.Left / Math.Max(1.0F, _pagePicture.Width))))
-            Dim topRatio = Math.Max(0.0, Math.Min(1.0, CDbl(_pageContentScaleRect.Top / Math.Max(1.0F, _pagePicture.Height))))
-            Dim widthRatio = Math.Max(0.02, Math.Min(1.0 - leftRatio, CDbl(_pageContentScaleRect.Width / Math.Max(1.0F, _pagePicture.Width))))
-            Dim heightRatio = Math.Max(0.02, Math.Min(1.0 - topRatio, CDbl(_pageContentScaleRect.Height / Math.Max(1.0F, _pagePicture.Height))))
+            Dim leftRatio = Math.Max(0.0, Math.Min(1.0, _pageContentScaleRect.Left / Math.Max(1.0F, _pagePicture.Width)))
+            Dim topRatio = Math.Max(0.0, Math.Min(1.0, _pageContentScaleRect.Top / Math.Max(1.0F, _pagePicture.Height)))
+            Dim widthRatio = Math.Max(0.02, Math.Min(1.0 - leftRatio, _pageContentScaleRect.Width / Math.Max(1.0F, _pagePicture.Width)))
+            Dim heightRatio = Math.Max(0.02, Math.Min(1.0 - topRatio, _pageContentScaleRect.Height / Math.Max(1.0F, _pagePicture.Height)))
 
             Dim targetPages = GetTargetPageIndices()
             ' With no target pages, only the current page is scaled.
@@ -282,8 +279,8 @@ Namespace Controls
                 ' Freehand points are mapped point by point. Points may be null or empty.
                 If shapeObj.Points IsNot Nothing AndAlso shapeObj.Points.Count > 0 Then
                     For index = 0 To shapeObj.Points.Count - 1
-                        Dim point1 = shapeObj.Points(index)
-                        shapeObj.Points(index) = New PointF(CSng(leftRatio + point1.X * widthRatio), CSng(topRatio + point1.Y * heightRatio))
+                        Dim oldPoint = shapeObj.Points(index)
+                        shapeObj.Points(index) = New PointF(CSng(leftRatio + oldPoint.X * widthRatio), CSng(topRatio + oldPoint.Y * heightRatio))
                     Next
                 End If
             Next
@@ -295,13 +292,13 @@ Namespace Controls
             ' click and kept inside the picture. "APPROVED" is used when no stamp text is pending.
             Dim stampWidth = Math.Min(220, Math.Max(120, _pagePicture.Width \ 3))
             Dim stampHeight = 52
-            Dim left1 = Math.Max(0, Math.Min(location.X - stampWidth \ 2, Math.Max(0, _pagePicture.Width - stampWidth)))
-            Dim top1 = Math.Max(0, Math.Min(location.Y - stampHeight \ 2, Math.Max(0, _pagePicture.Height - stampHeight)))
+            Dim stampLeft = Math.Max(0, Math.Min(location.X - stampWidth \ 2, Math.Max(0, _pagePicture.Width - stampWidth)))
+            Dim stampTop = Math.Max(0, Math.Min(location.Y - stampHeight \ 2, Math.Max(0, _pagePicture.Height - stampHeight)))
             Dim stampObj = New PdfTextObject() With {
                 .PageIndex = CurrentPageIndex,
                 .Text = If(String.IsNullOrWhiteSpace(_pendingStampText), "APPROVED", _pendingStampText),
-                .XRatio = left1 / Math.Max(1, _pagePicture.Width),
-                .YRatio = top1 / Math.Max(1, _pagePicture.Height),
+                .XRatio = stampLeft / Math.Max(1, _pagePicture.Width),
+                .YRatio = stampTop / Math.Max(1, _pagePicture.Height),
                 .WidthRatio = stampWidth / Math.Max(1, _pagePicture.Width),
                 .HeightRatio = stampHeight / Math.Max(1, _pagePicture.Height),
                 .Alignment = "Center",
@@ -496,11 +493,11 @@ Namespace Controls
                         _drawingObject.Points.Add(NormalizePoint(_shapeStartPoint))
                         _drawingObject.Points.Add(NormalizePoint(currentDrawPoint))
                     Else
-                        Dim drawing1 = NormalizePoint(currentDrawPoint)
+                        Dim newPoint = NormalizePoint(currentDrawPoint)
                         ' Points closer than 0.001 to the last point in both axes are skipped, so
                         ' the stroke holds no duplicates.
-                        If _drawingObject.Points.Count = 0 OrElse Math.Abs(_drawingObject.Points(_drawingObject.Points.Count - 1).X - drawing1.X) > 0.001F OrElse Math.Abs(_drawingObject.Points(_drawingObject.Points.Count - 1).Y - drawing1.Y) > 0.001F Then
-                            _drawingObject.Points.Add(drawing1)
+                        If _drawingObject.Points.Count = 0 OrElse Math.Abs(_drawingObject.Points(_drawingObject.Points.Count - 1).X - newPoint.X) > 0.001F OrElse Math.Abs(_drawingObject.Points(_drawingObject.Points.Count - 1).Y - newPoint.Y) > 0.001F Then
+                            _drawingObject.Points.Add(newPoint)
                         End If
                     End If
                 End If
@@ -590,8 +587,8 @@ Namespace Controls
                         endPoint = ConstrainShapePoint(_shapeStartPoint, endPoint, _insertToolMode)
                     End If
 
-                    Dim start1 = NormalizePoint(_shapeStartPoint)
-                    Dim end1 = NormalizePoint(endPoint)
+                    Dim normalizedStart = NormalizePoint(_shapeStartPoint)
+                    Dim normalizedEnd = NormalizePoint(endPoint)
                     Dim deltaX = Math.Abs(endPoint.X - _shapeStartPoint.X)
                     Dim deltaY = Math.Abs(endPoint.Y - _shapeStartPoint.Y)
 
@@ -601,10 +598,10 @@ Namespace Controls
                         Dim shapeObj = New PdfShapeObject() With {
                             .PageIndex = CurrentPageIndex,
                             .ShapeType = _insertToolMode,
-                            .X1Ratio = start1.X,
-                            .Y1Ratio = start1.Y,
-                            .X2Ratio = end1.X,
-                            .Y2Ratio = end1.Y,
+                            .X1Ratio = normalizedStart.X,
+                            .Y1Ratio = normalizedStart.Y,
+                            .X2Ratio = normalizedEnd.X,
+                            .Y2Ratio = normalizedEnd.Y,
                             .StrokeColor = _shapeStrokeColor,
                             .FillColor = _shapeFillColor,
                             .StrokeWidth = _shapeStrokeWidth,
@@ -647,14 +644,14 @@ Namespace Controls
                 ElseIf Not String.IsNullOrWhiteSpace(_insertToolMode) Then
                     ' The preview uses the same normalized coordinates as the committed shape, so
                     ' what is drawn matches what is saved.
-                    Dim start1 = NormalizePoint(_shapeStartPoint)
-                    Dim end1 = NormalizePoint(_shapeCurrentPoint)
+                    Dim normalizedStart = NormalizePoint(_shapeStartPoint)
+                    Dim normalizedEnd = NormalizePoint(_shapeCurrentPoint)
                     Dim previewShape = New PdfShapeObject() With {
                         .ShapeType = _insertToolMode,
-                        .X1Ratio = start1.X,
-                        .Y1Ratio = start1.Y,
-                        .X2Ratio = end1.X,
-                        .Y2Ratio = end1.Y,
+                        .X1Ratio = normalizedStart.X,
+                        .Y1Ratio = normalizedStart.Y,
+                        .X2Ratio = normalizedEnd.X,
+                        .Y2Ratio = normalizedEnd.Y,
                         .StrokeColor = _shapeStrokeColor,
                         .FillColor = _shapeFillColor,
                         .StrokeWidth = _shapeStrokeWidth,
@@ -677,13 +674,13 @@ Namespace Controls
             End If
 
             If _marqueeSelecting Then
-                Dim rect1 = GetMarqueeRectangle()
+                Dim marqueeRect = GetMarqueeRectangle()
                 Using selectionBrush As New SolidBrush(Color.FromArgb(30, AccentColor))
-                    e.Graphics.FillRectangle(selectionBrush, rect1)
+                    e.Graphics.FillRectangle(selectionBrush, marqueeRect)
                 End Using
                 Using selectionPen As New Pen(AccentColor, 1.0F)
                     selectionPen.DashStyle = Drawing2D.DashStyle.Dash
-                    e.Graphics.DrawRectangle(selectionPen, rect1)
+                    e.Graphics.DrawRectangle(selectionPen, marqueeRect)
                 End Using
             End If
         End Sub

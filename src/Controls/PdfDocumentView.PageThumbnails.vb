@@ -68,7 +68,7 @@ Partial Public NotInheritable Class PdfDocumentView
             ' size. Example: ItemHeight 215 leaves 215-7-27-5 = 176 px of height.
             Dim availableWidth = Math.Max(1, e.Bounds.Width - sideMargin * 2)
             Dim availableHeight = Math.Max(1, e.Bounds.Height - topMargin - labelHeight - 5)
-            Dim drawScale = Math.Min(CDbl(availableWidth) / thumbnail.Width, CDbl(availableHeight) / thumbnail.Height)
+            Dim drawScale = Math.Min(availableWidth / thumbnail.Width, availableHeight / thumbnail.Height)
             Dim drawWidth = Math.Max(1, CInt(thumbnail.Width * drawScale))
             Dim drawHeight = Math.Max(1, CInt(thumbnail.Height * drawScale))
 

@@ -421,8 +421,8 @@ Partial Public NotInheritable Class PdfDocumentView
     ''' by zero.
     ''' </summary>
     Private Function NormalizePoint(p As Point) As PointF
-        Return New PointF(CSng(Math.Max(0.0, Math.Min(1.0, CDbl(p.X) / CDbl(Math.Max(1, _pagePicture.Width))))),
-                          CSng(Math.Max(0.0, Math.Min(1.0, CDbl(p.Y) / CDbl(Math.Max(1, _pagePicture.Height))))))
+        Return New PointF(CSng(Math.Max(0.0, Math.Min(1.0, p.X / Math.Max(1, _pagePicture.Width)))),
+                          CSng(Math.Max(0.0, Math.Min(1.0, p.Y / Math.Max(1, _pagePicture.Height)))))
     End Function
 
     Private Function SelectedObjectCount() As Integer
@@ -468,11 +468,9 @@ Partial Public NotInheritable Class PdfDocumentView
     End Sub
 
     Private Sub RaiseObjectSelectionEvents()
-        Dim hasTextSelection As Boolean
         RaiseEvent ShapeSelectionChanged(Me, _selectedShapeObject IsNot Nothing)
         RaiseEvent ImageSelectionChanged(Me, _selectedImageObject IsNot Nothing)
-        hasTextSelection = _selectedTextObject IsNot Nothing
-        RaiseEvent TextSelectionChanged(Me, hasTextSelection)
+        RaiseEvent TextSelectionChanged(Me, _selectedTextObject IsNot Nothing)
     End Sub
 
     ''' <summary>

@@ -59,7 +59,7 @@ Partial Public NotInheritable Class PdfDocumentView
                     ' intersection with no overlap leaves an empty rect, which the size check
                     ' below drops.
                     rect.Inflate(erasePadding, erasePadding)
-                    rect.Intersect(New RectangleF(0, 0, CSng(_pagePicture.Width), CSng(_pagePicture.Height)))
+                    rect.Intersect(New RectangleF(0, 0, _pagePicture.Width, _pagePicture.Height))
                     If rect.Width > 0.2F AndAlso rect.Height > 0.2F Then
                         g.FillRectangle(fillBrush, rect)
                     End If
@@ -98,7 +98,7 @@ Partial Public NotInheritable Class PdfDocumentView
 
             ' The saved state is restored at the end, so this shape's rotation does not carry into
             ' later drawing on the same Graphics.
-            Dim g_state = g.Save()
+            Dim savedState = g.Save()
 
             ' Rotation is in degrees about the bounds centre. Values within 0.01 are treated as
             ' none.
@@ -115,17 +115,17 @@ Partial Public NotInheritable Class PdfDocumentView
                     Dim r As RectangleF = shapeBounds
 
                     If item.CornerRadius > 0 Then
-                        Using pathList As GraphicsPath = CreateRoundedRectanglePath(r, CSng(item.CornerRadius))
+                        Using roundedPath As GraphicsPath = CreateRoundedRectanglePath(r, CSng(item.CornerRadius))
                             ' Fill is painted only when alpha is above zero, so Color.Transparent
                             ' means "no fill". The outline is drawn after the fill so it stays on
                             ' top.
                             If item.FillColor.A > 0 Then
                                 Using shapeBrush As New SolidBrush(item.FillColor)
-                                    g.FillPath(shapeBrush, pathList)
+                                    g.FillPath(shapeBrush, roundedPath)
                                 End Using
                             End If
 
-                            g.DrawPath(strokePen, pathList)
+                            g.DrawPath(strokePen, roundedPath)
                         End Using
                     Else
                         If item.FillColor.A > 0 Then
@@ -169,7 +169,7 @@ Partial Public NotInheritable Class PdfDocumentView
                     g.DrawLine(strokePen, x1, y1, x2, y2)
             End Select
 
-            g.Restore(g_state)
+            g.Restore(savedState)
         End Using
     End Sub
 
@@ -526,13 +526,13 @@ Partial Public NotInheritable Class PdfDocumentView
                     ' Fillable types hit anywhere inside their padded bounding box, including the
                     ' corners outside an ellipse.
                     Dim rect = RectangleF.FromLTRB(Math.Min(x1, x2) - hitRadius, Math.Min(y1, y2) - hitRadius, Math.Max(x1, x2) + hitRadius, Math.Max(y1, y2) + hitRadius)
-                    If rect.Contains(CType(hitLocation, PointF)) Then Return item
+                    If rect.Contains(hitLocation) Then Return item
 
                 Case "drawing"
                     ' A drawing with fewer than two points can never be hit.
-                    For index2 As Integer = 1 To item.Points.Count - 1
-                        Dim p1 = New PointF(item.Points(index2 - 1).X * _pagePicture.Width, item.Points(index2 - 1).Y * _pagePicture.Height)
-                        Dim p2 = New PointF(item.Points(index2).X * _pagePicture.Width, item.Points(index2).Y * _pagePicture.Height)
+                    For pointIndex As Integer = 1 To item.Points.Count - 1
+                        Dim p1 = New PointF(item.Points(pointIndex - 1).X * _pagePicture.Width, item.Points(pointIndex - 1).Y * _pagePicture.Height)
+                        Dim p2 = New PointF(item.Points(pointIndex).X * _pagePicture.Width, item.Points(pointIndex).Y * _pagePicture.Height)
                         If DistanceToSegment(hitLocation, p1, p2) <= hitRadius Then
                             Return item
                         End If

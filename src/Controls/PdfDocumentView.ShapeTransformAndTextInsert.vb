@@ -48,11 +48,11 @@ Partial Public NotInheritable Class PdfDocumentView
     Private Function HitTestShapeResizeHandle(p As Point, item As PdfShapeObject) As String
         ' The names are matched to the rects by index. The first rect that contains the point
         ' wins, so on tiny shapes earlier handles take priority.
-        Dim [handles] = New String() {"TL", "T", "TR", "R", "BR", "B", "BL", "L"}
+        Dim handleNames = New String() {"TL", "T", "TR", "R", "BR", "B", "BL", "L"}
         Dim rects = GetShapeHandleRects(GetShapePixelBounds(item))
         For i = 0 To rects.Count - 1
             If rects(i).Contains(p) Then
-                Return [handles](i)
+                Return handleNames(i)
             End If
         Next
         ' An empty string means no resize handle was hit.
@@ -453,8 +453,8 @@ Partial Public NotInheritable Class PdfDocumentView
 
         UpdateTextInsertPointFromOverlay()
 
-        Dim xRatio = Math.Max(0.0R, Math.Min(1.0R, CDbl(_textInsertPoint.X) / CDbl(_pagePicture.Width)))
-        Dim yRatio = Math.Max(0.0R, Math.Min(1.0R, CDbl(_textInsertPoint.Y) / CDbl(_pagePicture.Height)))
+        Dim xRatio = Math.Max(0.0R, Math.Min(1.0R, _textInsertPoint.X / _pagePicture.Width))
+        Dim yRatio = Math.Max(0.0R, Math.Min(1.0R, _textInsertPoint.Y / _pagePicture.Height))
 
         Dim targetPageIndices As New List(Of Integer)
         ' Each selected page gets its own object at the same ratios. With no selection this falls

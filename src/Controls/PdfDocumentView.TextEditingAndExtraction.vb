@@ -136,14 +136,14 @@ Namespace Controls
             panel.Bounds = bounds
             ' Positions are stored as fractions of the picture size so they hold at any zoom.
             ' Max(1) prevents division by zero while the picture has no size.
-            _selectedTextObject.XRatio = bounds.X / Math.Max(1, CDbl(_pagePicture.Width))
-            _selectedTextObject.YRatio = bounds.Y / Math.Max(1, CDbl(_pagePicture.Height))
-            _selectedTextObject.WidthRatio = bounds.Width / Math.Max(1, CDbl(_pagePicture.Width))
-            _selectedTextObject.HeightRatio = bounds.Height / Math.Max(1, CDbl(_pagePicture.Height))
+            _selectedTextObject.XRatio = bounds.X / Math.Max(1, _pagePicture.Width)
+            _selectedTextObject.YRatio = bounds.Y / Math.Max(1, _pagePicture.Height)
+            _selectedTextObject.WidthRatio = bounds.Width / Math.Max(1, _pagePicture.Width)
+            _selectedTextObject.HeightRatio = bounds.Height / Math.Max(1, _pagePicture.Height)
 
             Dim scale As Double = 1.0
-            Dim rawScaleX As Double = If(_resizeTextStartBounds.Width > 0, bounds.Width / CDbl(_resizeTextStartBounds.Width), 1.0)
-            Dim rawScaleY As Double = If(_resizeTextStartBounds.Height > 0, bounds.Height / CDbl(_resizeTextStartBounds.Height), 1.0)
+            Dim rawScaleX As Double = If(_resizeTextStartBounds.Width > 0, bounds.Width / _resizeTextStartBounds.Width, 1.0)
+            Dim rawScaleY As Double = If(_resizeTextStartBounds.Height > 0, bounds.Height / _resizeTextStartBounds.Height, 1.0)
             ' Two-letter handles are corners and use the smaller axis scale, so the text fits both
             ' ways. Example: a 200x40 box at 12 pt dragged to 300x50 gives scaleX 1.5 and scaleY
             ' 1.25, so the font becomes 15 pt.
@@ -318,18 +318,18 @@ Namespace Controls
                                 If lineRectF.Width <= 0.5F OrElse lineRectF.Height <= 0.5F Then Continue For
 
                                 ' Giữ toạ độ gốc thật của từng ký tự (in PDF units -> relative 0..1).
-                                Dim sourceXRatio = Math.Max(0.0, Math.Min(1.0, CDbl(lineRectF.X / pageSize.Width)))
-                                Dim sourceYRatio = Math.Max(0.0, Math.Min(1.0, CDbl(lineRectF.Y / pageSize.Height)))
-                                Dim sourceWidthRatio = Math.Max(0.005, Math.Min(1.0, CDbl(lineRectF.Width / pageSize.Width)))
-                                Dim sourceHeightRatio = Math.Max(0.005, Math.Min(1.0, CDbl(lineRectF.Height / pageSize.Height)))
+                                Dim sourceXRatio = Math.Max(0.0, Math.Min(1.0, lineRectF.X / pageSize.Width))
+                                Dim sourceYRatio = Math.Max(0.0, Math.Min(1.0, lineRectF.Y / pageSize.Height))
+                                Dim sourceWidthRatio = Math.Max(0.005, Math.Min(1.0, lineRectF.Width / pageSize.Width))
+                                Dim sourceHeightRatio = Math.Max(0.005, Math.Min(1.0, lineRectF.Height / pageSize.Height))
 
                                 Dim item = New PdfTextObject With {
                                     .PageIndex = pageIndex,
                                     .Text = lineText,
-                                    .XRatio = Math.Max(0.0, Math.Min(1.0, CDbl(lineRectF.X / pageSize.Width))),
-                                    .YRatio = Math.Max(0.0, Math.Min(1.0, CDbl(lineRectF.Y / pageSize.Height))),
-                                    .WidthRatio = Math.Max(0.005, Math.Min(1.0, CDbl(lineRectF.Width / pageSize.Width))),
-                                    .HeightRatio = Math.Max(0.005, Math.Min(1.0, CDbl(lineRectF.Height / pageSize.Height))),
+                                    .XRatio = Math.Max(0.0, Math.Min(1.0, lineRectF.X / pageSize.Width)),
+                                    .YRatio = Math.Max(0.0, Math.Min(1.0, lineRectF.Y / pageSize.Height)),
+                                    .WidthRatio = Math.Max(0.005, Math.Min(1.0, lineRectF.Width / pageSize.Width)),
+                                    .HeightRatio = Math.Max(0.005, Math.Min(1.0, lineRectF.Height / pageSize.Height)),
                                     .FontName = DraviTec.Services.CjkTextSupport.ResolveFontName(lineText, "Arial"),
                                     .FontSize = Math.Max(6.0, Math.Min(72.0, lineRectF.Height * 0.78)),
                                     .ForeColor = Color.Black,

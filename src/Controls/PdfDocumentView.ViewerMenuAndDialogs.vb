@@ -350,9 +350,8 @@ Partial Public NotInheritable Class PdfDocumentView
             ' entry.
             CaptureUndoPoint("Thay thế trang", True)
             Try
-                ' oldCount is read from the chosen replacement file, not from the working
-                ' document. It is read before the working file is rewritten.
-                Dim oldCount As Integer = PdfPageService.GetPageCount(dialog.FileName)
+                ' The chosen file's page count is read before the working file is rewritten.
+                Dim replacementPageCount As Integer = PdfPageService.GetPageCount(dialog.FileName)
                 Dim minPage As Integer = target.Min()
                 Dim maxPage As Integer = target.Max()
                 Dim replacedCount As Integer = target.Count
@@ -370,7 +369,7 @@ Partial Public NotInheritable Class PdfDocumentView
                         ' Objects after the replaced range shift by the replacement file's page
                         ' count minus the pages replaced. Replacing [2,3] with a 5-page file moves
                         ' an object on page 6 to page 9.
-                        textObject.PageIndex += oldCount - replacedCount
+                        textObject.PageIndex += replacementPageCount - replacedCount
                     End If
                 Next
 
@@ -379,7 +378,7 @@ Partial Public NotInheritable Class PdfDocumentView
                     If imageObject.PageIndex >= minPage AndAlso imageObject.PageIndex <= maxPage Then
                         _editableImageObjects.RemoveAt(i)
                     ElseIf imageObject.PageIndex > maxPage Then
-                        imageObject.PageIndex += oldCount - replacedCount
+                        imageObject.PageIndex += replacementPageCount - replacedCount
                     End If
                 Next
 
@@ -388,7 +387,7 @@ Partial Public NotInheritable Class PdfDocumentView
                     If shapeObject.PageIndex >= minPage AndAlso shapeObject.PageIndex <= maxPage Then
                         _shapeObjects.RemoveAt(i)
                     ElseIf shapeObject.PageIndex > maxPage Then
-                        shapeObject.PageIndex += oldCount - replacedCount
+                        shapeObject.PageIndex += replacementPageCount - replacedCount
                     End If
                 Next
 
