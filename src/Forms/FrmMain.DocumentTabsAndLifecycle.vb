@@ -91,13 +91,13 @@ Namespace Forms
                 }
 
                 AddHandler btnBlank.Click,
-                    Sub(sender2, e2)
+                    Sub(sender, e)
                         result = 1
                         dialogChoice.Close()
                     End Sub
 
                 AddHandler btnFromPdf.Click,
-                    Sub(sender2, e2)
+                    Sub(sender, e)
                         result = 2
                         dialogChoice.Close()
                     End Sub

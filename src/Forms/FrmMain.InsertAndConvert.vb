@@ -278,10 +278,9 @@ Partial Public NotInheritable Class FrmMain
             Try
                 Me.Cursor = Cursors.WaitCursor
                 snapshotPath = Me.CreateConvertSnapshot(view)
-                Dim progress As New Action(Of Integer, Integer, String)(AddressOf ReportConvertProgress)
                 ' Snapshot creation and cleanup follow the same rules as RunConvert, but this path
                 ' reports the exported image count instead of a single output file.
-                Dim images = PdfConvertService.ConvertToImages(snapshotPath, dialog.FileName, 200.0F, progress)
+                Dim images = PdfConvertService.ConvertToImages(snapshotPath, dialog.FileName, 200.0F, AddressOf ReportConvertProgress)
                 _statusLabel.Text = BilingualUi.L("Đã xuất ", "已导出 ") & images.Count.ToString() & BilingualUi.L(" ảnh.", " 张图片。")
                 If images.Count > 0 Then
                     ' Only the first exported image is opened.
@@ -310,8 +309,7 @@ Partial Public NotInheritable Class FrmMain
             ' The converter reads this temporary snapshot exported from the view, never
             ' OriginalPath. The Finally block deletes it whether the conversion succeeds or fails.
             snapshotPath = Me.CreateConvertSnapshot(view)
-            Dim progress As New Action(Of Integer, Integer, String)(AddressOf ReportConvertProgress)
-            converter.Invoke(snapshotPath, progress)
+            converter.Invoke(snapshotPath, AddressOf ReportConvertProgress)
             _statusLabel.Text = BilingualUi.L("Đã chuyển PDF sang ", "PDF 已转换为 ") & targetName & "."
             OpenConvertedFile(outputPath)
             MessageBox.Show(Me, BilingualUi.L("Chuyển đổi hoàn tất và đã mở file mới:", "转换完成并已打开新文件：") & Environment.NewLine & outputPath, BilingualUi.L("Chuyển đổi", "转换"), MessageBoxButtons.OK, MessageBoxIcon.Information)

@@ -9,10 +9,10 @@ Partial Public NotInheritable Class FrmMain
 
     Private Sub ShowSoftwareInformationDialog()
 
-        Dim runtimeVersion As String = Application.ProductVersion
+        Dim productVersion As String = Application.ProductVersion
         ' Application.ProductVersion comes from the assembly attributes; if it is blank, show a
         ' fixed placeholder rather than an empty value.
-        If String.IsNullOrWhiteSpace(runtimeVersion) Then runtimeVersion = "1.0.0.0"
+        If String.IsNullOrWhiteSpace(productVersion) Then productVersion = "1.0.0.0"
 
         ' The Using block disposes the dialog and its child controls once ShowDialog returns. The
         ' icon is the main form's, so the title bar matches the main window.
@@ -24,7 +24,7 @@ Partial Public NotInheritable Class FrmMain
             header.Controls.Add(logo) : header.Controls.Add(title) : header.Controls.Add(subtitle)
 
             Dim versionLabel As New Label With {.Text = "Phiên bản:", .AutoSize = True, .Font = New Font("Segoe UI Semibold", 9.5F, FontStyle.Bold), .ForeColor = TextMain, .Location = New Point(28, 116)}
-            Dim versionValue As New Label With {.Text = runtimeVersion, .AutoSize = True, .ForeColor = TextMuted, .Location = New Point(130, 116)}
+            Dim versionValue As New Label With {.Text = productVersion, .AutoSize = True, .ForeColor = TextMuted, .Location = New Point(130, 116)}
             Dim runtimeLabel As New Label With {.Text = ".NET Runtime:", .AutoSize = True, .Font = New Font("Segoe UI Semibold", 9.5F, FontStyle.Bold), .ForeColor = TextMain, .Location = New Point(28, 148)}
             ' This is the CLR version, not the Framework release. On .NET Framework 4.x it reports
             ' 4.0.30319.x.

@@ -29,66 +29,66 @@ Partial Public NotInheritable Class FrmMain
         ' rotation or delete buttons.
         If view.SelectedTextIsStamp Then
             _ribbonCommands.Controls.Add(CreateCommandGroup(BilingualUi.L("STAMP", "印章"), New Button() {
-                CreateCommandButton("■", BilingualUi.L("Màu viền", "边框颜色"), New Action(AddressOf ShowSelectedShapeBorderColorDialog), False, False),
-                CreateCommandButton("↕", BilingualUi.L("Độ dày", "线宽"), New Action(AddressOf ShowSelectedLineWidthMenu), False, False),
-                CreateCommandButton("┄", BilingualUi.L("Kiểu nét", "线型"), New Action(AddressOf ShowSelectedLineStyleMenu), False, False),
-                CreateCommandButton("⌒", BilingualUi.L("Bo góc", "圆角"), New Action(AddressOf ShowSelectedCornerRadiusMenu), False, False)
+                CreateCommandButton("■", BilingualUi.L("Màu viền", "边框颜色"), AddressOf ShowSelectedShapeBorderColorDialog, False, False),
+                CreateCommandButton("↕", BilingualUi.L("Độ dày", "线宽"), AddressOf ShowSelectedLineWidthMenu, False, False),
+                CreateCommandButton("┄", BilingualUi.L("Kiểu nét", "线型"), AddressOf ShowSelectedLineStyleMenu, False, False),
+                CreateCommandButton("⌒", BilingualUi.L("Bo góc", "圆角"), AddressOf ShowSelectedCornerRadiusMenu, False, False)
             }))
         Else
-            Dim displayButtons As New List(Of Button) From {
-                CreateCommandButton("□", BilingualUi.L("Màu viền", "边框颜色"), New Action(AddressOf ShowSelectedShapeBorderColorDialog), False, False)
+            Dim colorButtons As New List(Of Button) From {
+                CreateCommandButton("□", BilingualUi.L("Màu viền", "边框颜色"), AddressOf ShowSelectedShapeBorderColorDialog, False, False)
             }
             If view.SelectedShapeCanFill Then
-                displayButtons.Add(CreateCommandButton("■", BilingualUi.L("Màu nền", "填充颜色"), New Action(AddressOf ShowSelectedShapeFillColorDialog), False, False))
+                colorButtons.Add(CreateCommandButton("■", BilingualUi.L("Màu nền", "填充颜色"), AddressOf ShowSelectedShapeFillColorDialog, False, False))
                 ' Several button captions are snapshots of the view's state taken at build time,
                 ' such as the width in pt and the rotation angle. Each action that changes state
                 ' therefore rebuilds the ribbon so the captions stay current.
-                displayButtons.Add(CreateCommandButton("×", BilingualUi.L("Không nền", "无填充"), New Action(Sub()
-                                                                                                           Me.RunView(Sub(v) v.ClearSelectedFillColor())
-                                                                                                           PopulateShapeStampFormatRibbon()
-                                                                                                       End Sub), False, False))
+                colorButtons.Add(CreateCommandButton("×", BilingualUi.L("Không nền", "无填充"), Sub()
+                                                                                                Me.RunView(Sub(v) v.ClearSelectedFillColor())
+                                                                                                PopulateShapeStampFormatRibbon()
+                                                                                            End Sub, False, False))
             End If
-            _ribbonCommands.Controls.Add(CreateCommandGroup(BilingualUi.L("MÀU SẮC", "颜色"), displayButtons.ToArray()))
+            _ribbonCommands.Controls.Add(CreateCommandGroup(BilingualUi.L("MÀU SẮC", "颜色"), colorButtons.ToArray()))
 
             ' "0.#" keeps at most one decimal and uses the current culture's separator. For
             ' example, 2 shows as "2 pt", 1.5 as "1.5 pt" and 0.25 as "0.3 pt".
             Dim borderButtons As New List(Of Button) From {
-                CreateCommandButton("↕", view.SelectedFormatWidth.ToString("0.#") & " pt" & Environment.NewLine & BilingualUi.L("Độ dày", "线宽"), New Action(AddressOf ShowSelectedLineWidthMenu), False, False),
-                CreateCommandButton("┄", BilingualUi.L("Kiểu nét", "线型"), New Action(AddressOf ShowSelectedLineStyleMenu), False, False)
+                CreateCommandButton("↕", view.SelectedFormatWidth.ToString("0.#") & " pt" & Environment.NewLine & BilingualUi.L("Độ dày", "线宽"), AddressOf ShowSelectedLineWidthMenu, False, False),
+                CreateCommandButton("┄", BilingualUi.L("Kiểu nét", "线型"), AddressOf ShowSelectedLineStyleMenu, False, False)
             }
             ' Corner radius is offered only for rectangles. The type name is compared
             ' case-insensitively, the same way the type menu marks its checked item.
             If String.Equals(view.SelectedShapeType, "Rectangle", StringComparison.OrdinalIgnoreCase) Then
-                borderButtons.Add(CreateCommandButton("⌒", BilingualUi.L("Bo góc", "圆角"), New Action(AddressOf ShowSelectedCornerRadiusMenu), False, False))
+                borderButtons.Add(CreateCommandButton("⌒", BilingualUi.L("Bo góc", "圆角"), AddressOf ShowSelectedCornerRadiusMenu, False, False))
             End If
             _ribbonCommands.Controls.Add(CreateCommandGroup(BilingualUi.L("VIỀN / NÉT", "边框 / 线条"), borderButtons.ToArray()))
 
             Dim shapeButtons As New List(Of Button)
             If view.SelectedShapeCanChangeType Then
-                shapeButtons.Add(CreateCommandButton("◇", BilingualUi.L("Kiểu dáng", "形状"), New Action(AddressOf ShowSelectedShapeTypeMenu), False, False))
+                shapeButtons.Add(CreateCommandButton("◇", BilingualUi.L("Kiểu dáng", "形状"), AddressOf ShowSelectedShapeTypeMenu, False, False))
             End If
-            shapeButtons.Add(CreateCommandButton("↔", BilingualUi.L("Kích thước", "尺寸"), New Action(AddressOf ShowSelectedShapeSizeDialog), False, False))
+            shapeButtons.Add(CreateCommandButton("↔", BilingualUi.L("Kích thước", "尺寸"), AddressOf ShowSelectedShapeSizeDialog, False, False))
             _ribbonCommands.Controls.Add(CreateCommandGroup(BilingualUi.L("KIỂU / KÍCH THƯỚC", "形状 / 尺寸"), shapeButtons.ToArray()))
 
             _ribbonCommands.Controls.Add(CreateCommandGroup(BilingualUi.L("XOAY / ĐỐI TƯỢNG", "旋转 / 对象"), New Button() {
-                CreateCommandButton("↶", BilingualUi.L("Xoay trái", "向左旋转"), New Action(Sub()
-                                                                                          ' These buttons rotate relative to the current angle
-                                                                                          ' in 15° steps. The angle menu instead sets absolute
-                                                                                          ' values.
-                                                                                          Me.RunView(Sub(v) v.RotateSelectedShape(-15))
-                                                                                          PopulateShapeStampFormatRibbon()
-                                                                                      End Sub), False, False),
-                CreateCommandButton("↷", BilingualUi.L("Xoay phải", "向右旋转"), New Action(Sub()
-                                                                                          Me.RunView(Sub(v) v.RotateSelectedShape(15))
-                                                                                          PopulateShapeStampFormatRibbon()
-                                                                                      End Sub), False, False),
-                CreateCommandButton(CInt(view.SelectedShapeRotation).ToString() & "°", BilingualUi.L("Góc xoay", "旋转角度"), New Action(AddressOf ShowSelectedShapeRotationMenu), False, False),
-                CreateCommandButton("🗑", BilingualUi.L("Xóa", "删除"), New Action(Sub()
-                                                                                 Me.RunView(Sub(v) v.DeleteSelectedShape())
-                                                                                 ' After deletion nothing is selected, so the default
-                                                                                 ' ribbon is shown directly.
-                                                                                 Me.PopulateDefaultRibbon()
-                                                                             End Sub), False, False)
+                CreateCommandButton("↶", BilingualUi.L("Xoay trái", "向左旋转"), Sub()
+                                                                               ' These buttons rotate relative to the current angle
+                                                                               ' in 15° steps. The angle menu instead sets absolute
+                                                                               ' values.
+                                                                               Me.RunView(Sub(v) v.RotateSelectedShape(-15))
+                                                                               PopulateShapeStampFormatRibbon()
+                                                                           End Sub, False, False),
+                CreateCommandButton("↷", BilingualUi.L("Xoay phải", "向右旋转"), Sub()
+                                                                               Me.RunView(Sub(v) v.RotateSelectedShape(15))
+                                                                               PopulateShapeStampFormatRibbon()
+                                                                           End Sub, False, False),
+                CreateCommandButton(CInt(view.SelectedShapeRotation).ToString() & "°", BilingualUi.L("Góc xoay", "旋转角度"), AddressOf ShowSelectedShapeRotationMenu, False, False),
+                CreateCommandButton("🗑", BilingualUi.L("Xóa", "删除"), Sub()
+                                                                      Me.RunView(Sub(v) v.DeleteSelectedShape())
+                                                                      ' After deletion nothing is selected, so the default
+                                                                      ' ribbon is shown directly.
+                                                                      Me.PopulateDefaultRibbon()
+                                                                  End Sub, False, False)
             }))
         End If
         ' This runs after every group is added so that it reaches all of the newly created
@@ -288,29 +288,29 @@ Partial Public NotInheritable Class FrmMain
         _ribbonCommands.Controls.Clear()
 
         _ribbonCommands.Controls.Add(CreateCommandGroup("ẢNH", New Button() {
-            CreateCommandButton("BG×", "Xóa phông", New Action(Sub()
-                                                                  Me.RunView(Sub(v) v.RemoveSelectedImageBackground())
-                                                                  PopulateImageFormatRibbon()
-                                                              End Sub), False, False),
-            CreateCommandButton("↶", "Xoay trái", New Action(Sub() Me.RunView(Sub(v) v.RotateSelectedImage(False))), False, False),
-            CreateCommandButton("↷", "Xoay phải", New Action(Sub() Me.RunView(Sub(v) v.RotateSelectedImage(True))), False, False),
-            CreateCommandButton(If(view.SelectedImageIsLocked, "🔓", "🔒"), If(view.SelectedImageIsLocked, "Mở khóa", "Khóa"), New Action(Sub()
-                                                                                                                                    Me.RunView(Sub(v) v.ToggleSelectedImageLock())
-                                                                                                                                    PopulateImageFormatRibbon()
-                                                                                                                                End Sub), False, False)
+            CreateCommandButton("BG×", "Xóa phông", Sub()
+                                                       Me.RunView(Sub(v) v.RemoveSelectedImageBackground())
+                                                       PopulateImageFormatRibbon()
+                                                   End Sub, False, False),
+            CreateCommandButton("↶", "Xoay trái", Sub() Me.RunView(Sub(v) v.RotateSelectedImage(False)), False, False),
+            CreateCommandButton("↷", "Xoay phải", Sub() Me.RunView(Sub(v) v.RotateSelectedImage(True)), False, False),
+            CreateCommandButton(If(view.SelectedImageIsLocked, "🔓", "🔒"), If(view.SelectedImageIsLocked, "Mở khóa", "Khóa"), Sub()
+                                                                                                                         Me.RunView(Sub(v) v.ToggleSelectedImageLock())
+                                                                                                                         PopulateImageFormatRibbon()
+                                                                                                                     End Sub, False, False)
         }))
         _ribbonCommands.Controls.Add(CreateCommandGroup("SẮP LỚP", New Button() {
-            CreateCommandButton("↑T", "Trên chữ", New Action(Sub() Me.RunView(Sub(v) v.SetSelectedImageAboveText())), False, False),
-            CreateCommandButton("↓T", "Dưới chữ", New Action(Sub() Me.RunView(Sub(v) v.SetSelectedImageBelowText())), False, False)
+            CreateCommandButton("↑T", "Trên chữ", Sub() Me.RunView(Sub(v) v.SetSelectedImageAboveText()), False, False),
+            CreateCommandButton("↓T", "Dưới chữ", Sub() Me.RunView(Sub(v) v.SetSelectedImageBelowText()), False, False)
         }))
         _ribbonCommands.Controls.Add(CreateCommandGroup("HIỂN THỊ", New Button() {
-            CreateCommandButton(CInt(view.SelectedImageOpacity * 100R).ToString() & "%", "Độ mờ", New Action(Sub()
-                                                                                                                  Me.RunView(Sub(v) v.CycleSelectedImageOpacity())
-                                                                                                                  PopulateImageFormatRibbon()
-                                                                                                              End Sub), False, False)
+            CreateCommandButton(CInt(view.SelectedImageOpacity * 100R).ToString() & "%", "Độ mờ", Sub()
+                                                                                                       Me.RunView(Sub(v) v.CycleSelectedImageOpacity())
+                                                                                                       PopulateImageFormatRibbon()
+                                                                                                   End Sub, False, False)
         }))
         _ribbonCommands.Controls.Add(CreateCommandGroup("XÓA", New Button() {
-            CreateCommandButton("×", "Xóa ảnh", New Action(Sub() Me.RunView(Sub(v) v.DeleteSelectedImage())), False, True)
+            CreateCommandButton("×", "Xóa ảnh", Sub() Me.RunView(Sub(v) v.DeleteSelectedImage()), False, True)
         }))
         BilingualUi.Apply(_ribbonCommands)
         _ribbonCommands.ResumeLayout(True)

@@ -538,7 +538,7 @@ Namespace Forms
             Dim usableBounds As Rectangle = paperBounds
             usableBounds.Inflate(-margin, -margin)
 
-            Dim pageRatio As Double = CDbl(_previewImage.Width) / CDbl(_previewImage.Height)
+            Dim pageRatio As Double = _previewImage.Width / _previewImage.Height
             Dim targetWidth As Integer = usableBounds.Width
             Dim targetHeight As Integer = CInt(targetWidth / pageRatio)
             If targetHeight > usableBounds.Height Then
@@ -562,7 +562,7 @@ Namespace Forms
         Private Function GetSelectedPaperAspectRatio() As Double
             Dim choice As PaperChoice = TryCast(_cmbPaper.SelectedItem, PaperChoice)
             If choice IsNot Nothing AndAlso choice.Size.Width > 0 AndAlso choice.Size.Height > 0 Then
-                Return CDbl(choice.Size.Width) / CDbl(choice.Size.Height)
+                Return choice.Size.Width / choice.Size.Height
             End If
 
             ' With no paper selected, or a size with a zero side, the ratio of the previewed page
