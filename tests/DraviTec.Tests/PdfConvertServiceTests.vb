@@ -31,8 +31,8 @@ Public Class PdfConvertServiceTests
         Dim output = Path.Combine(_folder, "out.xlsx")
         PdfConvertService.ConvertToExcel(_pdf, output, Nothing)
         Using doc = SpreadsheetDocument.Open(output, False)
-            Dim workbook = doc.WorkbookPart
-            Dim rows = workbook.Workbook.Descendants(Of S.Sheet)().Select(Function(sheet) CType(workbook.GetPartById(sheet.Id), WorksheetPart).Worksheet.Descendants(Of S.Row)().Select(Function(r) r.InnerText).ToArray()).ToArray()
+            Dim workbookPart = doc.WorkbookPart
+            Dim rows = workbookPart.Workbook.Descendants(Of S.Sheet)().Select(Function(sheet) CType(workbookPart.GetPartById(sheet.Id), WorksheetPart).Worksheet.Descendants(Of S.Row)().Select(Function(r) r.InnerText).ToArray()).ToArray()
             Assert.Equal(2, rows.Length)
             Assert.Equal({"alpha first", "alpha second"}, rows(0))
             Assert.Equal({"beta first", "beta second"}, rows(1))
@@ -62,7 +62,7 @@ Public Class PdfConvertServiceTests
         Assert.Equal(2, messages.Count)
         For Each file In images
             Using image = System.Drawing.Image.FromFile(file)
-                Assert.Equal(842.0 / 595.0, image.Height / CDbl(image.Width), 2)
+                Assert.Equal(842.0 / 595.0, image.Height / image.Width, 2)
             End Using
         Next
     End Sub

@@ -35,7 +35,7 @@ Public Class PdfObjectExportServiceTests
             Dim xObjects = document.Pages(1).Resources.Elements.GetDictionary("/XObject")
             Assert.Contains(xObjects.Elements.Values, Function(item) CType(CType(item, PdfSharp.Pdf.Advanced.PdfReference).Value, PdfDictionary).Elements.GetName("/Subtype") = "/Image")
             Assert.Null(document.Pages(0).Resources.Elements.GetDictionary("/XObject"))
-            Dim content = String.Join(vbLf, document.Pages(1).Contents.Elements.Cast(Of PdfItem)().Select(Function(item) Text.Encoding.ASCII.GetString(CType(CType(item, PdfSharp.Pdf.Advanced.PdfReference).Value, PdfDictionary).Stream.UnfilteredValue)))
+            Dim content = String.Join(vbLf, document.Pages(1).Contents.Elements.Select(Function(item) Text.Encoding.ASCII.GetString(CType(CType(item, PdfSharp.Pdf.Advanced.PdfReference).Value, PdfDictionary).Stream.UnfilteredValue)))
             Assert.Contains("1 0 0 RG", content)
         End Using
     End Sub
